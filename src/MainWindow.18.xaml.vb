@@ -1,0 +1,6 @@
+Imports WF = System.Windows.Forms
+
+Partial Public Class f
+    Inherits System.Windows.Window
+
+End Class
