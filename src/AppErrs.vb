@@ -17,7 +17,7 @@ Public Class AppErrs
     Public Shared ErrEx As Exception = Nothing                  'Exception instance for the error/crash point.
     Public Shared UserSteps As List(Of String) = New List(Of String) 'Steps the user took to reach the error.
 
-    Private Shared tWorker As Threading.Thread
+    Private Shared tWorker As System.Threading.Thread
     Private Shared isInProcess As Boolean = False
     Private Shared phpTimeout As Int32 = 10000
     Private Shared phpTimeoutAsync As Int32 = 10000
@@ -116,7 +116,7 @@ Public Class AppErrs
         isInProcess = True
         ' isInProcess is set before the thread starts so a second call exits early. It is reset
         ' only in PostToPHPAsync_Completed, which runs on this worker thread.
-        tWorker = New Threading.Thread(AddressOf PostToPHPAsync_Start)
+        tWorker = New System.Threading.Thread(AddressOf PostToPHPAsync_Start)
         tWorker.Start()
     End Sub
 

@@ -25,7 +25,7 @@ Public Class AppInfo
     End Sub
 
     'User Language Info
-    Public Shared SelCulture As Globalization.CultureInfo
+    Public Shared SelCulture As System.Globalization.CultureInfo
     Public Shared SelLang As String
 
     'General App Info
@@ -52,8 +52,8 @@ Public Class AppInfo
     Public Shared FAQsLocation As String = "http://www.valvatix.example/instep/trialfaqs.htm"
     Public Shared PRIVLocation As String = "https://www.valvatix.example/privacypolicy.html"
 
-    Public Shared UsrCulture As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
-    Public Shared AppCulture As Globalization.CultureInfo = New Globalization.CultureInfo("en-us")
+    Public Shared UsrCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CurrentCulture
+    Public Shared AppCulture As System.Globalization.CultureInfo = New System.Globalization.CultureInfo("en-us")
     Public Shared LangFileName As String = "userLanguage.xml"
     ''' <summary>
     ''' Code page 1252 is used by AppCFG when reading the config file.

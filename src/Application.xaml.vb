@@ -7,7 +7,7 @@ Public Class Application
     ''' This window is created only in command-line mode and is never shown. ExecuteCommandLine on
     ''' it performs the conversion.
     ''' </summary>
-    Private _CL_MainWindow As MainWindow
+    Private _CL_MainWindow As f
     Private _lic As Integer
     ''' <summary>
     ''' This is the lowest licence level that allows command-line conversion.
@@ -99,7 +99,7 @@ Public Class Application
                 _keyLoader.Unload()
                 _keyLoader = Nothing
 
-                Dim mWindow As New MainWindow
+                Dim mWindow As New f
                 ' ShowDialog blocks until the window closes, and then startup falls through to the
                 ' shared shutdown.
                 mWindow.ShowDialog()
@@ -109,7 +109,7 @@ Public Class Application
 
         Else 'if the GUI is to be bypassed
 
-            _CL_MainWindow = New MainWindow
+            _CL_MainWindow = New f
             GetAppLang()
 
             'initialise processing into parameter Dict mixing the switch and the dedicated params evenly

@@ -19,15 +19,11 @@ Imports InStep.MainWindow
 Imports System.Windows.Media.Media3D
 Imports System.Windows.Media.Animation
 
-Partial Public Class MainWindow
+Partial Public Class f
     Inherits System.Windows.Window
 
-    Public UseFileName As String
-    Private UsePath As String
     Private _noSurfaceMesh As Boolean
     Private _intlCommaDelim As Boolean
-    Public VolMesh As modMeshClasses.Mesh
-    Private VolMeshNames As String()
 
     Private Sub SaveOUT(ByRef FileName As String, Optional ByVal SaveStep As Integer = -1)
         '

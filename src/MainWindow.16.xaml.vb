@@ -1,6 +1,5 @@
 Partial Public Class f
     Inherits System.Windows.Window
-    Implements System.Windows.Markup.IComponentConnector
 
 
 End Class

@@ -23,7 +23,7 @@ Imports system.text.RegularExpressions
 ''' <summary>
 ''' Interaction logic for MainWindow.xaml
 ''' </summary>
-Partial Public Class MainWindow
+Partial Public Class f
     Inherits System.Windows.Window
 
 #Region " Variables "
@@ -35,21 +35,13 @@ Partial Public Class MainWindow
     Private _SelUpdate As Boolean
 
     ' Variables
-    Public Shared CFG As modExtSettings.ExternalSettings     'External Settings File for InStep
-    Public Shared LANG As moduleLANG.LanguageData       'External Language file for InStep
-    Public Shared INI As ExternalFileIO     'External INI file for parent application
 
     Private _FELicenseOK As Boolean             'Individual license flags
     Private _DesignLicenseOK As Boolean
     Private _BasicLicenseOK As Boolean
     Private _CommandPromptOnlyOK As Boolean
-    Private _CLcmd As commandLine
-    Public Shared zFarValue As Double
     Private Shared _kL As keyLoader
 
-    Friend WithEvents sep_RequestLicDlg As System.Windows.Controls.Separator
-    Friend WithEvents Menu_RequestLicDlg As System.Windows.Controls.MenuItem
-    Friend WithEvents Camera3D As System.Windows.Media.Media3D.PerspectiveCamera
 #End Region
 
 #Region "Local Subs"

@@ -10,34 +10,15 @@ Imports System.Windows.Media.Media3D
 Imports System.Threading
 Imports System.Windows.Threading
 
-Partial Public Class MainWindow
+Partial Public Class f
     Inherits System.Windows.Window
 
-    Private Bodies() As modMeshClasses.BodyGeom
-    Private Text() As modMeshClasses.Label3D
-    Private BodiesDisplay() As modMeshClasses.BodyDisplay
-    Private _childTransforms As windowTransforms
-    Private _childInflations As windowToolInflation
     Private _ShowSelected As Boolean
-    Private BodyMeshes() As System.Windows.Media.Media3D.MeshGeometry3D
-    Private mDown As Integer
     Private mMove As Boolean
     Private ismMove As Boolean
-    Private mLastPos As Point
-    Private mCenter As Point3D
-    Private mSensitivities() As Double
     Private _SelBody As Integer
 
-    Private WithEvents TDXSensor As TDx.TDxInput.Sensor
-    Private WithEvents TDXKeyboard As TDx.TDxInput.Keyboard
-    Private WithEvents TDXDevice As TDx.TDxInput.Device
 
-    Friend WithEvents MainWindow As MainWindow
-    Friend WithEvents txtBodyColor As System.Windows.Controls.TextBox
-    Friend WithEvents V3D As System.Windows.Controls.Viewport3D
-    Friend WithEvents Camera3D_Stereo As System.Windows.Media.Media3D.PerspectiveCamera
-    Friend WithEvents Camera3D_Triad As System.Windows.Media.Media3D.OrthographicCamera
-    Friend WithEvents Track3DElement As System.Windows.Controls.Border
 
     Private Sub ExportSelectedBody_OLD(ByVal sender As Object, ByVal e As RoutedEventArgs)
         Dim I As Integer

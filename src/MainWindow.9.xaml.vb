@@ -9,7 +9,7 @@ Imports System.Windows
 Imports System.Windows.Input
 Imports InStep.modMeshClasses
 Imports InStep.modMeshFunctions
-Partial Public Class MainWindow
+Partial Public Class f
     Inherits System.Windows.Window
 
 #Region "FELoading"

@@ -19,14 +19,11 @@ Partial Public Class f
     Dim _geomIssuesNeedsUpdating As Boolean = True
     Dim _showIssueIndicatorsInErrWiz As Boolean = False
     Dim _fileIOerrors As String = ""
-    Dim _DEMO_ONLY_ As Boolean = False
-    Dim _DEBUG_MODE_ As Boolean = False
     Dim _errWindowLoading As Boolean = False
 
     Dim UnitScale As Single = 0.0254 'default choice of "inch".
     Dim UnitName As String = "inch"
 
-    Dim _allowPostUIUpdates As Boolean = False
 
 
 #Region " 3D View vars "
@@ -37,12 +34,9 @@ Partial Public Class f
 
     Dim _ViewMode As Integer = 0
 
-    Dim _ShowSelected As Boolean = False 'show only selected objects
     Dim _FacetsConsolidated As Boolean = False 'show only outer loop of STL mesh
     Dim _LoadSurfacesFromPlanarElements As Boolean = False 'a version 1.1.2 feature change. It alters version 1.1.1 of how simple non-port-hole surfaces were coded in the JSON file.
-    Dim _noSurfaceMesh As Boolean = False 'imports STL without surface information. A version 1.2.33+ feature.
 
-    Dim _intlCommaDelim As Boolean = False
 
 #End Region
 
@@ -58,8 +52,6 @@ Partial Public Class f
     Public TmpFilesToDelete As New ArrayList
 
     'WPF/3D
-    Dim mMove As Boolean = False
-    Dim ismMove As Boolean = False
     Dim mCenter As Point3D = New Point3D(0, 0, 0)
     Dim mRotation As Double = 0
     Dim mSensitivities() As Double = New Double(8) {}
@@ -68,8 +60,6 @@ Partial Public Class f
     Dim _AnaglyphOffset As New Vector3D(0.2F, 0.0, 0.0)
 
     ' Variables used to choose the selected body when clicking on the object tree node(s).
-    Dim _SelBody As Integer = 0
-    Dim _SelUpdate As Boolean = False
     Dim _TriadVisible As Boolean = True
 
     'WPF/3D: Custom coloring option variables.
@@ -97,13 +87,8 @@ Partial Public Class f
 #End Region
 
     Private validationKey As String = "YOUR_VALIDATION_KEY"
-    Private _FELicenseOK As Boolean = False
-    Private _DesignLicenseOK As Boolean = False
-    Private _BasicLicenseOK As Boolean = False
-    Private _CommandPromptOnlyOK As Boolean = False
     Private _isCLMode As Boolean = False
     Private _CLverbosity As Integer = 1
-    Private Shared _kL As keyLoader
 
     Private Function CheckForOnlineVerify() As Boolean
         FnName = "statupCheckOnlineVerify"

@@ -5,7 +5,7 @@ Imports Microsoft.Win32
 Imports System.Xml
 Imports System.Windows.Media.Media3D
 
-Partial Public Class cFEA
+Partial Public Class f
   Inherits System.Windows.Window
 
   Dim Vertices() As Vertex

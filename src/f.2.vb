@@ -15,9 +15,6 @@ Partial Public Class f
     Private _SurfaceMeshLoaded As Boolean
     Private _VolMeshLoaded As Boolean
 
-    Public VolMesh As Mesh
-    Public Shared CFG As modExtSettings.ExternalSettings
-    Public Shared LANG As moduleLANG.LanguageData
     Public Shared INI As ExternalFileIO
 
     Private Sub LoadOnshapeFile(ByVal fileData As Object, ByVal fileExtension As String, ByVal fileName As String)

@@ -12,9 +12,7 @@ Partial Public Class f
     Public UseFileName As String
     Public UseFileBaseName As String
 
-    Private Text() As Label3D 'storage for 3D text
 
-    Private STL() As STLData
 
     'License Controls:
 

@@ -25,10 +25,7 @@ Partial Class f
 #End Region
 
 #Region " Model Data"
-    Dim Vertices() As Vertex
-    Dim Edges() As EdgeGeom
     Dim BodiesDisplay() As BodyDisplay
-    Public OBJ As OBJBody
     Dim VolMeshNames As String()
 #End Region
 

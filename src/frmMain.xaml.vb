@@ -46,7 +46,7 @@ Partial Public Class f
 
     Dim _objs2 As Object
 
-    Dim updateTimer As Threading.DispatcherTimer
+    Dim updateTimer As System.Windows.Threading.DispatcherTimer
 
     ''' <summary>
     ''' Friend WithEvents lets methods in this class attach to each control with Handles clauses. It

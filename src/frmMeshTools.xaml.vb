@@ -4,14 +4,10 @@ Imports System.Runtime.InteropServices
 Imports System.Guid
 Imports LogicNP
 
-Partial Public Class frmMeshTools
+Partial Public Class f
     Inherits System.Windows.Window
 
-    Private Bodies() As BodyGeom
-    Private _SurfaceMeshLoaded As Boolean
 #Region "Mesh Tools"
-    Public VolMesh As Mesh
-    Private STL() As STLData
     ''' <summary>
     ''' Finds the outer faces of the loaded mesh by listing every element face and dropping
     ''' those shared by two elements. Action 0 turns the remaining faces into white triangles
@@ -494,5 +490,4 @@ Partial Public Class frmMeshTools
     ''' All text shown to the user passes through this shared instance, so it must be set before
     ''' any tool here runs.
     ''' </summary>
-    Public Shared LANG As LanguageData
 End Class

@@ -3,7 +3,7 @@ Option Compare Text
 Imports System.ComponentModel
 Imports System.Threading
 Imports System.Windows
-Imports OnshapeData
+Imports InStep.OnshapeData
 
 Public Class onshapeManager
 

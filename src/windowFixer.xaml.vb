@@ -19,7 +19,6 @@ Imports System.ComponentModel
 ''' </summary>
 '''<remarks>This module supports many different views and cofigurations and therefore
 ''' it is not really possible to eliminate all possible error combinations.</remarks>
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class windowFixer2
     Inherits Window
     Implements System.Windows.Markup.IComponentConnector
@@ -181,15 +180,7 @@ Partial Public Class windowFixer2
 #End Region
 
 #Region " Window elements "
-    Friend WithEvents Fixer_BackGroundFill As System.Windows.Shapes.Rectangle
-    Friend WithEvents Fixer_Model3D As System.Windows.Media.Media3D.ModelVisual3D
-    Friend WithEvents Fixer_Group3D As System.Windows.Media.Media3D.Model3DGroup
-    Friend WithEvents FV3D_Triad As System.Windows.Controls.Viewport3D
-    Friend WithEvents Fixer_Model3D_Triad As System.Windows.Media.Media3D.ModelVisual3D
-    Friend WithEvents Fixer_Group3D_Triad As System.Windows.Media.Media3D.Model3DGroup
-    Friend WithEvents lblInfoMain As System.Windows.Controls.Label
 
-    Private _contentLoaded As Boolean
 #End Region
 #End Region
 

@@ -47,9 +47,6 @@ Partial Public Class windowFixer2
     Private WithEvents TDXKeyboard As TDx.TDxInput.Keyboard
     Private WithEvents TDXDevice As TDx.TDxInput.Device
 
-    Friend WithEvents FV3D As System.Windows.Controls.Viewport3D
-    Friend WithEvents FCam3D_Triad As System.Windows.Media.Media3D.OrthographicCamera
-    Friend WithEvents Fixer_Track3DElement As System.Windows.Controls.Border
 
     Private Sub Zoom_MouseWheel(sender As Object, e As MouseWheelEventArgs) Handles Fixer_Track3DElement.MouseWheel
         Cursor = System.Windows.Input.Cursors.SizeNS

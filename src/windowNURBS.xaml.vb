@@ -512,7 +512,7 @@ Public Class windowNURBS
     ''' Colours features by patch; with Show candidates checked, it instead marks candidate features
     ''' against gray ones.
     ''' </summary>
-    Private Function DefineSTLData(ByVal Patches As List(Of Patch), ByVal Vertex() As Vertex, ByVal Bodies() As BodyGeom) As DisplaySTL()
+    Private Overloads Function DefineSTLData(ByVal Patches As List(Of Patch), ByVal Vertex() As Vertex, ByVal Bodies() As BodyGeom) As DisplaySTL()
         Dim j, k, i, n As Integer
         Dim DispList As List(Of DisplaySTL)
 

@@ -4,7 +4,7 @@ Imports System.ComponentModel
 Imports System.Windows
 Imports System.Windows.Media
 Imports System.Windows.Controls
-Imports OnshapeData
+Imports InStep.OnshapeData
 Imports System.Windows.Threading
 
 ''' <summary>

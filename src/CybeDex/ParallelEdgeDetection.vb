@@ -1,4 +1,5 @@
 Imports InStep
+Imports InStep.Decimate
 Namespace Global.CybeDex
 ''' <summary>
 ''' Fills Edge and EdgeFlip of each feature by looking up every facet side in a table of edges keyed

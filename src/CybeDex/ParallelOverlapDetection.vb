@@ -1,6 +1,7 @@
 Option Compare Text
 
 Imports InStep
+Imports InStep.Decimate
 Imports System.Windows.Media.Media3D
 
 Namespace Global.CybeDex

@@ -1,4 +1,5 @@
 Imports InStep
+Imports InStep.Decimate
 Imports System.Windows.Media.Media3D
 Imports System.Linq
 
