@@ -3,7 +3,7 @@
 ''' </summary>
 Public Class UsrInfo
     Public Shared Function GetCurrentUserFeatures() As String
-        Dim user As LogicNP.CryptoLicensing.CryptoLicense = cryptoKeyLoader
+        Dim user As LogicNP.CryptoLicensing.CryptoLicense = f.cryptoKeyLoader
         ' Always starts with "00", then appends each present feature as a two-digit code in
         ' ascending order. For example, features 2 and 10 give "000210", and a licence with no
         ' features gives "00".
@@ -76,7 +76,7 @@ Public Class UsrInfo
     End Function
 
     Public Shared Function GetCurrentUserName() As String
-        Dim user As LogicNP.CryptoLicensing.CryptoLicense = cryptoKeyLoader
+        Dim user As LogicNP.CryptoLicensing.CryptoLicense = f.cryptoKeyLoader
         Dim lic_user = "na"
         ' UserData is split on both '#' and '=' with empty pieces dropped, so index 1 is the
         ' second token. An empty value shifts every later token down one place. For example,
@@ -94,7 +94,7 @@ Public Class UsrInfo
     End Function
 
     Public Shared Function GetCurrentUserEmail() As String
-        Dim user As LogicNP.CryptoLicensing.CryptoLicense = cryptoKeyLoader
+        Dim user As LogicNP.CryptoLicensing.CryptoLicense = f.cryptoKeyLoader
         Dim lic_email = "na"
         Dim lic_data As String() = user.UserData.Split(New Char() {"#"c, "="c}, StringSplitOptions.RemoveEmptyEntries)
         ' The e-mail is taken as the fourth token, so at least four tokens are needed. Otherwise
@@ -113,7 +113,7 @@ Public Class UsrInfo
     End Function
 
     Public Shared Function GetCurrentUserHash() As String
-        Dim user As LogicNP.CryptoLicensing.CryptoLicense = cryptoKeyLoader
+        Dim user As LogicNP.CryptoLicensing.CryptoLicense = f.cryptoKeyLoader
         ' This returns the machine code computed for the local computer, not a value stored in the
         ' licence.
         Dim local_machine_code = user.GetLocalMachineCodeAsString()

@@ -882,8 +882,8 @@ Public Class windowConfigs
                     temp.progressStatus.Maximum = 1000
                     temp.Owner = Me
                     temp.Show()
-                    Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Background, New Action(AddressOf temp.IncrementValueX1000))
-                    Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Background, New Action(AddressOf temp.ShowIndeterminate))
+                    Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Background, New Action(Sub() temp.IncrementValueX1000(False)))
+                    Application.Current.Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Background, New Action(Sub() temp.ShowIndeterminate(False)))
                     UploadAnonymous(c1.Status.ToString & "," & s)
                     temp.CancelRequest = True
                     temp.CloseWindow()

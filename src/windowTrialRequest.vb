@@ -343,7 +343,7 @@ Partial Public Class windowTrialRequest
                 _stat = Status.GeneralFail
                 statStr &= "Fail1"
                 HasErrors = True
-                Threading.Thread.Sleep(2000)
+                System.Threading.Thread.Sleep(2000)
                 Exit Sub
             End Try
 
@@ -672,10 +672,10 @@ Partial Public Class windowTrialRequest
 
     Private Sub ContactErrorPage(ByVal ErrorString As String)
         Try
-            Dim _ct As New Threading.Thread(Sub(a1)
+            Dim _ct As New System.Threading.Thread(Sub(a1)
                                                 CheckErrorHTML(a1)
                                             End Sub)
-            _ct.SetApartmentState(Threading.ApartmentState.STA)
+            _ct.SetApartmentState(System.Threading.ApartmentState.STA)
             _ct.IsBackground = True
             _ct.Start(ErrorString)
         Catch ex As Exception
