@@ -44,7 +44,7 @@ Partial Public Class windowLicensing
     ''' </summary>
     Public Sub New(LicenseKey As String, ShowResult As Boolean)
         InitializeComponent()
-        _keyActivated = Activate(LicenseKey)
+        _keyActivated = ActivateGivenKey(LicenseKey)
         If ShowResult Then MsgBox(Tr(If(_keyActivated, "Activation was successful", "Activation Failed")) & vbCrLf & lblState.Text)
     End Sub
 
@@ -109,7 +109,7 @@ Partial Public Class windowLicensing
     ''' <summary>
     ''' Activates a key through a new keyLoader; True when the licence service accepted it.
     ''' </summary>
-    Private Function Activate(LicenseKey As String) As Boolean
+    Private Function ActivateGivenKey(LicenseKey As String) As Boolean
         _kL = New keyLoader()
         _kL.Key = If(LicenseKey, "").Replace(vbCr, "").Replace(vbLf, "").Replace(" ", "")
         Dim ok As Boolean = False
@@ -126,7 +126,7 @@ Partial Public Class windowLicensing
     End Function
 
     Private Sub btnActivate_Click(sender As Object, e As RoutedEventArgs) Handles btnActivate.Click
-        If Not Activate(txtKey.Text) Then Exit Sub
+        If Not ActivateGivenKey(txtKey.Text) Then Exit Sub
         _keyActivated = True
         _action = If(_kL.IsOnshapeFE30, LicenseActivationAction.ActivatedNewPurchase, LicenseActivationAction.ActivatedKey)
         Me.Close()
