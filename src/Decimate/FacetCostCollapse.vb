@@ -473,7 +473,7 @@ Public Class FacetCostCollapse
         ' entries.
         excludeDict.Add(FacetIndex, CType(9, Byte))
 
-        For EIdx As Integer = 0 To _facets(FacetIndex).Edge().Length - 1
+        For EIdx As Integer = 0 To _facets(FacetIndex).Edge.Length - 1
             For adjIdx As Integer = 0 To _edges(_facets(FacetIndex).Edge(EIdx)).AssocFeats.Count - 1
                 Dim adjVal As Integer = _edges(_facets(FacetIndex).Edge(EIdx)).AssocFeats(adjIdx)
                 ' A -1 entry marks an edge with a facet on one side only. Such a facet is never
@@ -570,7 +570,7 @@ Public Class FacetCostCollapse
         Dim excludeDict As New Dictionary(Of Integer, Byte)
         excludeDict.Add(FacetIndex, CType(9, Byte))
 
-        For EIdx As Integer = 0 To _facets(FacetIndex).Edge().Length - 1
+        For EIdx As Integer = 0 To _facets(FacetIndex).Edge.Length - 1
             For adjIdx As Integer = 0 To _edges(_facets(FacetIndex).Edge(EIdx)).AssocFeats.Count - 1
                 Dim adjVal As Integer = _edges(_facets(FacetIndex).Edge(EIdx)).AssocFeats(adjIdx)
                 If adjVal > -1 Then
@@ -621,7 +621,7 @@ Public Class FacetCostCollapse
         Dim excludeDict As New Dictionary(Of Integer, Byte)
         excludeDict.Add(FacetIndex, CType(9, Byte))
 
-        For EIdx As Integer = 0 To _facets(FacetIndex).Edge().Length - 1
+        For EIdx As Integer = 0 To _facets(FacetIndex).Edge.Length - 1
             For adjIdx As Integer = 0 To _edges(_facets(FacetIndex).Edge(EIdx)).AssocFeats.Count - 1
                 Dim adjVal As Integer = _edges(_facets(FacetIndex).Edge(EIdx)).AssocFeats(adjIdx)
                 If adjVal > -1 Then
@@ -737,7 +737,7 @@ Public Class FacetCostCollapse
         Dim excludeDict As New Dictionary(Of Integer, Byte)
         excludeDict.Add(FacetIndex, CType(9, Byte))
 
-        For EIdx As Integer = 0 To _facets(FacetIndex).Edge().Length - 1
+        For EIdx As Integer = 0 To _facets(FacetIndex).Edge.Length - 1
             For adjIdx As Integer = 0 To _edges(_facets(FacetIndex).Edge(EIdx)).AssocFeats.Count - 1
                 Dim adjVal As Integer = _edges(_facets(FacetIndex).Edge(EIdx)).AssocFeats(adjIdx)
                 If adjVal > -1 Then

@@ -96,7 +96,7 @@ Public Class GridCollapse
             _reallocatePos = value
             ' The snapshot is taken at the moment of setting, so setting this after Shrink records
             ' snapped positions as the originals.
-            If value <> Decimate.GridCollapse.Reallocation.None Then
+            If value <> Reallocation.None Then
                 ReDim _origLocs(_verts.Length - 1)
                 For vertC As Integer = 0 To _verts.Length - 1
                     _origLocs(vertC) = _verts(vertC).Location
@@ -163,7 +163,7 @@ Public Class GridCollapse
 
         ' Originals come from the caller's vertices, which hold the same locations as the clones
         ' at this point.
-        If _reallocatePos <> Decimate.GridCollapse.Reallocation.None Then
+        If _reallocatePos <> Reallocation.None Then
             ReDim _origLocs(Vertices.Length - 1)
             For vertC As Integer = 0 To Vertices.Length - 1
                 _origLocs(vertC) = Vertices(vertC).Location
@@ -363,7 +363,7 @@ Public Class GridCollapse
 
                     'reallocate positions if desired
                     '=====================================================================
-                    If _reallocatePos <> Decimate.GridCollapse.Reallocation.None Then
+                    If _reallocatePos <> Reallocation.None Then
                         Dim newPt As New Point3D(.X, .Y, .Z)
                         If _vertLocDict.ContainsKey(newPt) = True Then
                             _vertLocDict(newPt).Add(vertC)
@@ -402,7 +402,7 @@ Public Class GridCollapse
 
                     'reallocate positions if desired
                     '=====================================================================
-                    If _reallocatePos <> Decimate.GridCollapse.Reallocation.None Then
+                    If _reallocatePos <> Reallocation.None Then
                         Dim newPt As New Point3D(.X, .Y, .Z)
                         If _vertLocDict.ContainsKey(newPt) = True Then
                             _vertLocDict(newPt).Add(vertC)

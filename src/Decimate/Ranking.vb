@@ -165,9 +165,9 @@ Public Class Ranking
         For Each pair In testBin
             Dim I As Single = Single.MinValue
             Dim J As Single = Single.MaxValue
-            For Each val In pair.Value
-                If val > I Then I = val
-                If val < J Then J = val
+            For Each v In pair.Value
+                If v > I Then I = v
+                If v < J Then J = v
             Next
             If I - J > largestBinRange Then largestBinRange = I - J
         Next

@@ -876,8 +876,8 @@ Rollback:
             End If
         Next
 
-        For Each replace In ReplacedEdges
-            _edges(replace.Key).UseEdge = False
+        For Each repl In ReplacedEdges
+            _edges(repl.Key).UseEdge = False
         Next
     End Sub
 
@@ -1776,25 +1776,25 @@ Rollback:
 
         For j = 0 To remainingVerts.Count - 1
 
-            For Each replace In Replacements
+            For Each repl In Replacements
 
-                _verts(remainingVerts(j)).UsedByEdge.Remove(replace.Key)
+                _verts(remainingVerts(j)).UsedByEdge.Remove(repl.Key)
             Next
         Next
 
-        For Each replace In Replacements
+        For Each repl In Replacements
             Dim assocFacets As New List(Of Integer)
-            For k = 0 To _edges(replace.Key).AssocFeats.Count - 1
-                assocFacets.Add(_edges(replace.Key).AssocFeats(k))
+            For k = 0 To _edges(repl.Key).AssocFeats.Count - 1
+                assocFacets.Add(_edges(repl.Key).AssocFeats(k))
             Next
-            For k = 0 To _edges(replace.Value).AssocFeats.Count - 1
-                If assocFacets.Contains(_edges(replace.Value).AssocFeats(k)) Then
-                    assocFacets.Remove(_edges(replace.Value).AssocFeats(k))
+            For k = 0 To _edges(repl.Value).AssocFeats.Count - 1
+                If assocFacets.Contains(_edges(repl.Value).AssocFeats(k)) Then
+                    assocFacets.Remove(_edges(repl.Value).AssocFeats(k))
                 Else
-                    assocFacets.Add(_edges(replace.Value).AssocFeats(k))
+                    assocFacets.Add(_edges(repl.Value).AssocFeats(k))
                 End If
             Next
-            _edges(replace.Value).AssocFeats = New List(Of Integer)(assocFacets)
+            _edges(repl.Value).AssocFeats = New List(Of Integer)(assocFacets)
         Next
    
     End Sub
