@@ -336,6 +336,14 @@ Public Module modMeshClasses
             Return New FeatureGeom(Me)
         End Function
 
+        ''' <summary>
+        ''' Type of a feature by its edge count; a polygon's Type is its edge count itself.
+        ''' </summary>
+        Public Enum FeatureType
+            Triangle = 3
+            Quadrilateral = 4
+        End Enum
+
     End Class
 
     Public Class HoleGeom
@@ -816,7 +824,35 @@ Public Module modMeshClasses
         Public Function Clone() As Elements
             Return Me.MemberwiseClone
         End Function
+
+        ''' <summary>
+        ''' Element type codes stored in Type, the same codes GetTypeName reads.
+        ''' </summary>
+        Public Enum eType
+            Tri3 = 23
+            Quad4 = 24
+            Tri6 = 26
+            Quad8 = 28
+            Tetra4 = 34
+            Pyramid5 = 35
+            Wedge6 = 36
+            Hex8 = 38
+            Tetra10 = 310
+            Pyramid13 = 313
+            Wedge15 = 315
+            Hex20 = 320
+        End Enum
     End Class
+
+    ''' <summary>
+    ''' Linear element type codes (the Elements.eType codes of the first-order types).
+    ''' </summary>
+    Public Enum ElementTypes
+        linTri = 23
+        linQuad = 24
+        linWedg = 36
+        linBric = 38
+    End Enum
 
     Public Class Verts
         Public Loc As New Point3Ds
@@ -1260,7 +1296,7 @@ next_i:
             Dim useMultiProcs As Boolean = False
             ' A setting that does not parse, or that parses to 1 or less, runs a single search
             ' over all elements.
-            If Integer.TryParse(CFG.MaxProcessors, MaxProcessors) Then
+            If Integer.TryParse(f.CFG.MaxProcessors, MaxProcessors) Then
                 If MaxProcessors > 1 Then
                     useMultiProcs = True
                 Else

@@ -36,25 +36,25 @@ Public Class Pluecker
     End Function
 
     Public Function LinesIntersectValue(ByVal Line2 As Pluecker) As Double
-        Return Vector3D.DotProduct(V, P) + Vector3D.DotProduct(Line2.V, Line2.P)
+        Return Vector3D.DotProduct(V, Line2.P) + Vector3D.DotProduct(Line2.V, P)
     End Function
 
     Public Function LinesIntersectValue(ByVal Line2Point1 As Point3D, ByVal Line2Point2 As Point3D) As Double
         Dim Line2 As New Pluecker(Line2Point1, Line2Point2)
-        Return Vector3D.DotProduct(V, P) + Vector3D.DotProduct(Line2.V, Line2.P)
+        Return Vector3D.DotProduct(V, Line2.P) + Vector3D.DotProduct(Line2.V, P)
     End Function
 
     ''' <summary>
     ''' Only an exact 0 counts, so round-off in the coordinates can turn a true result false.
     ''' </summary>
     Public Function LinesIntersect(ByVal Line2 As Pluecker) As Boolean
-        If Vector3D.DotProduct(V, P) + Vector3D.DotProduct(Line2.V, Line2.P) = 0 Then Return True
+        If Vector3D.DotProduct(V, Line2.P) + Vector3D.DotProduct(Line2.V, P) = 0 Then Return True
         Return False
     End Function
 
     Public Function LinesIntersect(ByVal Line2Point1 As Point3D, ByVal Line2Point2 As Point3D) As Boolean
         Dim Line2 As New Pluecker(Line2Point1, Line2Point2)
-        If Vector3D.DotProduct(V, P) + Vector3D.DotProduct(Line2.V, Line2.P) = 0 Then Return True
+        If Vector3D.DotProduct(V, Line2.P) + Vector3D.DotProduct(Line2.V, P) = 0 Then Return True
         Return False
     End Function
 
@@ -62,24 +62,24 @@ Public Class Pluecker
     ''' Tests the same value as LinesIntersectValue, positive here and negative in LinesIntersectCW.
     ''' </summary>
     Public Function LinesIntersectCCW(ByVal Line2 As Pluecker) As Boolean
-        If Vector3D.DotProduct(V, P) + Vector3D.DotProduct(Line2.V, Line2.P) > 0 Then Return True
+        If Vector3D.DotProduct(V, Line2.P) + Vector3D.DotProduct(Line2.V, P) > 0 Then Return True
         Return False
     End Function
 
     Public Function LinesIntersectCCW(ByVal Line2Point1 As Point3D, ByVal Line2Point2 As Point3D) As Boolean
         Dim Line2 As New Pluecker(Line2Point1, Line2Point2)
-        If Vector3D.DotProduct(V, P) + Vector3D.DotProduct(Line2.V, Line2.P) > 0 Then Return True
+        If Vector3D.DotProduct(V, Line2.P) + Vector3D.DotProduct(Line2.V, P) > 0 Then Return True
         Return False
     End Function
 
     Public Function LinesIntersectCW(ByVal Line2 As Pluecker) As Boolean
-        If Vector3D.DotProduct(V, P) + Vector3D.DotProduct(Line2.V, Line2.P) < 0 Then Return True
+        If Vector3D.DotProduct(V, Line2.P) + Vector3D.DotProduct(Line2.V, P) < 0 Then Return True
         Return False
     End Function
 
     Public Function LinesIntersectCW(ByVal Line2Point1 As Point3D, ByVal Line2Point2 As Point3D) As Boolean
         Dim Line2 As New Pluecker(Line2Point1, Line2Point2)
-        If Vector3D.DotProduct(V, P) + Vector3D.DotProduct(Line2.V, Line2.P) < 0 Then Return True
+        If Vector3D.DotProduct(V, Line2.P) + Vector3D.DotProduct(Line2.V, P) < 0 Then Return True
         Return False
     End Function
 

@@ -202,6 +202,33 @@ Public Class windowStat
 
   End Sub
 
+  ''' <summary>
+  ''' Advances the bar by one step; the pierced-facet checks invoke it on the dispatcher at
+  ''' Background priority between batches of work.
+  ''' </summary>
+  Public Sub BackgroundPierceFacet()
+    Dim c As Boolean
+    IncrementValue(c)
+  End Sub
+
+  ''' <summary>
+  ''' True once the cancel button has been pressed.
+  ''' </summary>
+  Public ReadOnly Property Cancelled() As Boolean
+    Get
+      Return CancelRequest
+    End Get
+  End Property
+
+  ''' <summary>
+  ''' Same flag as Cancelled: the check loops stop when it is set.
+  ''' </summary>
+  Public ReadOnly Property abort() As Boolean
+    Get
+      Return CancelRequest
+    End Get
+  End Property
+
   Public Sub CloseWindow()
     Close()
   End Sub

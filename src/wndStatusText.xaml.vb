@@ -18,7 +18,7 @@ Public Class wndStatusText
     ''' Append True adds value after the existing text, False replaces it; both scroll to the end so
     ''' the newest text stays visible.
     ''' </summary>
-    Public Property StatusText(Append As Boolean) As String
+    Default Public Property Item(Append As Boolean) As String
         Get
             Return txtStatus.Text
         End Get
