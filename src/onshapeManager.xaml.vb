@@ -622,7 +622,7 @@ Public Class onshapeManager
             Dim ReturnValues As Dictionary(Of String, Object) = New Dictionary(Of String, Object)
             ReturnValues.Add("uploadCompleted", True)
             ReturnValues.Add("json", JsonSerializer.JSONData)
-            ReturnValues.Add("filename", FullFileName)
+            ReturnValues.Add("fileName", FullFileName)
             ReturnValues.Add("filenamebase", FileName)
 
             e.Result = ReturnValues
