@@ -16,6 +16,9 @@ Public Class AppCFG
         If My.Computer.FileSystem.FileExists(CFG_File) = False Then
             Init()
             Save()
+        Else
+            Main.GetDefaults()
+            Onshape.GetDefaults()
         End If
         LoadData()
     End Sub
