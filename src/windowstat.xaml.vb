@@ -203,12 +203,12 @@ Public Class windowStat
   End Sub
 
   ''' <summary>
-  ''' Advances the bar by one step; the pierced-facet checks invoke it on the dispatcher at
-  ''' Background priority between batches of work.
+  ''' Advances the bar by one step (the window only, never the console); the pierced-facet checks
+  ''' invoke it on the dispatcher at Background priority between batches of work.
   ''' </summary>
   Public Sub BackgroundPierceFacet()
     Dim c As Boolean
-    IncrementValue(c)
+    If _CLOption Is Nothing Then IncrementValue(c)
   End Sub
 
   ''' <summary>

@@ -16,7 +16,7 @@ Public Class wndStatusText
 
     ''' <summary>
     ''' Append True adds value after the existing text, False replaces it; both scroll to the end so
-    ''' the newest text stays visible.
+    ''' the newest text stays visible. Default member: statWnd(Append) = text.
     ''' </summary>
     Default Public Property Item(Append As Boolean) As String
         Get
