@@ -582,7 +582,7 @@ Partial Public Class windowFixer2
         Try
             If Not _debug_mode_local Then
                 ' VB relaxed delegates let a Function be used here; its return value is discarded.
-                Dim parameterizedThreadStart As New Threading.ParameterizedThreadStart(AddressOf CheckErrorHTML)
+                Dim parameterizedThreadStart As New System.Threading.ParameterizedThreadStart(AddressOf CheckErrorHTML)
                 Dim thisThread As New Thread(parameterizedThreadStart)
                 ' windowBugReport is a WPF window and needs an STA thread.
                 thisThread.SetApartmentState(ApartmentState.STA)

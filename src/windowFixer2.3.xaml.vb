@@ -379,11 +379,18 @@ Partial Public Class windowFixer2
 
 
     ''' <summary>
+    ''' Rebuilds faces, edges and vertices. With flags, only the kinds flagged True are rebuilt.
+    ''' </summary>
+    Private Sub UpdateDisplay()
+        UpdateDisplay(True, True, True)
+    End Sub
+
+    ''' <summary>
     ''' Merges all visible edges into two meshes, one selected and one not, and does the same for
     ''' vertices. Each kind then costs two models however many items it has. Faces and the show
     ''' flags work as in UpdateDisplay_NEW.
     ''' </summary>
-    Private Sub UpdateDisplay(ByVal UpdateFacets As Boolean, ByVal UpdateLines As Boolean, ByVal UpdatePoints As Boolean)
+    Private Sub UpdateDisplay(ByVal UpdateFacets As Boolean, Optional ByVal UpdateLines As Boolean = False, Optional ByVal UpdatePoints As Boolean = False)
         Dim sw As New Stopwatch
         sw.Start()
 

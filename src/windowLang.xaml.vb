@@ -161,7 +161,7 @@ Public Class windowLang
 
     langPair += cultID(0)
     ' Update waitcursor
-    Me.Cursor = Windows.Input.Cursors.Wait
+    Me.Cursor = System.Windows.Input.Cursors.Wait
     Dim updateText As New LanguageEquivalent(_lang)
     btnExportLang.Content = updateText.TranslateText(btnExportLang.Content.ToString, langPair)
     btnImportTXT.Content = updateText.TranslateText(btnImportTXT.Content.ToString, langPair)

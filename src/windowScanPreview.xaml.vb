@@ -189,7 +189,7 @@ Public Class windowScanPreview
                 _points(CInt(lstViewitem.Tag)) = updatePoint
                 ShowListData()
             Catch ex As Exception
-                MsgBox(LANG.Translate("Input not understood"))
+                MsgBox(f.LANG.Translate("Input not understood"))
             End Try
         End If
 
@@ -239,7 +239,7 @@ Public Class windowScanPreview
         ' Empty or non-numeric text, as happens mid-typing, shows the message and leaves the
         ' points unrounded.
         If Not Double.TryParse(txtRoundVals.Text, val) Then
-            MsgBox(LANG.Translate("Input not understood"))
+            MsgBox(f.LANG.Translate("Input not understood"))
             Return Points
         End If
         ' Zero means no rounding and also avoids dividing by zero; the input array is returned as

@@ -163,7 +163,7 @@ Public Class windowXAML
 
     Private Sub Preview() Handles BtnPreview.Click
         Try
-            Dim tmpFilePath As String = Path.GetTempFileName()
+            Dim tmpFilePath As String = System.IO.Path.GetTempFileName()
             ' Drops the trailing "tmp" of the temporary name and adds "xaml", e.g. tmpAB12.tmp
             ' becomes tmpAB12.xaml in the same folder.
             Dim tmpFileName As String = Mid(tmpFilePath, 1, Len(tmpFilePath) - 3) & "xaml"
