@@ -38,6 +38,7 @@ Partial Public Class windowDecimate
     Private _color As Color
     Private _out() As STLData
     Private _applied As Boolean
+    Private _cancelled As Boolean
     Private _consolidated As Boolean
     Private _reportProgress As Boolean
 
@@ -47,7 +48,7 @@ Partial Public Class windowDecimate
     ''' </summary>
     Public ReadOnly Property OutputSTL As STLData()
         Get
-            Return _out
+            Return If(_cancelled, Nothing, _out)
         End Get
     End Property
 
@@ -331,7 +332,8 @@ Partial Public Class windowDecimate
     End Sub
 
     Private Sub windowDecimate_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
-        If Not _applied Then _out = Nothing
+        ' A run still going on when the window closes cannot bring its result back afterwards.
+        _cancelled = Not _applied
     End Sub
 
 End Class
