@@ -405,7 +405,7 @@ Partial Public Class f
     ''' is appended to the file. With NoGUI, it always goes to the system console, even if a file is
     ''' named.
     ''' </summary>
-    Private Sub StatusUpdate(ByVal Text As String, ByVal LineFeed As Boolean)
+    Private Sub StatusUpdate(Optional ByVal Text As String = "", Optional ByVal LineFeed As Boolean = True)
         '================================================================================
         If VerboseOutput = "" And NoGUI = False And _CLcmd Is Nothing Then
 

@@ -1,6 +1,7 @@
 Option Compare Text
 Imports System.IO
 Imports System.Windows.Controls.Primitives
+Imports CybeDex
 
 Partial Public Class f
     Inherits System.Windows.Window

@@ -104,7 +104,7 @@ Partial Public Class f
             ' A present INI value overrides CFG.StartupErrorWiz. Without it, the wizard runs only
             ' when a surface mesh is loaded: "auto" gives the full check, anything else the basic
             ' one.
-            If INI.TryGet("Run_ErrorCheck  ", langCheck) Then
+            If INI.TryGet("Run_ErrorCheck", langCheck) Then
                 FnPt = 402
                 If langCheck Then RunImportAnalysisWizard(Me, Nothing)
             Else

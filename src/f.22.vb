@@ -431,7 +431,7 @@ Partial Public Class f
         Dim UniqueManifoldID As Integer
         Dim NextEdge As Integer
 
-        For Each Data In CorrectEdgeOrder
+        For Each Data As Integer() In CorrectEdgeOrder
 
             UniqueManifoldID = Data(0)
             NextEdge = Data(1)

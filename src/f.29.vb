@@ -4,6 +4,7 @@ Option Strict Off
 Imports System.Windows.Media.Media3D
 Imports System.Windows.Input
 Imports System.ComponentModel
+Imports CybeDex
 
 Partial Public Class f
     Inherits System.Windows.Window

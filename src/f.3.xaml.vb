@@ -43,7 +43,7 @@ Partial Public Class f
         Dim b As Integer
         ' Needs a loaded model with bodies, edges and vertices.
         If Bodies Is Nothing OrElse Bodies.Length = 0 OrElse Bodies(0).Feature Is Nothing OrElse Edges Is Nothing OrElse Edges.Length = 0 OrElse Vertices Is Nothing OrElse Vertices.Length = 0 Then
-            MsgBox(Trans("This function requires a file to be loaded", "..."))
+            MsgBox(AppLang.Trans("This function requires a file to be loaded", "..."))
             isInProcess = False
             Exit Sub
         End If

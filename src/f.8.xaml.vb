@@ -37,6 +37,8 @@ Partial Public Class f
         AssociateEdges()
         statWindow = New windowStat(LANG, CBool(Me.Opacity))
         _statWindow = statWindow
+        ' Each call advances the progress bar and reads its cancel flag into stopProgressUpdate.
+        Dim upd As New Action(Sub() statWindow.IncrementValue(stopProgressUpdate)), upddd As Action = upd
         TotalOps = 0
         For B1 = 0 To Bodies.Length - 1
             TotalOps += Bodies(B1).Feature.Length

@@ -297,7 +297,7 @@ Partial Public Class f
     End Sub
 #End Region
     'Tool handling
-    Private Sub TextTranslator()
+    Private Sub TextTranslator() Handles TxtTranslator.Click
         ' Turns typed text into VB code that rebuilds it, either as an ArrayList of lines or as
         ' one concatenated String.
         Dim tw As New windowText
