@@ -403,7 +403,7 @@ Partial Public Class f
     ''' Picks one output per call. With no log file, GUI on and no command line, text goes to the
     ''' window. With no log file and a command line, it goes there. With a log file and GUI on, it
     ''' is appended to the file. With NoGUI, it always goes to the system console, even if a file is
-    ''' named.
+    ''' named. With no arguments it only ends the current line; with Text alone the line is ended.
     ''' </summary>
     Private Sub StatusUpdate(Optional ByVal Text As String = "", Optional ByVal LineFeed As Boolean = True)
         '================================================================================
