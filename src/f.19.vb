@@ -1,7 +1,6 @@
 Option Compare Text
 Imports System.IO
 Imports System.Windows.Controls.Primitives
-Imports CybeDex
 
 Partial Public Class f
     Inherits System.Windows.Window

@@ -4,7 +4,6 @@ Option Strict Off
 Imports System.Windows.Media.Media3D
 Imports System.Windows.Input
 Imports System.ComponentModel
-Imports CybeDex
 
 Partial Public Class f
     Inherits System.Windows.Window
