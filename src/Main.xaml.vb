@@ -26,8 +26,6 @@ Partial Public Class f
 
 #Region " Components "
 
-    Friend WithEvents Camera3D_Stereo As System.Windows.Media.Media3D.PerspectiveCamera
-    Friend WithEvents Camera3D_Triad As System.Windows.Media.Media3D.OrthographicCamera
 
 #End Region
 

@@ -223,7 +223,7 @@ Partial Public Class f
         ' Calculations
         If ParallelProcess Then
             ' One detector object is shared by all tasks.
-            Dim Detector As New ParallelOverlapDetection(Bodies, Edges, Vertices, BodiesDisplay, Features, SphereData)
+            Dim Detector As New CybeDex.ParallelOverlapDetection(Bodies, Edges, Vertices, BodiesDisplay, Features, SphereData)
             ' Exactly 100 batches of MaxProcessors tasks are run, and each batch is awaited before
             ' the next. Progress and cancel are therefore handled between batches, and StepNumber
             ' counts to 100.
@@ -243,7 +243,7 @@ Partial Public Class f
                     Dim SegmentIndex As Integer = EdgeIndex
                     ' The tasks read StartEdge and EndEdge directly, so those arrays must not
                     ' change while a batch runs.
-                    EdgeTasks(Task_Index) = Task(Of String()).Factory.StartNew(Function() Detector.Overlaps_TPL(StartEdge(SegmentIndex), EndEdge(SegmentIndex)))
+                    EdgeTasks(Task_Index) = Task(Of String()).Factory.StartNew(Function() Detector.Overlaps_PARALLEL(StartEdge(SegmentIndex), EndEdge(SegmentIndex)))
                     Task_Index += 1
                 Next
                 ' An exception in any task is rethrown here as an AggregateException.

@@ -6,6 +6,7 @@ Imports System.Windows.Media
 Imports System.Windows.Media.Media3D
 Imports System.Windows.Shapes
 Imports TDx.TDxInput
+Imports Vector3D = System.Windows.Media.Media3D.Vector3D
 Imports InStep.AppInfo
 
 Partial Public Class f

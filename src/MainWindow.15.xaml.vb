@@ -161,7 +161,7 @@ Partial Public Class f
         ' The culture is not restored afterwards. Later parsing and formatting on this thread,
         ' such as the TryParse in CollapseSmallEdges_Direct, also use en-US with '.' as the
         ' decimal separator.
-        Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-US", True)
+        System.Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-US", True)
 
         fl = "Macro Files(*.txt)|*.txt|All Files(*.*)|*.*"
         dlgPts.Filter = fl

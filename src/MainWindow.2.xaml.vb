@@ -480,7 +480,7 @@ Partial Public Class f
                         Exit Sub
                     End If
                     Try
-                        WaitScreen = New System.Threading.Thread(AddressOf StartSplashScreen)
+                        WaitScreen = New System.Threading.Thread(New System.Threading.ThreadStart(AddressOf StartSplashScreen))
                         ' The splash screen runs its own WPF window, which needs an STA
                         ' thread. Making it a background thread keeps it from holding the
                         ' process open.

@@ -60,6 +60,25 @@ Partial Public Class f
         Tri
         Di
     End Enum
+    ''' <summary>
+    ''' The display mode the view-mode button steps through. ViewMode is stored as an Integer and
+    ''' an import resets it to 0, so Faces must stay first.
+    ''' </summary>
+    Private Enum ModelViewMode
+        Faces
+        Edges
+        FacesEdges
+    End Enum
+    ''' <summary>
+    ''' Volume element types as stored in Element.Type: dimension times ten plus node count, the codes
+    ''' the volume mesh readers assign (34 tetra, 35 pyramid, 36 wedge, 38 hexa8).
+    ''' </summary>
+    Private Enum eMeshType
+        eT3_Tetrahedron = 34
+        eT4_Pyramid = 35
+        eT6_Wedge = 36
+        eT8_Brick = 38
+    End Enum
 #End Region
 
 End Class

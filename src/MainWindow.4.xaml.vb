@@ -294,7 +294,7 @@ Partial Public Class f
                 Try
                     ' The splash screen stays up while the demo data is built and is aborted once
                     ' mnuDemo_Populate returns.
-                    DemoInit = New System.Threading.Thread(AddressOf StartSplashScreen)
+                    DemoInit = New System.Threading.Thread(New System.Threading.ThreadStart(AddressOf StartSplashScreen))
                     DemoInit.SetApartmentState(System.Threading.ApartmentState.STA)
                     DemoInit.IsBackground = True
                     DemoInit.Start()
@@ -403,7 +403,7 @@ Partial Public Class f
                 If RunChecker Then
                     ' The splash screen runs on its own STA thread because WPF windows require
                     ' STA. IsBackground keeps that thread from holding the process open.
-                    init = New System.Threading.Thread(AddressOf StartSplashScreen)
+                    init = New System.Threading.Thread(New System.Threading.ThreadStart(AddressOf StartSplashScreen))
                     init.SetApartmentState(System.Threading.ApartmentState.STA)
                     init.IsBackground = True
                     init.Start()

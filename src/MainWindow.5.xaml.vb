@@ -261,12 +261,10 @@ Partial Public Class f
             AppErrs.FnPt = 1
             BGs.ShowDialog()
             AppErrs.FnPt = 2
-            ' Item(0) is the top colour and Item(1) the bottom, matching SetBackground's argument
-            ' order.
-            With BGs.Colors
-                _2DBackColorBottom = .Item(1)
-                _2DBackColorTop = .Item(0)
-            End With
+            ' Colors(0) is the top colour and Colors(1) the bottom, matching SetBackground's
+            ' argument order.
+            _2DBackColorBottom = BGs.Colors(1)
+            _2DBackColorTop = BGs.Colors(0)
             ' The new colours are applied before saving, so they show even if writing the settings
             ' file fails.
             SetBackground(_2DBackColorTop, _2DBackColorBottom)

@@ -381,7 +381,7 @@ Partial Public Class f
             Dim bolVal As Boolean
 
             Try
-                If INI.TryGet("Run_ErrorCheck  ", bolVal) Then
+                If INI.TryGet("Run_ErrorCheck", bolVal) Then
                     AppErrs.FnPt = 1012
                     If bolVal Then
                         RunImportAnalysisWizard(Me, Nothing)

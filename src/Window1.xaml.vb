@@ -548,7 +548,7 @@ Partial Public Class f
             If _wst Is Nothing Then
 
                 Try
-                    _wst = New Thread(AddressOf StartSplashScreen)
+                    _wst = New Thread(New ThreadStart(AddressOf StartSplashScreen))
                     _wst.SetApartmentState(System.Threading.ApartmentState.STA)
                     _wst.IsBackground = True 'so that if the application closes, the thread is too.
                     _wst.Start()

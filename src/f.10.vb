@@ -7,7 +7,6 @@ Partial Public Class f
 
     Dim UsePath As String
 
-    Friend WithEvents MainWindow As f
 
 #Region "File handling"
 

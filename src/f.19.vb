@@ -7,11 +7,6 @@ Partial Public Class f
 
 #Region "Componentes"
 
-    Friend WithEvents GridMain3DView As System.Windows.Controls.Grid
-    Friend WithEvents GridTriadRow As System.Windows.Controls.RowDefinition
-    Friend WithEvents GridTriadColumn As System.Windows.Controls.ColumnDefinition
-    Friend WithEvents V3D_Stereo As System.Windows.Controls.Viewport3D
-    Friend WithEvents V3D_Triad As System.Windows.Controls.Viewport3D
 
 #End Region
 

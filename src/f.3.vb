@@ -16,9 +16,6 @@ Partial Public Class f
 
     'License Controls:
 
-    Friend WithEvents Menu_Export As MenuItem
-    Friend WithEvents mnu_Demo As MenuItem
-    Friend WithEvents BtnExport As Button
 
 #End Region
 

@@ -26,8 +26,6 @@ Partial Public Class f
 
     Private BodyMeshes() As MeshGeometry3D
 
-    Friend WithEvents GeomTreeView As System.Windows.Controls.ListView
-    Friend WithEvents Model3D As System.Windows.Media.Media3D.ModelVisual3D
 
 #Region "Decimation Tools"
 

@@ -18,10 +18,6 @@ Partial Class f
 
 #Region " Windows Form Designer generated code "
 
-    Friend WithEvents V3D As System.Windows.Controls.Viewport3D
-    Friend WithEvents Camera3D As System.Windows.Media.Media3D.PerspectiveCamera
-    Friend WithEvents Group3D As System.Windows.Media.Media3D.Model3DGroup
-    Friend WithEvents Group3D_Stereo As System.Windows.Media.Media3D.Model3DGroup
 #End Region
 
 #Region " Model Data"

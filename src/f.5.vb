@@ -30,7 +30,6 @@ Partial Public Class f
     'App specific
     Private _titleUpdateTimer As System.Windows.Threading.DispatcherTimer
     Private _exitTimer As System.Windows.Threading.DispatcherTimer
-    Friend WithEvents StatusWindow As System.Windows.Controls.TextBox
     'non-application specific
 
 #Region "Faceted Geometry"

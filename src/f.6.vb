@@ -20,7 +20,6 @@ Partial Public Class f
 
 #Region "public structures"
 
-    Friend WithEvents mnu_ExtractTemperature As System.Windows.Controls.MenuItem
 
 #End Region
 

@@ -53,13 +53,6 @@ Partial Public Class f
     ''' </summary>
     Private _CLtolerance As Double?
 
-    Friend WithEvents Menu_Import As MenuItem
-    Friend WithEvents mnu_RunVolMeshCheck As MenuItem
-    Friend WithEvents BtnImport As Button
-    Friend WithEvents BtnAppendImport As Button
-    Friend WithEvents BtnViewModeIcon As Image
-    Friend WithEvents mnu_OffsetShellElements As Button
-    Friend WithEvents mnu_DelVertexAndElements As Button
 
 #End Region
 
