@@ -223,7 +223,7 @@ Partial Public Class f
         ' Calculations
         If ParallelProcess Then
             ' One detector object is shared by all tasks.
-            Dim Detector As New CybeDex.ParallelOverlapDetection(Bodies, Edges, Vertices, BodiesDisplay, Features, SphereData)
+            Dim Detector As New ParallelOverlapDetection(Bodies, Edges, Vertices, BodiesDisplay, Features, SphereData)
             ' Exactly 100 batches of MaxProcessors tasks are run, and each batch is awaited before
             ' the next. Progress and cancel are therefore handled between batches, and StepNumber
             ' counts to 100.
