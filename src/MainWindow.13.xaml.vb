@@ -243,7 +243,7 @@ Partial Public Class f
                     Dim SegmentIndex As Integer = EdgeIndex
                     ' The tasks read StartEdge and EndEdge directly, so those arrays must not
                     ' change while a batch runs.
-                    EdgeTasks(Task_Index) = Task(Of String()).Factory.StartNew(Function() Detector.Overlaps_TPL(StartEdge(SegmentIndex), EndEdge(SegmentIndex)))
+                    EdgeTasks(Task_Index) = Task(Of String()).Factory.StartNew(Function() Detector.Overlaps_PARALLEL(StartEdge(SegmentIndex), EndEdge(SegmentIndex)))
                     Task_Index += 1
                 Next
                 ' An exception in any task is rethrown here as an AggregateException.
