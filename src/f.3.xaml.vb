@@ -26,8 +26,6 @@ Partial Public Class f
 
     Private BodyMeshes() As MeshGeometry3D
 
-    Friend WithEvents GeomTreeView As System.Windows.Controls.ListView
-    Friend WithEvents Model3D As System.Windows.Media.Media3D.ModelVisual3D
 
 #Region "Decimation Tools"
 
@@ -43,7 +41,7 @@ Partial Public Class f
         Dim b As Integer
         ' Needs a loaded model with bodies, edges and vertices.
         If Bodies Is Nothing OrElse Bodies.Length = 0 OrElse Bodies(0).Feature Is Nothing OrElse Edges Is Nothing OrElse Edges.Length = 0 OrElse Vertices Is Nothing OrElse Vertices.Length = 0 Then
-            MsgBox(Trans("This function requires a file to be loaded", "..."))
+            MsgBox(AppLang.Trans("This function requires a file to be loaded", "..."))
             isInProcess = False
             Exit Sub
         End If
