@@ -1,8 +1,7 @@
-Imports System.Net
-
 ''' <summary>
-''' Reads the demo index and the demo files from the web server. A name that is not an absolute
-''' URI is taken relative to the demo folder, so "index.txt" is the index in that folder.
+''' Reads the demo index and the demo files from the web server, through OnlineData and
+''' FileDownload. A name that is not an absolute URI is taken relative to the demo folder, so
+''' "index.txt" is the index in that folder.
 ''' </summary>
 Public Class DemoFiles
 
@@ -20,33 +19,28 @@ Public Class DemoFiles
     ''' <summary>
     ''' Reads the index, one demo per line as "file,title,flags" (the flags may be left out; blank
     ''' lines are skipped). Item1 is the file name, Item2 the menu title, Item3 the flag letters.
-    ''' Download errors are thrown to the caller.
+    ''' A failed download is thrown to the caller.
     ''' </summary>
     Public Function GetIndexData() As List(Of Tuple(Of String, String, String))
+        Dim lines() As String = New OnlineData(_url).GetFileData()
+        If Not lines(0).StartsWith("OK,") Then Throw New Net.WebException(lines(0).Substring(5))
         Dim result As New List(Of Tuple(Of String, String, String))
-        Dim data As String
-        Using client As New WebClient
-            client.Encoding = System.Text.Encoding.UTF8
-            data = client.DownloadString(_url)
-        End Using
-        For Each line As String In data.Split(New Char() {ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
+        For Each line As String In lines.Skip(1)
             Dim parts() As String = line.Split(","c)
             If parts(0).Trim = "" Then Continue For
-            ' A title holding commas keeps them: only the first and the last field are split off.
-            Dim flags As String = If(parts.Length > 2, parts(parts.Length - 1).Trim, "")
-            Dim title As String = If(parts.Length > 1, String.Join(",", parts, 1, Math.Max(1, parts.Length - 2)).Trim, parts(0).Trim)
-            result.Add(New Tuple(Of String, String, String)(parts(0).Trim, title, flags))
+            result.Add(New Tuple(Of String, String, String)(parts(0).Trim,
+                       If(parts.Length > 1, parts(1).Trim, parts(0).Trim), If(parts.Length > 2, parts(2).Trim, "")))
         Next
         Return result
     End Function
 
     ''' <summary>
-    ''' Downloads the demo file as raw bytes. Download errors are thrown to the caller.
+    ''' Downloads the demo file as raw bytes. A failed download is thrown to the caller.
     ''' </summary>
     Public Function GetStreamData() As Byte()
-        Using client As New WebClient
-            Return client.DownloadData(_url)
-        End Using
+        Dim data() As Byte = New FileDownload(_url).GetContents()
+        If data Is Nothing Then Throw New Net.WebException("Download failed: " & _url)
+        Return data
     End Function
 
 End Class

@@ -210,7 +210,7 @@ Partial Public Class f
         End Try
     End Sub
 
-    Private Sub StartSplashScreenUnlessCancelled(ByVal _State As Object)
+    Private Sub StartSplashScreen(ByVal _State As Object)
         AppErrs.FnName = "startMainSplashScreen"
 
         ' The state must be a CancellationToken. Cancellation is checked once, before the splash

@@ -381,12 +381,10 @@ Public Class keyLoader
     End Function
 
     ''' <summary>
-    ''' This machine's code. ForMessage: 0, 1 and I shown as @, ! and $ so they are not misread.
+    ''' This machine's code, as the licence service knows it; the same for a message.
     ''' </summary>
     Public Function GetLocalMachine(ForMessage As Boolean) As String
-        Dim code As String = CryptoLicense.GetLocalMachineCodeAsString()
-        If ForMessage Then code = code.Replace("0", "@").Replace("1", "!").Replace("I", "$")
-        Return code
+        Return CryptoLicense.GetLocalMachineCodeAsString()
     End Function
 
     ''' <summary>
