@@ -370,7 +370,7 @@ Public Class Application
         s &= "-t       Defines the data tolerance/rounding. if a value is set" & vbCrLf & "          (-t0.001) all locations are rounded to their nearest 0.001 units)" & vbCrLf
         s &= "-p       Defines a parameters/config/ini file location(-p" & """" & "c:\params.cfg" & """" & vbCrLf
         s &= "-s       Defines a maximum number of triangles for the convered file by" & vbCrLf
-        s &= "          using the facet decimation algorithm and the target size (eg -d10000)" & vbCrLf
+        s &= "          using the facet decimation algorithm and the target size (eg -s10000)" & vbCrLf
         s &= "-c       Attempts to consolidate data prior to export." & vbCrLf
         s &= "-r       Attempt to re-load a local license file and activate the key" & vbCrLf
         s &= "-dL      Deactivate the license and restart the application." & vbCrLf
@@ -636,7 +636,8 @@ Public Class Application
 
                     Try
                         Dim pathArg As String = GetFileName(arg.Key.ToLower, "")
-                        If My.Computer.FileSystem.FileExists(pathArg) Then
+                        ' An output .stp path is taken though the file does not exist yet.
+                        If My.Computer.FileSystem.FileExists(pathArg) OrElse pathArg.EndsWith(".stp") Then
                             Dim pExt As String = My.Computer.FileSystem.GetFileInfo(pathArg).Extension.ToLower
                             Select Case pExt
                                 Case ".stl"

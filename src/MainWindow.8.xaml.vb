@@ -108,7 +108,7 @@ Partial Public Class f
 
         myTransformGroup.Children.Add(Camera3D.Transform)
         Camera3D.Transform = myTransformGroup
-        myTransformGroup.Children.Clear()
+        myTransformGroup = New Transform3DGroup
         myTransformGroup.Children.Add(New TranslateTransform3D(Mag * Camera3D_Stereo.LookDirection))
         myTransformGroup.Children.Add(Camera3D_Stereo.Transform)
         Camera3D_Stereo.Transform = myTransformGroup

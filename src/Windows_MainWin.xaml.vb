@@ -222,7 +222,7 @@ Partial Public Class f
                         tInd = VolMesh.Element(iEle).VIndices
                         For iLay = 1 To prismLayers
                             n0 = iEle + (iLay * numEles)
-                            n1 = iLay * numVerts
+                            n1 = numVerts
                             Dim tProp As modMeshClasses.Elements
                             VolMesh.Element(n0) = New modMeshClasses.Elements(5)
                             tProp = VolMesh.Element(n0)
@@ -235,11 +235,11 @@ Partial Public Class f
                             tProp.VIndices(3) = tInd(0) + n1
                             tProp.VIndices(4) = tInd(1) + n1
                             tProp.VIndices(5) = tInd(2) + n1
-                            ' Adding L * numVerts moves an index onto its layer L copy. This holds
+                            ' Adding numVerts moves an index onto its copy one layer up. This holds
                             ' for one-based and zero-based numbering alike, since both sides shift
-                            ' by the same amount. VIndices 0-2 form the bottom face and 3-5 the
-                            ' same corners offset by n1.
-                            tInd = New Integer() {tProp.VIndices(0), tProp.VIndices(1), tProp.VIndices(2)}
+                            ' by the same amount. VIndices 0-2 form the face of layer L - 1 and 3-5
+                            ' the same corners on layer L, where the next layer starts.
+                            tInd = New Integer() {tProp.VIndices(3), tProp.VIndices(4), tProp.VIndices(5)}
                             tProp = Nothing
                         Next iLay
 
@@ -247,7 +247,7 @@ Partial Public Class f
                         tInd = VolMesh.Element(iEle).VIndices
                         For iLay = 1 To prismLayers
                             n0 = iEle + (iLay * numEles)
-                            n1 = iLay * numVerts
+                            n1 = numVerts
                             Dim tProp As modMeshClasses.Elements
                             VolMesh.Element(n0) = New modMeshClasses.Elements(7)
                             tProp = VolMesh.Element(n0)
@@ -262,7 +262,7 @@ Partial Public Class f
                             tProp.VIndices(5) = tInd(1) + n1
                             tProp.VIndices(6) = tInd(2) + n1
                             tProp.VIndices(7) = tInd(3) + n1
-                            tInd = New Integer() {tProp.VIndices(0), tProp.VIndices(1), tProp.VIndices(2), tProp.VIndices(3)}
+                            tInd = New Integer() {tProp.VIndices(4), tProp.VIndices(5), tProp.VIndices(6), tProp.VIndices(7)}
                             tProp = Nothing
                         Next iLay
                     End If

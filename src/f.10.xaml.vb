@@ -329,6 +329,7 @@ Partial Public Class f
                     End If
                     ' Write File
                     Dim objWriter As New IO.StreamWriter(svDlg.FileName)
+                    OffsetVertexIndicesToZero()
                     For ElemCntr = 0 To Elements.Count - 1
                         ' Centroids are generated one element at a time and are all removed at
                         ' once after the writer closes.
@@ -342,6 +343,7 @@ Partial Public Class f
                             objWriter.WriteLine()
                         End With
                     Next
+                    OffsetVertexIndicesToOne()
                     objWriter.Close()
                     RemoveVolumeMeshCentroids()
                     StatusUpdate(LANG.Translate("Done"), True)
@@ -552,7 +554,7 @@ Partial Public Class f
                     ' Needs two non-empty parts; fewer makes params(1) throw, and the command
                     ' returns False.
                     Dim params As String() = ReferenceString.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
-                    UnitConversion(params(0), params(1))
+                    ModifyUnits(params(0), params(1))
 
                 Case "nogui"
                     HideGUI(True)

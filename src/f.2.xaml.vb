@@ -185,8 +185,7 @@ Partial Public Class f
                         AppErrs.FnPt = 5
                         RotateBody(_SelBody, RotateV, rotcen, True)
                         AppErrs.FnPt = 6
-                        RotateV = Vector3D.Multiply(-180.0 / Math.PI, RotateV)
-                        StatusUpdate(LANG.Translate("Scaled Body", " ") & _SelBody & "(" & Bodies(_SelBody).Name & ") " & LANG.Translate("by", " ") & RotateV.ToString, True)
+                        StatusUpdate(LANG.Translate("Rotated Body", " ") & _SelBody & "(" & Bodies(_SelBody).Name & ") " & LANG.Translate("by", " ") & RotateV.ToString, True)
                         AppErrs.FnPt = 7
                         _ShowSelected = False
                         RefreshDisplayData()
@@ -236,7 +235,7 @@ Partial Public Class f
     ''' <summary>
     ''' The STEP name conversion tools run without any licence check.
     ''' </summary>
-    Private Sub tlbToolShortToLongNames() Handles tool_S2L.Click
+    Private Sub tlbToolShortToLongNames() Handles tool_S2L.Click, Tools_STPtoLong.Click
         AppErrs.UserSteps.Add("tlbToolShortToLongClick")
         SetCulture(AppInfo.AppCulture)
         AppErrs.FnName = "MainToolShortLong"
@@ -347,7 +346,7 @@ Partial Public Class f
             ErrorHandling(ex.Message, "ToolBoxShortToLong", ex)
         End Try
     End Sub
-    Private Sub tlbToolLongToShortNames() Handles tool_L2S.Click
+    Private Sub tlbToolLongToShortNames() Handles tool_L2S.Click, Tools_STPtoShort.Click
         AppErrs.UserSteps.Add("tlbToolLongToShortClick")
         SetCulture(AppInfo.AppCulture)
         AppErrs.FnName = "MainToolLongShort"

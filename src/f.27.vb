@@ -316,7 +316,7 @@ Partial Public Class f
       With VolMesh
          For A = 0 To .Vertex.Length - 1
             With .Vertex(A)
-               V = New Vector3D(Center.X - .Loc.X, Center.Y - .Loc.Y, Center.Z - .Loc.Z)
+               V = New Vector3D(.Loc.X - Center.X, .Loc.Y - Center.Y, .Loc.Z - Center.Z)
                .Loc = New Point3Ds(CSng(Center.X + V.X * ScaleFactor), _
                                    CSng(Center.Y + V.Y * ScaleFactor), _
                                    CSng(Center.Z + V.Z * ScaleFactor))
@@ -548,9 +548,10 @@ Partial Public Class f
          J = 0
          For A = 0 To VolMesh.Element.Length - 1
             ' Elements that do not reference I2 are copied, and J counts those dropped. Vertices
-            ' themselves are never removed.
-            If Not VolMesh.Element(A).VIndices.Contains(I2) Then
+            ' themselves are never removed. VIndices are 1-based, so vertex I2 stands as I2 + 1.
+            If Not VolMesh.Element(A).VIndices.Contains(I2 + 1) Then
                I1 += 1
+               ElementDummy(I1) = New modMeshClasses.Elements
                ' Only VIndices, Type and ID are carried over to the new element list.
                ElementDummy(I1).VIndices = CType(VolMesh.Element(A).VIndices.Clone, Integer())
                ElementDummy(I1).Type = VolMesh.Element(A).Type

@@ -605,7 +605,7 @@ Partial Class f
             pt = New Point3D(myExtMin.X, myExtMax.Y, myExtMin.Z) : V.Add(pt)
             pt = New Point3D(myExtMin.X, myExtMin.Y, myExtMin.Z) : V.Add(pt)
 
-            ReDim OBJ.Body(i).Facet(11)
+            OBJ.Body(i) = New OBJFacet(11, True)
             ' Corners c..c+3 lie on the max-Z face and c+4..c+7 on the min-Z face. Each body adds
             ' 8 vertices, so the second body starts at c = 8. Every facet winds counter-clockwise
             ' seen from outside, so its right-hand normal points out of the block. Facets 0-1

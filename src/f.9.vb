@@ -248,7 +248,7 @@ Partial Public Class f
                             If BodiesDisplay Is Nothing Then
                                 ReDim BodiesDisplay(BodiesDisplayNumber)
                                 ReDim Bodies(BodiesDisplayNumber)
-                            ElseIf BodiesDisplay.Length < BodiesDisplayNumber Then
+                            ElseIf BodiesDisplay.Length <= BodiesDisplayNumber Then
                                 ReDim BodiesDisplay(BodiesDisplayNumber)
                                 ReDim Bodies(BodiesDisplayNumber)
                             End If
@@ -343,7 +343,7 @@ Partial Public Class f
                 If Bodies Is Nothing Then ReDim Bodies(0)
                 If Bodies.Length < NumBodies Then ReDim Preserve Bodies(NumBodies - 1)
                 BodyBufferSize = IntFromChars(New Byte() {bytes(i + 4), bytes(i + 5), bytes(i + 6), bytes(i + 7)})
-                For j = ByteIndex + 8 To ByteIndex + 8 + BodyBufferSize - 1
+                For j = i + 8 To i + 8 + BodyBufferSize - 1
                     NumEdges1 = ReadCount(bytes, j, 4)
                     NumHoles = ReadCount(bytes, j + 4, 4)
                     Dim unknown As Integer = IntFromChars(New Byte() {bytes(j + 8), bytes(j + 9), bytes(j + 10), bytes(j + 11)})

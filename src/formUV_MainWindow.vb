@@ -700,7 +700,7 @@ Partial Public Class f
             Case "SURFACESONLY"
                 SurfacesToSTL()
             Case "FROM3D"
-                GetSurfacesFromMesh(MeshAction.ToSurface)
+                GetSurfacesFromMesh_CUR(MeshAction.ToSurface)
         End Select
     End Sub
 

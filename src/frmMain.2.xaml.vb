@@ -23,7 +23,7 @@ Partial Public Class f
 #End Region
 
 #Region " Error Wizard"
-    Private Sub RunImportAnalysisWizard(sender As Object, e As RoutedEventArgs) Handles BtnErrorWizard.Click
+    Private Sub RunImportAnalysisWizard(sender As Object, e As RoutedEventArgs) Handles BtnErrorWizard.Click, ErrWizard.Click
         ' A call with MainWindow as sender is logged as a run, and anything else as a click, so
         ' the step log tells the two apart.
         If sender.Equals(MainWindow) Then
@@ -659,7 +659,7 @@ Partial Public Class f
             Try
                 AppErrs.FnName = "MainSurfaceExtract"
                 AppErrs.FnPt = 1
-                GetSurfacesFromMesh(MeshAction.ToSurface)
+                GetSurfacesFromMesh_CUR(MeshAction.ToSurface)
                 AppErrs.FnPt = 2
                 ' Loaded data is reinitialized only when the extraction produced bodies.
                 If Bodies IsNot Nothing Then
@@ -685,7 +685,7 @@ Partial Public Class f
         If _FELicenseOK Then
             Try
                 AppErrs.FnName = "MainVolToSurf"
-                GetSurfacesFromMesh(MeshAction.Add)
+                GetSurfacesFromMesh_CUR(MeshAction.Add)
             Catch ex As Exception
                 AppErrs.ErrEx = ex : AppErrs.SubmitCurrentErrAsync()
                 ErrorHandling(ex.Message, "ToolVolumeToSurfaces", ex)

@@ -495,6 +495,15 @@ Partial Public Class f
 
     End Sub
 
+    ' The sliders hand their value to their text boxes, whose handlers above apply it.
+    Private Sub sldBodyOppacity_ValueChanged() Handles sldBodyOppacity.ValueChanged
+        txtBodyOpacity.Text = sldBodyOppacity.Value.ToString
+    End Sub
+
+    Private Sub sldBodySpecular_ValueChanged() Handles sldBodySpecular.ValueChanged
+        txtBodySpecular.Text = sldBodySpecular.Value.ToString
+    End Sub
+
     Private Sub UpdateDisplayProperty_Diffuse() Handles chkBodyDiffuse.Click
 
         ' this is a private handler called when a UI control for display attributes

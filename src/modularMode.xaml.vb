@@ -279,8 +279,8 @@ Partial Public Class f
             Next
 
             For i = 0 To OpenEdges.Count - 1
-                V0 = Edges(CInt(OpenEdges(0))).P(0)
-                V1 = Edges(CInt(OpenEdges(0))).P(1)
+                V0 = Edges(CInt(OpenEdges(i))).P(0)
+                V1 = Edges(CInt(OpenEdges(i))).P(1)
                 Linked.Clear()
                 LinkedIdx.Clear()
                 For j = 0 To OpenEdges.Count - 1

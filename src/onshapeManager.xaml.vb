@@ -39,6 +39,7 @@ Public Class onshapeManager
     ''' </summary>
     Private Sub InitButtons()
         If OnshapeData.OnshapeOAuth.HasKey Then
+            _token = OnshapeData.OnshapeOAuth.OAuthKey
             btnLogin.IsEnabled = False
             btnLogout.IsEnabled = True
             btnImport.IsEnabled = _canDownload

@@ -163,6 +163,10 @@ Partial Public Class f
                 Dim Sep As Integer = FindClosestVertexNeighbor(NonmanifoldVertices(vlos), GS, VGrid, Nothing)
                 If Not Sep = -1 Then
                     TargetProx.Add(Sep)
+                Else
+                    ' A vertex with no neighbour is dropped too, so the pairs stay in step.
+                    NonmanifoldVertices.RemoveAt(vlos)
+                    vlos -= 1
                 End If
             Else
                 ' This vertex was already picked as the closest neighbour of an earlier vertex, so

@@ -17,9 +17,9 @@ End Enum
 
 ''' <summary>
 ''' Reduces one body to a target facet count. Shown, the user picks the method and target, runs it,
-''' looks at the result and applies it; through DecimateData it runs without being shown. The
-''' body is copied into a compact triangle set first, so the caller's arrays are never changed; the
-''' result comes back as OutputSTL.
+''' sees the facet count it reached and applies it; through DecimateData it runs without being
+''' shown. The body is copied into a compact triangle set first, so the caller's arrays are never
+''' changed; the result comes back as OutputSTL.
 ''' </summary>
 Partial Public Class windowDecimate
 
@@ -35,7 +35,6 @@ Partial Public Class windowDecimate
     Private _facets() As FeatureGeom
     Private _edges() As EdgeGeom
     Private _verts() As Vertex
-    Private _color As Color
     Private _out() As STLData
     Private _applied As Boolean
     Private _cancelled As Boolean
@@ -68,12 +67,11 @@ Partial Public Class windowDecimate
     Public Property CommandLineAccess As commandLine
 
     ''' <summary>
-    ''' Takes one body's features with the model's edge and vertex arrays. DisplayColor paints the
-    ''' preview.
+    ''' Takes one body's features with the model's edge and vertex arrays. The window shows no
+    ''' preview, so DisplayColor is not used.
     ''' </summary>
     Public Sub New(ByVal Features() As FeatureGeom, ByVal Edges() As EdgeGeom, ByVal Vertices() As Vertex, ByVal DisplayColor As Color)
         InitializeComponent()
-        _color = DisplayColor
         BuildLocalMesh(Features, Edges, Vertices)
         txtTarget.Text = Math.Max(_facets.Length \ 2, 4).ToString
         lblInfo.Content = "Facets: " & _facets.Length
@@ -270,34 +268,6 @@ Partial Public Class windowDecimate
         If _reportProgress Then Dispatcher.InvokeAsync(Sub() lblStatus.Text = Message)
     End Sub
 
-    ''' <summary>
-    ''' Shows the triangles in the preview, with the camera set back to frame them.
-    ''' </summary>
-    Private Sub ShowPreview(ByVal Tris() As STLData)
-        Dim mesh As New MeshGeometry3D
-        For Each s As STLData In Tris
-            For k As Integer = 0 To 2
-                mesh.Positions.Add(s.P(k))
-                mesh.Normals.Add(s.Normal(k))
-            Next
-        Next
-        Dim mat As New DiffuseMaterial(New SolidColorBrush(_color))
-        mvPreview.Content = New GeometryModel3D(mesh, mat) With {.BackMaterial = mat}
-        Dim b As Rect3D = mesh.Bounds
-        If b.IsEmpty Then Exit Sub
-        Dim c As New Point3D(b.X + b.SizeX / 2, b.Y + b.SizeY / 2, b.Z + b.SizeZ / 2)
-        Dim dist As Double = Math.Max(New Vector3D(b.SizeX, b.SizeY, b.SizeZ).Length, 0.000001) * 1.3
-        Dim look As New Vector3D(-1, -1, -1)
-        look.Normalize()
-        camPreview.Position = c - look * dist
-        camPreview.LookDirection = look * dist
-        camPreview.UpDirection = New Vector3D(0, 0, 1)
-    End Sub
-
-    Private Sub windowDecimate_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
-        ShowPreview(MakeOutput(_facets, _verts))
-    End Sub
-
     Private Async Sub btnRun_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btnRun.Click
         Dim target As Integer
         If Not Integer.TryParse(txtTarget.Text, target) OrElse target < 4 Then
@@ -311,7 +281,6 @@ Partial Public Class windowDecimate
         Try
             Await Task.Run(Sub() DecimateData(mode, target, True))
             lblInfo.Content = "Facets: " & _facets.Length & " -> " & _out.Length
-            ShowPreview(_out)
             btnApply.IsEnabled = _out.Length > 0
         Catch ex As Exception
             _out = Nothing
