@@ -181,9 +181,9 @@ Public Class AppCFG
         Public Shared Function GetDefaults() As Dictionary(Of String, String)
             Dim paramList As Dictionary(Of String, String) = New Dictionary(Of String, String)
             paramList.Add("angle_tolerance_degrees", "20")
-            paramList.Add("chord_tolerance_mm", "0.1")
-            paramList.Add("max_facet_width_mm", "10.0")
-            paramList.Add("min_facet_width_mm", "0.1")
+            paramList.Add("chord_tolerance_mm", (0.1).ToString())
+            paramList.Add("max_facet_width_mm", (10.0).ToString())
+            paramList.Add("min_facet_width_mm", (0.1).ToString())
             paramList.Add("user_units", "mm")
             _defaults = New Dictionary(Of String, String)(paramList)
             Return paramList

@@ -57,6 +57,18 @@ Public Class StartupTests
             AppCFG.Load(oldFile)
             Assert.Equal("cm", AppCFG.Main.WorkUnits)
             Assert.Equal("millimeter", AppCFG.Main.WorkUnitName)
+
+            ' A system with a decimal comma reads the defaults it wrote as the same numbers.
+            Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+            Try
+                Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+                ResetAppCFG()
+                AppCFG.Load(TempFile("settings.ini"))
+                Assert.Equal(0.1, AppCFG.Onshape.ChordTolerance)
+                Assert.Equal(10.0, AppCFG.Onshape.MaxFacetWidth)
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = culture
+            End Try
         End SyncLock
     End Sub
 
