@@ -198,15 +198,19 @@ Public Class AppErrs
                 End If
             End Try
 
-            If Not rs Is Nothing AndAlso CheckTargetLoc <> "" Then
-                ' ResponseUri is the address that finally answered after any redirects.
-                Dim tLoc As String = DirectCast(rs, System.Net.HttpWebResponse).ResponseUri.AbsoluteUri
-                If DirectCast(rs, System.Net.HttpWebResponse).StatusCode = Net.HttpStatusCode.OK AndAlso tLoc = CheckTargetLoc Then
-                    Return True
-                Else
-                    Return False
+            Try
+                If Not rs Is Nothing AndAlso CheckTargetLoc <> "" Then
+                    ' ResponseUri is the address that finally answered after any redirects.
+                    Dim tLoc As String = DirectCast(rs, System.Net.HttpWebResponse).ResponseUri.AbsoluteUri
+                    If DirectCast(rs, System.Net.HttpWebResponse).StatusCode = Net.HttpStatusCode.OK AndAlso tLoc = CheckTargetLoc Then
+                        Return True
+                    Else
+                        Return False
+                    End If
                 End If
-            End If
+            Finally
+                If Not rs Is Nothing Then rs.Close()
+            End Try
 
             Return False
         Catch ex As Exception
@@ -242,13 +246,12 @@ Public Class AppErrs
         tData = tData & "&email=" & UsrInfo.GetCurrentUserEmail()
         tData = tData & "&hash=" & UsrInfo.GetCurrentUserHash()
         Try
-            ' An exception created but never thrown has no StackTrace, so Replace throws. The
-            ' catch below then keeps only the text built so far.
+            ' An exception created but never thrown has no StackTrace, so an empty trace is used.
             If UserSteps.Count = 0 Then
                 If Not ErrEx Is Nothing Then
                     Dim tMsg As String = ErrEx.Message.Replace(".", "_D_")
                     tMsg = tMsg.Replace(" ", "")
-                    Dim tTrc As String = ErrEx.StackTrace.Replace(".", "_D_")
+                    Dim tTrc As String = If(ErrEx.StackTrace, "").Replace(".", "_D_")
                     tTrc = tTrc.Replace(" ", "")
                     tData = tData & "&msg=" & tMsg & ";" & tTrc
                 End If
@@ -265,7 +268,7 @@ Public Class AppErrs
             If Not ErrEx Is Nothing Then
                 Dim tMsg As String = ErrEx.Message.Replace(".", "_D_")
                 tMsg = tMsg.Replace(" ", "")
-                Dim tTrc As String = ErrEx.StackTrace.Replace(".", "_D_")
+                Dim tTrc As String = If(ErrEx.StackTrace, "").Replace(".", "_D_")
                 tTrc = tTrc.Replace(" ", "")
                 tData = tData & "&msg=" & tMsg & ";" & tTrc
             End If
