@@ -114,7 +114,7 @@ Public Class Application
 
             'initialise processing into parameter Dict mixing the switch and the dedicated params evenly
             'check the ini details and prepend it to the actual environment
-            Dim argsSplit() As String = iniArgs.Split({" "c, "/"c, "-"c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim argsSplit() As String = iniArgs.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
             If argsSplit IsNot Nothing AndAlso argsSplit.Length > 0 AndAlso argsSplit(0).ToLower = "null" Then
                 argsSplit = {}
             End If
@@ -151,6 +151,7 @@ Public Class Application
             End If
 
             Dim curDir As String = Environment.CurrentDirectory
+            Dim noArgs As Boolean = (_parameters.Count = 0)
             If Not curDir = "" Then
                 ' The current directory is stored as "*0" plus the path. In ExecuteCommands, the
                 ' '*' first character sends it to the "log" entry, and Mid(arg.Key, 3) removes the
@@ -179,7 +180,7 @@ Public Class Application
             ' Branches are tested in order and only the first match runs. Help outranks licence
             ' info, which outranks unreg, dl, id, a and r. Conversion runs only when none of those
             ' switches is present and the licence level is high enough.
-            If _parameters.Count = 0 OrElse
+            If noArgs OrElse
         _parameters.ContainsKey("/?") OrElse
         _parameters.ContainsKey("-help") OrElse
         _parameters.ContainsKey("-h") OrElse
@@ -555,14 +556,14 @@ Public Class Application
 
             ' A colon in second place marks a drive-letter path such as "c:\part.stl". Forcing k
             ' to "z" stops it from being read as the "c" switch and sends it to the path branch.
-            If Mid(mkey, 2, 1) = ":" Then
+            If Mid(mkey, 2, 1) = ":" OrElse File.Exists(arg.Key) Then
                 k = "z"
             End If
 
             'pick SW options first
             Select Case k
                 Case "v"
-                    If Integer.TryParse(Mid(mkey, 2, 1), parsedVal) Then
+                    If Not arguments.ContainsKey("v") AndAlso Integer.TryParse(Mid(mkey, 2, 1), parsedVal) Then
                         ' Verbosity is capped at 3. It cannot go negative because '-' was removed
                         ' earlier. For example, "-v7" gives "3".
                         arguments.Add("v", Math.Min(parsedVal, 3).ToString)
@@ -571,7 +572,7 @@ Public Class Application
                 Case "t"
                     ' For tolerance, everything after the 't' is parsed. For example, "-t0.001"
                     ' gives 0.001. A value that does not parse adds no "t" entry.
-                    If Single.TryParse(Mid(key, 2), parsedValSng) Then
+                    If Not arguments.ContainsKey("t") AndAlso Single.TryParse(Mid(key, 2), parsedValSng) Then
                         arguments.Add("t", parsedValSng.ToString)
                     End If
 
@@ -582,9 +583,9 @@ Public Class Application
                     If iniPath <> "" AndAlso My.Computer.FileSystem.FileExists(iniPath) Then
                         Dim iniExt As String = Mid(My.Computer.FileSystem.GetFileInfo(iniPath).Extension, 2).ToLower
                         If iniExt = "ini" Then
-                            arguments.Add("ini", iniPath)
+                            If Not arguments.ContainsKey("ini") Then arguments.Add("ini", iniPath)
                         ElseIf iniExt = "cfg" Then
-                            arguments.Add("cfg", iniPath)
+                            If Not arguments.ContainsKey("cfg") Then arguments.Add("cfg", iniPath)
                         End If
                     End If
                 Case "i"
@@ -592,11 +593,11 @@ Public Class Application
                     If stlPath <> "" AndAlso My.Computer.FileSystem.FileExists(stlPath) Then
                         Dim stlExt As String = Mid(My.Computer.FileSystem.GetFileInfo(stlPath).Extension, 2).ToLower
                         If stlExt = "stl" Then
-                            arguments.Add("stl", stlPath)
+                            If Not arguments.ContainsKey("stl") Then arguments.Add("stl", stlPath)
                         ElseIf stlExt = "obj" Then
-                            arguments.Add("obj", stlPath)
+                            If Not arguments.ContainsKey("obj") Then arguments.Add("obj", stlPath)
                         ElseIf stlExt = "cwf" Then
-                            arguments.Add("obj", stlPath)
+                            If Not arguments.ContainsKey("obj") Then arguments.Add("obj", stlPath)
                         End If
                     End If
                 Case "o"
@@ -604,28 +605,28 @@ Public Class Application
                     If stpPath <> "" Then
                         Dim stpExt As String = Mid(My.Computer.FileSystem.GetFileInfo(stpPath).Extension, 2).ToLower
                         If stpExt = "stl" Then
-                            arguments.Add("xstl", stpPath)
+                            If Not arguments.ContainsKey("xstl") Then arguments.Add("xstl", stpPath)
                         ElseIf stpExt = "obj" Then
-                            arguments.Add("xobj", stpPath)
+                            If Not arguments.ContainsKey("xobj") Then arguments.Add("xobj", stpPath)
                         ElseIf stpExt = "cwf" Then
-                            arguments.Add("xobj", stpPath)
+                            If Not arguments.ContainsKey("xobj") Then arguments.Add("xobj", stpPath)
                         ElseIf stpExt = "stp" Then
-                            arguments.Add("xstp", stpPath)
+                            If Not arguments.ContainsKey("xstp") Then arguments.Add("xstp", stpPath)
                         End If
                     End If
                 Case "s"
-                    If Integer.TryParse(Mid(key, 2), parsedVal) Then
+                    If Not arguments.ContainsKey("s") AndAlso Integer.TryParse(Mid(key, 2), parsedVal) Then
                         arguments.Add("s", parsedVal.ToString)
                     End If
 
                 Case "c"
-                    arguments.Add("c", arg.Key)
+                    If Not arguments.ContainsKey("c") Then arguments.Add("c", arg.Key)
 
                 Case "f"
-                    arguments.Add("f", arg.Key)
+                    If Not arguments.ContainsKey("f") Then arguments.Add("f", arg.Key)
 
                 Case "x"
-                    arguments.Add("x", arg.Key)
+                    If Not arguments.ContainsKey("x") Then arguments.Add("x", arg.Key)
 
                 Case "*"
                     ' Mid(arg.Key, 3) removes the "*0" prefix, so "log" holds the working
@@ -661,7 +662,7 @@ Public Class Application
 
         Next arg
 
-        If Not c Is Nothing Then
+        If c Is Nothing Then
             c = New commandLine
         End If
 
@@ -970,6 +971,7 @@ Public Class Application
         Try
             writePerm.Demand()
         Catch sex As System.Security.SecurityException
+            IsSecurityIssue = True
             Return False
         Catch ex As Exception
             Return False
@@ -983,6 +985,7 @@ Public Class Application
         Try
             writePerm.Demand()
         Catch sex As System.Security.SecurityException
+            IsSecurityIssue = True
             Return False
         Catch ex As Exception
             Return False
