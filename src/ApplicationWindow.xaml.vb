@@ -50,6 +50,11 @@ Partial Public Class f
         ' header ends with the first line holding a ';' before any '#'.
         Do
             FileLine = CWFFile.ReadLine
+            If FileLine Is Nothing Then
+                CWFFile.Close()
+                StatusUpdate(LANG.Translate("CWF File is not valid. Terminating Import", "."), True)
+                Return
+            End If
             ColorLine = FileLine.Split("#")
 
             If ColorLine(0) = "" Then Continue Do
@@ -65,13 +70,14 @@ Partial Public Class f
                     Dim ls() As String = FileLine.Split(New Char() {""""c, "="c}, StringSplitOptions.RemoveEmptyEntries)
                     BodyNameCollection.Add(New Tuple(Of Integer, String)(Mid(ls(0), 6), ls(1)))
 
-                    FileLine = CWFFile.ReadLine()
+                    FileLine = If(CWFFile.ReadLine(), "")
                     ColorLine = FileLine.Split("#")
 
                     If ColorLine(0) = "" Then
                         NameFound = False
                         Continue Do
                     End If
+                    Continue Do
                 End If
                 Exit Do
             Loop While NameFound
@@ -83,8 +89,8 @@ Partial Public Class f
                 ItmLine = ColorLine(c).Split("="c)
                 If ItmLine.Length < 2 Then Continue For
 
-                ' Values convert implicitly, so a non-numeric value for a numeric key throws
-                ' InvalidCastException. Unknown keys are ignored.
+                ' Values convert implicitly, S with the invariant culture, so a non-numeric value
+                ' for a numeric key throws. Unknown keys are ignored.
                 Select Case ItmLine(0).ToUpper
                     Case "B"
                         BodyCount = ItmLine(1)
@@ -105,7 +111,7 @@ Partial Public Class f
                     Case "S"
                         ' If the header has no S key, Scale stays 0 and every vertex lands at the
                         ' origin.
-                        Scale = ItmLine(1)
+                        Scale = Double.Parse(ItmLine(1), System.Globalization.CultureInfo.InvariantCulture)
                 End Select
             Next
         Loop Until FileLine.Contains(";") AndAlso (InStr(FileLine, "#", vbTextCompare) = 0 OrElse InStr(FileLine, ";", vbTextCompare) < InStr(FileLine, "#", vbTextCompare))
@@ -131,6 +137,8 @@ Partial Public Class f
             StatusUpdate(LANG.Translate("CWF File is not valid. Terminating Import", "."), True)
             Return
         End If
+
+        CWFFile.Close()
 
         ' OBJ is replaced here, so any later rejection leaves it holding a partly loaded mesh.
         OBJ = New OBJBody
@@ -267,9 +275,9 @@ Partial Public Class f
                 If chrVal(j) = &H10 OrElse chrVal(j) = &H13 OrElse chrVal(j) = &H3B Then Exit For
                 id &= Chr(chrVal(j))
             Next
-            ' Double.Parse uses the current culture, so the file's decimal separator must match
-            ' it. An empty field throws FormatException.
-            rx = Double.Parse(id)
+            ' Double.Parse uses the invariant culture, so the file's decimal separator is '.'.
+            ' An empty field throws FormatException.
+            rx = Double.Parse(id, System.Globalization.CultureInfo.InvariantCulture)
             i = j + 7
             'Quaternion Y
             id = ""
@@ -277,7 +285,7 @@ Partial Public Class f
                 If chrVal(j) = &H10 OrElse chrVal(j) = &H13 OrElse chrVal(j) = &H3B Then Exit For
                 id &= Chr(chrVal(j))
             Next
-            ry = Double.Parse(id)
+            ry = Double.Parse(id, System.Globalization.CultureInfo.InvariantCulture)
             i = j + 7
             'Quaternion Z
             id = ""
@@ -285,7 +293,7 @@ Partial Public Class f
                 If chrVal(j) = &H10 OrElse chrVal(j) = &H13 OrElse chrVal(j) = &H3B Then Exit For
                 id &= Chr(chrVal(j))
             Next
-            rz = Double.Parse(id)
+            rz = Double.Parse(id, System.Globalization.CultureInfo.InvariantCulture)
             i = j + 7
             'Quaternion W
             id = ""
@@ -293,7 +301,7 @@ Partial Public Class f
                 If chrVal(j) = &H10 OrElse chrVal(j) = &H13 OrElse chrVal(j) = &H3B Then Exit For
                 id &= Chr(chrVal(j))
             Next
-            rw = Double.Parse(id)
+            rw = Double.Parse(id, System.Globalization.CultureInfo.InvariantCulture)
             i = j + 7
 
             'Translation X
@@ -302,7 +310,7 @@ Partial Public Class f
                 If chrVal(j) = &H10 OrElse chrVal(j) = &H13 OrElse chrVal(j) = &H3B Then Exit For
                 id &= Chr(chrVal(j))
             Next
-            tx = Double.Parse(id)
+            tx = Double.Parse(id, System.Globalization.CultureInfo.InvariantCulture)
             i = j + 7
             'Translation Y
             id = ""
@@ -310,7 +318,7 @@ Partial Public Class f
                 If chrVal(j) = &H10 OrElse chrVal(j) = &H13 OrElse chrVal(j) = &H3B Then Exit For
                 id &= Chr(chrVal(j))
             Next
-            ty = Double.Parse(id)
+            ty = Double.Parse(id, System.Globalization.CultureInfo.InvariantCulture)
             i = j + 7
             'Translation Z
             id = ""
@@ -318,7 +326,7 @@ Partial Public Class f
                 If chrVal(j) = &H10 OrElse chrVal(j) = &H13 OrElse chrVal(j) = &H3B Then Exit For
                 id &= Chr(chrVal(j))
             Next
-            tz = Double.Parse(id)
+            tz = Double.Parse(id, System.Globalization.CultureInfo.InvariantCulture)
             i = j + 7
             'Scale
             id = ""
@@ -326,7 +334,7 @@ Partial Public Class f
                 If chrVal(j) = &H10 OrElse chrVal(j) = &H13 OrElse chrVal(j) = &H3B Then Exit For
                 id &= Chr(chrVal(j))
             Next
-            scl = Double.Parse(id)
+            scl = Double.Parse(id, System.Globalization.CultureInfo.InvariantCulture)
             i = j + 7
 
             ' One extra byte precedes this field. Its text, which can also end at &H3E, is read
@@ -461,13 +469,12 @@ Partial Public Class f
                     With OBJ.Body(c).Facet(f)
 
                         For i = 0 To 2
-                            If Not FoundVertices(.Vertices(i)) Then
+                            If Not FoundVertices(.Vertices(i)) AndAlso Not DictVertices.ContainsKey(.Vertices(i)) Then
                                 FoundVertices(.Vertices(i)) = True
                                 TmpVertices.Add(OBJ.Vertex(.Vertices(i)))
-                                ' FoundVertices is reset for each body, so a vertex index already
-                                ' used by an earlier body reaches DictVertices.Add again, and Add
-                                ' throws ArgumentException. Bodies are therefore expected not to
-                                ' share vertex indices.
+                                ' FoundVertices is reset for each body, so DictVertices is also
+                                ' checked, and a vertex index already used by an earlier body
+                                ' keeps the new index it was first given.
                                 DictVertices.Add(.Vertices(i), CurrentRedundantIndex)
 
                                 CurrentRedundantIndex += 1
@@ -525,9 +532,9 @@ Partial Public Class f
         ' The counts are reported even when the check below rejects the mesh.
         StatusUpdate(LANG.Translate("Loaded", " ") & OBJ.Vertex.Length.ToString & " " & LANG.Translate("Vertices and", " ") & TotalFacets.ToString & " " & LANG.Translate("Faces"), True)
 
-        ' Only the first body is checked for facets. The loops below read Facet(0) of every body,
+        ' Every body is checked for facets. The loops below read Facet(0) of every body,
         ' so each body needs at least one facet.
-        If OBJ.Vertex.Length = 0 OrElse OBJ.Body.Length = 0 OrElse OBJ.Body.First.Facet.Length = 0 Then
+        If OBJ.Vertex.Length = 0 OrElse OBJ.Body.Length = 0 OrElse OBJ.Body.Any(Function(bd) bd.Facet.Length = 0) Then
             StatusUpdate(LANG.Translate("File does not contain Vertex data. Terminating Import", "."), True)
             Exit Sub
         End If
