@@ -37,7 +37,7 @@ Partial Public Class ParallelVertexCostCollapse
   Private Function FindLowestZeroVertexCostsByEdgeLength() As List(Of Tuple(Of Single, Integer))
     Dim i As Integer
     Dim tempData() As Tuple(Of Single, Integer)
-    Dim d() As Single
+    Dim d() As Double
     Dim counter As Integer
 
 
@@ -51,7 +51,7 @@ Partial Public Class ParallelVertexCostCollapse
         i = i
       End If
       If _edges(i).UseEdge Then
-        d = CType(_edges(i).Tag, Single())
+        d = CType(_edges(i).Tag, Double())
 
         If d(0) = 0 OrElse d(1) = 0 Then
           tempData(counter) = New Tuple(Of Single, Integer) _
@@ -197,6 +197,7 @@ Partial Public Class ParallelVertexCostCollapse
     Dim vm1 As Vector3D
     Dim vm2 As Vector3D
     Dim als As Vector3D
+    Dim als2 As Vector3D
     Dim av As Vector3D
 
     With edge
@@ -220,10 +221,10 @@ Partial Public Class ParallelVertexCostCollapse
         vm2 = _facets(.AssocFeats(1)).Normal
       End If
       als = New Vector3D(uv1.X * r1 - vm1.X - vm2.X, uv1.Y * r1 - vm1.Y - vm2.Y, uv1.Z * r1 - vm1.Z - vm2.Z)
-      uv2 = New Vector3D(uv2.X * r1 - vm1.X - vm2.X, uv2.Y * r1 - vm1.Y - vm2.Y, uv2.Z * r1 - vm1.Z - vm2.Z)
+      als2 = New Vector3D(uv2.X * r1 - vm1.X - vm2.X, uv2.Y * r1 - vm1.Y - vm2.Y, uv2.Z * r1 - vm1.Z - vm2.Z)
 
       ' Get a qualifying average angle between the vertex normals.
-      av = Vector3D.Add(als, uv2)
+      av = Vector3D.Add(als, als2)
 
 
       ' Weigh this...
@@ -304,6 +305,10 @@ Partial Public Class ParallelVertexCostCollapse
     ' Check P0 for results with facet.  Put in P1 for all occurences of P0.
     For x As Integer = 0 To _verts(P0).UsedBy.Count - 1
       Dim fi = CInt(_verts(P0).UsedBy(x))
+      If _facets(fi) Is Nothing Then
+        Return {Double.MaxValue, Double.MaxValue}
+      End If
+
       Dim testPointList As New List(Of Point3D)
       Dim problemFound As Boolean = False
 
