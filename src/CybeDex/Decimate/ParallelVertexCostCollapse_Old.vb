@@ -604,7 +604,8 @@ Partial Public Class ParallelVertexCostCollapse
     For k = 0 To HoleVertices.Count - 1
       For j = 0 To AssociatedFacets.Count - 1
 
-        If Not HoleFacets.ContainsKey(AssociatedFacets(j)) Then
+        If Not HoleFacets.ContainsKey(AssociatedFacets(j)) AndAlso
+           Not AssocFacets2.Contains(AssociatedFacets(j)) Then
           AssocFacets2.Add(AssociatedFacets(j))
 
         End If
@@ -1387,7 +1388,9 @@ Partial Public Class ParallelVertexCostCollapse
 
       ' OK, now get the opposing vertexes and change the opposingvertex list from the
       ' one opposite the MoveVert to the one opposite this side vertex.
-      If _edges(assocTargettoOppositeEdge).P(0) = MoveVert Then
+      If assocTargettoOppositeEdge = -1 Then
+        OldManOppositeVertex = -1
+      ElseIf _edges(assocTargettoOppositeEdge).P(0) = MoveVert Then
         OldManOppositeVertex = _edges(assocTargettoOppositeEdge).P(1)
       ElseIf _edges(assocTargettoOppositeEdge).P(1) = MoveVert Then
         OldManOppositeVertex = _edges(assocTargettoOppositeEdge).P(0)
@@ -1488,9 +1491,10 @@ Partial Public Class ParallelVertexCostCollapse
           Next
 
           For j = 0 To .Edge.Length - 1
-            If _edges(.Edge(j)).AssocFeats.Count <> 3 AndAlso
+            If _edges(.Edge(j)).AssocFeats.Count < 2 OrElse
+               (_edges(.Edge(j)).AssocFeats.Count <> 3 AndAlso
                _edges(.Edge(j)).AssocFeats(0) <> i AndAlso
-               _edges(.Edge(j)).AssocFeats(1) <> i Then
+               _edges(.Edge(j)).AssocFeats(1) <> i) Then
               j = j
               location = New Tuple(Of String, Integer)("Facet_" & i & ":Edge_" & j, i)
               Return False
@@ -1671,9 +1675,9 @@ Partial Public Class ParallelVertexCostCollapse
   End Function
 
   Private Function GetSmallerEdgeTag(ByVal EdgeIndex As Integer) As Single
-    Dim d As Single()
+    Dim d As Double()
 
-    d = CType(_edges(EdgeIndex).Tag, Single())
+    d = CType(_edges(EdgeIndex).Tag, Double())
 
     If d(0) <= d(1) Then
       Return d(0)
@@ -1831,13 +1835,13 @@ Partial Public Class ParallelVertexCostCollapse
 
 
         nx.Normalize()
-        Dim h = GetFacetNeighborsByVertices(FacetIndices(j), ExtraVertex)
+        Dim h = GetFacetNeighborsByVertices(isBad1(j), ExtraVertex)
         Dim moreJunk = FindAndFixAssociatedFacetFlips(h, ExtraVertex)
         For i = 0 To moreJunk.Count - 1
           standby.Add(moreJunk(i))
         Next
 
-        If Vector3D.AngleBetween(nx, _facets(FacetIndices(j)).Normal) > 90.0 Then
+        If Vector3D.AngleBetween(nx, _facets(isBad1(j)).Normal) > 90.0 Then
           bb = True
         End If
 
