@@ -17,7 +17,7 @@ Public Class Duplicates
     Private _intlComma As Boolean
 
     Public Sub New(ByRef array() As Vector3D, ByVal IntlForm As Boolean)
-        ' RemoveDup reads the strings built here, so it needs this constructor.
+        ' RemoveDup reads the strings built here.
         ToStringArray(array)
         _intlComma = IntlForm
     End Sub
@@ -43,16 +43,22 @@ Public Class Duplicates
     End Function
     Public Sub RemoveDuplicates(ByRef Array() As Vector3D)
         _array = Array
+        ToStringArray(Array)
         RemoveDup()
         Array = _array
     End Sub
 
     Private Sub RemoveDup()
-        ' An empty array makes _temp zero-length, and the first element read below throws.
+        ' An empty array makes _temp zero-length, and it is returned as is.
         Dim _temp(_strArray.Length - 1) As Vector3D
         Dim i As Integer
         Dim j As Integer
         Dim checkString As String
+
+        If _strArray.Length = 0 Then
+            _array = _temp
+            Return
+        End If
 
         'Sort Array
         Array.Sort(_strArray)
@@ -95,6 +101,10 @@ Public Class Duplicates
         Dim i As Integer
         Dim j As Integer
         Dim checkInt As Integer
+
+        If _intArray.Length = 0 Then
+            Return
+        End If
 
         'Sort Array
         Array.Sort(_intArray)
