@@ -167,10 +167,10 @@ Public Class ParallelOverlapDetection
                                         lineStart = vertices(edges(index).P(0)).Location
                                         vec2 = Point3D.Subtract(vertices(edges(index).P(1)).Location, lineStart)
                                         vec2len = vec2.Length
-                                        ' Unit directions are compared to 7 decimals. Only
-                                        ' same-sense directions match; a side running the opposite
-                                        ' way goes to the non-aligned branch.
-                                        If Math.Round(vec2.X / vec2len, 7) = Math.Round(Vlist.X / delta, 7) AndAlso Math.Round(vec2.Y / vec2len, 7) = Math.Round(Vlist.Y / delta, 7) AndAlso Math.Round(vec2.Z / vec2len, 7) = Math.Round(Vlist.Z / delta, 7) Then 'EDGES ARE ALIGNED
+                                        ' Unit directions are compared to 7 decimals. A side
+                                        ' running the same way or the opposite way counts as
+                                        ' aligned.
+                                        If (Math.Round(vec2.X / vec2len, 7) = Math.Round(Vlist.X / delta, 7) AndAlso Math.Round(vec2.Y / vec2len, 7) = Math.Round(Vlist.Y / delta, 7) AndAlso Math.Round(vec2.Z / vec2len, 7) = Math.Round(Vlist.Z / delta, 7)) OrElse (Math.Round(-vec2.X / vec2len, 7) = Math.Round(Vlist.X / delta, 7) AndAlso Math.Round(-vec2.Y / vec2len, 7) = Math.Round(Vlist.Y / delta, 7) AndAlso Math.Round(-vec2.Z / vec2len, 7) = Math.Round(Vlist.Z / delta, 7)) Then 'EDGES ARE ALIGNED
                                             'UNIQUE CASE
                                             lineEnd = vertices(edges(index).P(1)).Location
                                             ' The first nonzero component of Vlist gives gamma,
@@ -345,7 +345,7 @@ InLine:
                                             ' From here one parameter is known. The other comes
                                             ' from a coordinate where its direction is nonzero,
                                             ' and the third coordinate must match. These matches
-                                            ' compare unrounded Doubles, unlike the 7-digit checks
+                                            ' compare to 7 decimals, like the checks
                                             ' above.
                                             beta = Math.Round(beta, 7)
                                             gamma = Math.Round(gamma, 7)
@@ -356,26 +356,26 @@ InLine:
                                                     If xg Then
                                                         If Vlist.Y <> 0 Then
                                                             gamma = (lineStart.Y + beta * vec2.Y - vertex0.Y) / (Vlist.Y)
-                                                            If lineStart.Z + beta * vec2.Z <> vertex0.Z + gamma * Vlist.Z Then gamma = -1
+                                                            If Math.Round(lineStart.Z + beta * vec2.Z, 7) <> Math.Round(vertex0.Z + gamma * Vlist.Z, 7) Then gamma = -1
                                                         Else
                                                             gamma = (lineStart.Z + beta * vec2.Z - vertex0.Z) / (Vlist.Z)
-                                                            If lineStart.Y + beta * vec2.Y <> vertex0.Y + gamma * Vlist.Y Then gamma = -1
+                                                            If Math.Round(lineStart.Y + beta * vec2.Y, 7) <> Math.Round(vertex0.Y + gamma * Vlist.Y, 7) Then gamma = -1
                                                         End If
                                                     ElseIf yg Then
                                                         If Vlist.X <> 0 Then
                                                             gamma = (lineStart.X + beta * vec2.X - vertex0.X) / (Vlist.X)
-                                                            If lineStart.Z + beta * vec2.Z <> vertex0.Z + gamma * Vlist.Z Then gamma = -1
+                                                            If Math.Round(lineStart.Z + beta * vec2.Z, 7) <> Math.Round(vertex0.Z + gamma * Vlist.Z, 7) Then gamma = -1
                                                         Else
                                                             gamma = (lineStart.Z + beta * vec2.Z - vertex0.Z) / (Vlist.Z)
-                                                            If lineStart.X + beta * vec2.X <> vertex0.X + gamma * Vlist.X Then gamma = -1
+                                                            If Math.Round(lineStart.X + beta * vec2.X, 7) <> Math.Round(vertex0.X + gamma * Vlist.X, 7) Then gamma = -1
                                                         End If
                                                     ElseIf zg Then
                                                         If Vlist.X <> 0 Then
                                                             gamma = (lineStart.X + beta * vec2.X - vertex0.X) / (Vlist.X)
-                                                            If lineStart.Y + beta * vec2.Y <> vertex0.Y + gamma * Vlist.Y Then gamma = -1
+                                                            If Math.Round(lineStart.Y + beta * vec2.Y, 7) <> Math.Round(vertex0.Y + gamma * Vlist.Y, 7) Then gamma = -1
                                                         Else
                                                             gamma = (lineStart.Y + beta * vec2.Y - vertex0.Y) / (Vlist.Y)
-                                                            If lineStart.X + beta * vec2.X <> vertex0.X + gamma * Vlist.X Then gamma = -1
+                                                            If Math.Round(lineStart.X + beta * vec2.X, 7) <> Math.Round(vertex0.X + gamma * Vlist.X, 7) Then gamma = -1
                                                         End If
                                                     End If
                                                     If gamma > 0 AndAlso gamma < 1 Then
@@ -391,28 +391,28 @@ InLine:
                                                 ' known and beta is solved on the side.
                                                 If gamma > 0 AndAlso gamma < 1 Then
                                                     If xg Then
-                                                        If Vlist.Y <> 0 Then
+                                                        If vec2.Y <> 0 Then
                                                             beta = (vertex0.Y + gamma * Vlist.Y - lineStart.Y) / (vec2.Y)
-                                                            If lineStart.Z + beta * vec2.Z <> vertex0.Z + gamma * Vlist.Z Then beta = -1
+                                                            If Math.Round(lineStart.Z + beta * vec2.Z, 7) <> Math.Round(vertex0.Z + gamma * Vlist.Z, 7) Then beta = -1
                                                         Else
                                                             beta = (vertex0.Z + gamma * Vlist.Z - lineStart.Z) / (vec2.Z)
-                                                            If lineStart.Y + beta * vec2.Y <> vertex0.Y + gamma * Vlist.Y Then beta = -1
+                                                            If Math.Round(lineStart.Y + beta * vec2.Y, 7) <> Math.Round(vertex0.Y + gamma * Vlist.Y, 7) Then beta = -1
                                                         End If
                                                     ElseIf yg Then
-                                                        If Vlist.X <> 0 Then
+                                                        If vec2.X <> 0 Then
                                                             beta = (vertex0.X + gamma * Vlist.X - lineStart.X) / (vec2.X)
-                                                            If lineStart.Z + beta * vec2.Z <> vertex0.Z + gamma * Vlist.Z Then beta = -1
+                                                            If Math.Round(lineStart.Z + beta * vec2.Z, 7) <> Math.Round(vertex0.Z + gamma * Vlist.Z, 7) Then beta = -1
                                                         Else
                                                             beta = (vertex0.Z + gamma * Vlist.Z - lineStart.Z) / (vec2.Z)
-                                                            If lineStart.X + beta * vec2.X <> vertex0.X + gamma * Vlist.X Then beta = -1
+                                                            If Math.Round(lineStart.X + beta * vec2.X, 7) <> Math.Round(vertex0.X + gamma * Vlist.X, 7) Then beta = -1
                                                         End If
                                                     ElseIf zg Then
-                                                        If Vlist.X <> 0 Then
+                                                        If vec2.X <> 0 Then
                                                             beta = (vertex0.X + gamma * Vlist.X - lineStart.X) / (vec2.X)
-                                                            If lineStart.Y + beta * vec2.Y <> vertex0.Y + gamma * Vlist.Y Then beta = -1
+                                                            If Math.Round(lineStart.Y + beta * vec2.Y, 7) <> Math.Round(vertex0.Y + gamma * Vlist.Y, 7) Then beta = -1
                                                         Else
                                                             beta = (vertex0.Y + gamma * Vlist.Y - lineStart.Y) / (vec2.Y)
-                                                            If lineStart.X + beta * vec2.X <> vertex0.X + gamma * Vlist.X Then beta = -1
+                                                            If Math.Round(lineStart.X + beta * vec2.X, 7) <> Math.Round(vertex0.X + gamma * Vlist.X, 7) Then beta = -1
                                                         End If
                                                     End If
                                                     If beta > 0 AndAlso beta < 1 Then
