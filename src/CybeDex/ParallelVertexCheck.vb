@@ -150,8 +150,8 @@ Public Class ParallelVertexCheck
 
     ''' <summary>
     ''' Returns an Object holding {StartIndex(), EndIndex()} with inclusive bounds. Each range
-    ''' covers Length \ NumberOfProcesses + 1 items. For example, Length 10 and 3 processes give
-    ''' 0-3, 4-7 and 8-11, and the last end is then set to 9.
+    ''' covers Length \ NumberOfProcesses + 1 items, cut at the final index. For example, Length
+    ''' 10 and 3 processes give 0-3, 4-7 and 8-9.
     ''' </summary>
     Public Function CalculateRanges(ByVal Length As Integer, ByVal NumberOfProcesses As Integer) As Object
 
@@ -169,6 +169,7 @@ Public Class ParallelVertexCheck
                 StartIndex(i) = EndIndex(i - 1) + 1
                 EndIndex(i) = StartIndex(i) + Length \ NumberOfProcesses
             End If
+            If EndIndex(i) > Length - 1 Then EndIndex(i) = Length - 1
         Next
 
         ' The last range always ends at the final index, whatever the division left.
