@@ -424,6 +424,7 @@ Public Class FacetCostCollapse
                         If _UseFallBackOption Then
                             _facets(ZeroFacets(fIdx)).Info = minIdx
                         End If
+                        _rank.TryAdd(minVal, ZeroFacets(fIdx))
                     Next fIdx
                 Else
                     For fidx As Integer = 0 To ZeroFacets.Count - 1
@@ -1381,6 +1382,12 @@ Public Class FacetCostCollapse
             End If
             If testDict.ContainsKey(KVal.Value) AndAlso testCollapses.Contains(KVal.Value) = False Then
                 testCollapses.Add(KVal.Value)
+            End If
+            If testDict.ContainsKey(KVal.Key) = False Then
+                testDict.Add(KVal.Key, CType(1, Byte))
+            End If
+            If testDict.ContainsKey(KVal.Value) = False Then
+                testDict.Add(KVal.Value, CType(1, Byte))
             End If
         Next
 
