@@ -259,9 +259,9 @@ Public Class GridCollapse
     ''' nothing moves.
     ''' </summary>
     Public Sub ReApplyVertexLocations(ByVal ReallocateMethod As Reallocation)
-        If _reallocatePos = Reallocation.ToAverage Then
+        If ReallocateMethod = Reallocation.ToAverage Then
             ReAllocatePositions(True)
-        ElseIf _reallocatePos = Reallocation.ToClosest Then
+        ElseIf ReallocateMethod = Reallocation.ToClosest Then
             ReAllocatePositions(False)
         End If
     End Sub
@@ -340,6 +340,7 @@ Public Class GridCollapse
     ''' </summary>
     Private Sub ForceVertsToGrid(ByVal spacing As Double)
         Dim IntOver As Long
+        _vertLocDict.Clear()
         Dim RoundType As MidpointRounding = MidpointRounding.AwayFromZero
 
         For vertC As Integer = 0 To _verts.Length - 1
@@ -379,6 +380,7 @@ Public Class GridCollapse
     End Sub
     Private Sub ForceVertsToGrid(ByVal spacing As Double())
         Dim IntOver As Long
+        _vertLocDict.Clear()
         Dim RoundType As MidpointRounding = MidpointRounding.AwayFromZero
 
         For vertC As Integer = 0 To _verts.Length - 1
