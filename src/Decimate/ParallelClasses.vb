@@ -221,6 +221,9 @@ Public Class ParallelEdgeCost
         Dim ctr As Integer
         For ctr = 0 To _verts(P0).UsedBy.Count - 1
             Dim facetIndex As Integer = CInt(_verts(P0).UsedBy(ctr))
+            If _facets(facetIndex) Is Nothing Then
+                Return {Double.MaxValue, Double.MaxValue}
+            End If
             Dim points As New List(Of Point3D)
             Dim alreadyContained As Boolean = False
             For vertIndex As Integer = 0 To _facets(facetIndex).VertexPoints.Length - 1
