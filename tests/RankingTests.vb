@@ -60,6 +60,12 @@ Public Class RankingTests
         Assert.Equal(11, r.NextIndex())
         Assert.Equal(12, r.NextIndex())
         Assert.Equal(10, r.NextIndex())
+
+        ' Bin 0 is read once, and the end of the walk gives no index.
+        r = New Ranking(New List(Of Tuple(Of Single, Integer)) From {Tuple.Create(0.0F, 5), Tuple.Create(1.0F, 6)}, 1.0F)
+        Assert.Equal(5, r.NextIndex())
+        Assert.Equal(6, r.NextIndex())
+        Assert.True(r.NextIndex() < 0)
     End Sub
 
     <Fact>

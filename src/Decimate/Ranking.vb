@@ -234,9 +234,9 @@ Public Class Ranking
                 End If
             End If
         Next
-        ' _highestValue takes the key of the last unique index processed. It equals the largest
-        ' key only when SortedList is in ascending value order. An empty list gives 0.
-        _highestValue = J
+        ' _highestValue takes the largest key in use, whatever the order of SortedList. An empty
+        ' list gives 0.
+        If _RankingDictionary.Count > 0 Then _highestValue = _RankingDictionary.Keys.Max() Else _highestValue = J
     End Sub
     ''' <summary>
     ''' Adds an item to the Ranking object
@@ -264,7 +264,7 @@ Public Class Ranking
             ' The cursor is only compared against when it is not on the last item. A -1 at the
             ' cursor is a placeholder, so the scan moves forward to the first real index and
             ' compares its stored value with the new one.
-            If _currentListIndex < Bin.Count - 1 AndAlso Not MaxReset Then
+            If _currentListIndex > -1 AndAlso _currentListIndex < Bin.Count - 1 AndAlso Not MaxReset Then
                 Dim TstIndex As Integer = _RankingDictionary(Key).Item(_currentListIndex)
                 If TstIndex > -1 Then
                     If _IndexData(TstIndex) > Value Then
@@ -279,14 +279,18 @@ Public Class Ranking
                     Next
                 End If
             End If
+            Dim Pos As Integer
             If MaxReset Then
                 'If this is a larger value then we are currently sorting on then set it as current.
 
                 'Maybe removed because already in list, adjust position in ranking dictionary so item can be inserted in proper ranking order
                 If _currentListIndex + 1 < Bin.Count - 1 Then
-                    Bin.Insert(_currentListIndex + 1, Index)
+                    Pos = _currentListIndex + 1
+                    Bin.Insert(Pos, Index)
+                    ShiftLookupAfterInsert(Key, Bin, Pos)
                 Else
                     Bin.Add(Index)
+                    Pos = Bin.Count - 1
                 End If
 
             Else
@@ -296,21 +300,22 @@ Public Class Ranking
                     Exit Sub
                 Else
                     Bin.Add(Index)
+                    Pos = Bin.Count - 1
                 End If
             End If
             'Add to lookup table or update in it
             If _IndexInDictionary.ContainsKey(Index) Then
                 If _RankingDictionary(_IndexInDictionary(Index).Item2)(_IndexInDictionary(Index).Item1) = -1 Then
-                    _IndexInDictionary(Index) = New Tuple(Of Integer, Integer)(Bin.Count - 1, Key)
+                    _IndexInDictionary(Index) = New Tuple(Of Integer, Integer)(Pos, Key)
                 Else
                     ' The old slot is overwritten with -1 instead of being removed. This keeps the
                     ' stored positions of every other entry in that list valid. Walks and counts
                     ' still see the -1 placeholder.
                     _RankingDictionary(_IndexInDictionary(Index).Item2)(_IndexInDictionary(Index).Item1) = -1
-                    _IndexInDictionary(Index) = New Tuple(Of Integer, Integer)(Bin.Count - 1, Key)
+                    _IndexInDictionary(Index) = New Tuple(Of Integer, Integer)(Pos, Key)
                 End If
             Else
-                _IndexInDictionary(Index) = New Tuple(Of Integer, Integer)(Bin.Count - 1, Key)
+                _IndexInDictionary(Index) = New Tuple(Of Integer, Integer)(Pos, Key)
             End If
         Else
             Dim Rk As New List(Of Integer)
@@ -350,14 +355,18 @@ Public Class Ranking
             MaxReset = True
         End If
         If _RankingDictionary.TryGetValue(Key, Bin) Then
+            Dim Pos As Integer
             If MaxReset Then
                 'If this is a larger value then we are currently sorting on then set it as current.
 
                 'Maybe removed because already in list, adjust position in ranking dictionary so item can be inserted in proper ranking order
                 If _currentListIndex + 1 < Bin.Count - 1 Then
-                    Bin.Insert(_currentListIndex + 1, Index)
+                    Pos = _currentListIndex + 1
+                    Bin.Insert(Pos, Index)
+                    ShiftLookupAfterInsert(Key, Bin, Pos)
                 Else
                     Bin.Add(Index)
+                    Pos = Bin.Count - 1
                 End If
 
             Else
@@ -365,18 +374,19 @@ Public Class Ranking
                     Exit Sub
                 Else
                     Bin.Add(Index)
+                    Pos = Bin.Count - 1
                 End If
             End If
             'Add to lookup table or update in it
             If _IndexInDictionary.ContainsKey(Index) Then
                 If _RankingDictionary(_IndexInDictionary(Index).Item2)(_IndexInDictionary(Index).Item1) = -1 Then
-                    _IndexInDictionary(Index) = New Tuple(Of Integer, Integer)(Bin.Count - 1, Key)
+                    _IndexInDictionary(Index) = New Tuple(Of Integer, Integer)(Pos, Key)
                 Else
                     _RankingDictionary(_IndexInDictionary(Index).Item2)(_IndexInDictionary(Index).Item1) = -1
-                    _IndexInDictionary(Index) = New Tuple(Of Integer, Integer)(Bin.Count - 1, Key)
+                    _IndexInDictionary(Index) = New Tuple(Of Integer, Integer)(Pos, Key)
                 End If
             Else
-                _IndexInDictionary(Index) = New Tuple(Of Integer, Integer)(Bin.Count - 1, Key)
+                _IndexInDictionary(Index) = New Tuple(Of Integer, Integer)(Pos, Key)
             End If
         Else
             Dim Rk As New List(Of Integer)
@@ -408,13 +418,14 @@ Public Class Ranking
     ''' <remarks></remarks>
     Public Sub ModifyIndex(ByVal Index As Integer, ByVal Value As Integer)
         ' Overwrites the list slot held by Index with Value. The lookup entry for Index is not
-        ' changed. An unknown Index leaves Key and Iindex at 0.
+        ' changed. An unknown Index changes nothing.
         Dim Key, Iindex As Integer
         If _IndexInDictionary.ContainsKey(Index) Then
             Key = _IndexInDictionary.Item(Index).Item2
             Iindex = _IndexInDictionary.Item(Index).Item1
         Else
             Key = Key
+            Exit Sub
         End If
 
         If _RankingDictionary.ContainsKey(Key) AndAlso _RankingDictionary.Item(Key).Count > Iindex Then
@@ -431,13 +442,15 @@ Public Class Ranking
     Public Sub RemoveIndex(ByVal Index As Integer)
         ' The order matters. The items after the slot are collected before RemoveAt shifts them
         ' down by one, and only then are their stored positions reduced by one. An Index that is
-        ' not in the lookup leaves Key and Iindex at 0.
+        ' not in the lookup removes nothing from the bins.
         Dim Key, Iindex As Integer
         If _IndexInDictionary.ContainsKey(Index) Then
             Key = _IndexInDictionary.Item(Index).Item2
             Iindex = _IndexInDictionary.Item(Index).Item1
         Else
             Key = Key
+            If _IndexData.ContainsKey(Index) Then _IndexData.Remove(Index)
+            Exit Sub
         End If
         'Get a list of index values that have to be updated after the removal of thei item
         Dim ToUpdate As List(Of Integer) = GetItemsToUpdate(Key, Iindex)
@@ -476,10 +489,10 @@ Public Class Ranking
                     _currentListIndex = 0
                     retVal = _RankingDictionary.Item(_currentValue).Item(_currentListIndex)
                 Else
-                    ' When no further bin exists, 0 is returned and _currentValue is left at -1.
+                    ' When no further bin exists, -1 is returned and _currentValue is left at -1.
                     ' The next call then searches again from key 0.
                     _currentListIndex = 0
-                    retVal = 0
+                    retVal = -1
                 End If
             End If
         Else
@@ -489,7 +502,7 @@ Public Class Ranking
                 retVal = _RankingDictionary.Item(_currentValue).Item(_currentListIndex)
             Else
                 _currentListIndex = 0
-                retVal = 0
+                retVal = -1
             End If
         End If
         Return retVal
@@ -515,12 +528,12 @@ Public Class Ranking
         Return newValue
     End Function
     ''' <summary>
-    ''' A positive start searches strictly above it. A start of zero or below searches from 0
+    ''' A start of zero or above searches strictly above it. A negative start searches from 0
     ''' inclusive, so negative keys are never reached. Every call scans all keys.
     ''' </summary>
     Private Function FindNextUsedValue(ByVal StartValue As Integer) As Integer
         Dim K, L As Integer
-        If StartValue > 0 Then
+        If StartValue >= 0 Then
             L = StartValue + 1
         Else
             L = 0
@@ -642,6 +655,17 @@ Public Class Ranking
         If _IndexInDictionary.ContainsKey(Index) Then
             _IndexInDictionary.Remove(Index)
         End If
+    End Sub
+    ''' <summary>
+    ''' After an insert at Pos, moves the stored position of each later entry in the bin up by one.
+    ''' </summary>
+    Private Sub ShiftLookupAfterInsert(ByVal Key As Integer, ByVal Bin As List(Of Integer), ByVal Pos As Integer)
+        For P As Integer = Pos + 1 To Bin.Count - 1
+            Dim Loc As Tuple(Of Integer, Integer) = Nothing
+            If _IndexInDictionary.TryGetValue(Bin(P), Loc) AndAlso Loc.Item2 = Key AndAlso Loc.Item1 = P - 1 Then
+                _IndexInDictionary(Bin(P)) = New Tuple(Of Integer, Integer)(P, Key)
+            End If
+        Next
     End Sub
 End Class
 ''' <summary>
