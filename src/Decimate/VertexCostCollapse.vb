@@ -301,11 +301,12 @@ Public Class VertexCostCollapse
             Dim index() As Integer = GetTargetAndSourceIDs(edgeIndex)
 
             If index(0) > -1 Then
+                Dim edgeCost As Double = _ranking.SmallestValue
                 If CollapseVertices(index(0), index(1), edgeIndex, True) Then
                     collapeseCount += 1
                     ' The collapsed edge is left out of the re-ranking inside CollapseVertices, so
                     ' its entry is removed here.
-                    _ranking.TryRemove(_ranking.SmallestValue, edgeIndex)
+                    _ranking.TryRemove(edgeCost, edgeIndex)
 
                 Else
                     ' A rejected edge leaves the ranking and is tried again only if a later
@@ -358,6 +359,7 @@ Public Class VertexCostCollapse
 
         Dim oldFacets As New Dictionary(Of Integer, FeatureGeom)
         Dim oldEdges As New Dictionary(Of Integer, EdgeGeom)
+        Dim oldCurrentSize As Integer = _currentSize
 
         ' Get the current vertices
         For i = 0 To _verts(MoveVertex).UsedByEdge.Count - 1
@@ -524,6 +526,7 @@ Public Class VertexCostCollapse
 ' rollback, since it is only changed after every check has passed.
 Rollback:
         ' Roll back!!
+        _currentSize = oldCurrentSize
         For Each fac In oldFacets
             _facets(fac.Key) = New FeatureGeom(fac.Value)
         Next
@@ -570,7 +573,7 @@ Rollback:
         Dim vertTestArray(_edges.Length * 2 - 1) As Tuple(Of Single, Integer)
         For i = 0 To _edges.Length - 1
             If _edges(i).UseEdge Then
-                Dim vert As Single() = CType(_edges(i).Tag, Single())
+                Dim vert As Double() = CType(_edges(i).Tag, Double())
                 If vert(0) = 0 OrElse vert(1) = 0 Then
                     vertTestArray(iCount) = New Tuple(Of Single, Integer)(CSng(_edges(i).Length), i)
                     iCount += 1
@@ -1269,7 +1272,7 @@ Rollback:
     End Function
 
     Private Function GetSmallerEdgeTag(EdgeIndex As Integer) As Single
-        Dim val As Single() = CType(_edges(EdgeIndex).Tag, Single())
+        Dim val As Double() = CType(_edges(EdgeIndex).Tag, Double())
         If val(0) <= val(1) Then
             Return val(0)
         Else
@@ -1384,7 +1387,7 @@ Rollback:
 
             End If
             modifiedNormal.Normalize()
-            neighbors = GetFacetNeighborsByVertices(FacetIndices(i), holdPoint)
+            neighbors = GetFacetNeighborsByVertices(flippedFacets(i), holdPoint)
 
             Dim neighborsFlippedFacets As List(Of Integer) = FindAndFixAssociatedFacetFlips(neighbors, holdPoint)
 
@@ -1396,7 +1399,7 @@ Rollback:
                 retList.Add(neighborsFlippedFacets(c))
             Next
 
-            Dim degreesDifference As Double = Vector3D.AngleBetween(modifiedNormal, _facets(FacetIndices(i)).Normal)
+            Dim degreesDifference As Double = Vector3D.AngleBetween(modifiedNormal, _facets(flippedFacets(i)).Normal)
 
         Next
         chkCnt += 1
@@ -1888,7 +1891,7 @@ Rollback:
         Dim newFacets As New List(Of Integer)
         For i = 0 To HoleVertices.Count - 1
             For j = 0 To AssociatedFacets.Count - 1
-                If Not vertUsedByFacets.ContainsKey(AssociatedFacets(j)) Then
+                If Not vertUsedByFacets.ContainsKey(AssociatedFacets(j)) AndAlso Not newFacets.Contains(AssociatedFacets(j)) Then
                     newFacets.Add(AssociatedFacets(j))
                 End If
             Next
