@@ -176,7 +176,7 @@ Partial Public Class f
             .Positions.Add(New Point3D(Max.X, Min.Y, Min.Z))
             .Positions.Add(New Point3D(Min.X, Min.Y, Min.Z))
             .Positions.Add(New Point3D(Min.X, Min.Y, Max.Z))
-            .Positions.Add(New Point3D(Max.X, Min.Y, Max.Z))
+            .Positions.Add(New Point3D(Max.X, Min.Y, Min.Z))
             .Positions.Add(New Point3D(Min.X, Min.Y, Max.Z))
             .Positions.Add(New Point3D(Max.X, Min.Y, Max.Z))
             .TextureCoordinates.Add(New Point(0, 0))
@@ -380,7 +380,11 @@ Partial Public Class f
 
                 Dim LI As ListViewItem
                 LI = TryCast(GeomTreeView.SelectedItem, ListViewItem)
-                If LI Is Nothing Then Exit Sub
+                If LI Is Nothing Then
+                    _ShowSelected = ShowSelected
+                    RefreshDisplayData()
+                    Exit Sub
+                End If
 
                 Dim AllowMultiple As Boolean
                 ' The menu wording follows the selection count. The handlers act on SelectedItems,
