@@ -55,6 +55,7 @@ Public Class ExternalFileIO
         _loadErrs = New List(Of String)
         _dataDict = New Dictionary(Of String, Tuple(Of String, String, String))
         _commentsDict = New Dictionary(Of String, List(Of String))
+        _dataRead = False
 
         If Not LoadData Then Return
 
@@ -72,6 +73,7 @@ Public Class ExternalFileIO
         ' own.
         GetCommentSections(FileContents)
         GetValues(FileContents)
+        _dataRead = True
 
         FileContents = Nothing
         ' Forces a collection so the file text and line list can be reclaimed now.
@@ -86,7 +88,7 @@ Public Class ExternalFileIO
     Public Function FastTryGet(ByVal Parameter As String, ByRef Value As String) As Boolean
         ' Any error, such as a missing file, returns False through the handler below.
         On Error GoTo ErrorHandler
-        Dim fileString As String = My.Computer.FileSystem.ReadAllText(_fileName)
+        Dim fileString As String = My.Computer.FileSystem.ReadAllText(_fileName, _sysEncoding)
 
         Dim Param As String = Parameter.ToLower
         ' Matches the first place the name appears anywhere in the raw text, case-insensitively.
@@ -99,7 +101,7 @@ Public Class ExternalFileIO
         If NewLineIdx > 0 Then
             ' Takes the text after '=' up to the line feed, cuts it at the first '#' and removes
             ' every space. Example: "speed = 12 # rpm" gives "12".
-            Value = Mid(fileString, ValueIdx + 1, NewLineIdx - ValueIdx).Split(_commentDelim)(0).Replace(" ", "")
+            Value = Mid(fileString, ValueIdx + 1, NewLineIdx - ValueIdx - 1).Split(_commentDelim)(0).Replace(" ", "").Replace(vbCr, "")
         Else
             Value = Mid(fileString, ValueIdx + 1).Split(_commentDelim)(0).Replace(" ", "")
         End If
@@ -111,7 +113,7 @@ ErrorHandler:
     Public Function FastTryGet(ByVal Parameter As String, ByRef Value As Boolean) As Boolean
         On Error GoTo ErrorHandler
         ' The boolean variant lowercases the whole file before searching.
-        Dim fileStringLow As String = My.Computer.FileSystem.ReadAllText(_fileName).ToLower
+        Dim fileStringLow As String = My.Computer.FileSystem.ReadAllText(_fileName, _sysEncoding).ToLower
 
         Dim Param As String = Parameter.ToLower
         Dim ParamIdx As Long = InStr(fileStringLow, Param, CompareMethod.Text)
@@ -221,7 +223,7 @@ ErrorHandler:
             ' The stored value is lowercased, so a text-compare search finds it in the original
             ' line whatever its case. Example: "Mode = Fast # x" with new value "Slow" becomes
             ' "Mode = Slow # x".
-            Dim idx As Integer = InStr(nLine, oLine, CompareMethod.Text)
+            Dim idx As Integer = InStr(InStr(nLine, "=") + 1, nLine, oLine, CompareMethod.Text)
             Dim oLen As Integer = Len(oLine)
             If Comment Is Nothing Then
                 nLine = Mid(nLine, 1, Math.Max(idx - 1, 0)) + Value + Mid(nLine, idx + oLen)
@@ -492,15 +494,15 @@ ErrorHandler:
                 Dim sectionSignalLoc As Integer = InStr(FileContents(i), _groupDelim, CompareMethod.Text)
                 Dim commentLoc As Integer = InStr(FileContents(i), _commentDelim, CompareMethod.Text)
 
-                If sectionSignalLoc > 0 Then
+                If sectionSignalLoc > 0 AndAlso (InStr(FileContents(i), "=") = 0 OrElse sectionSignalLoc < InStr(FileContents(i), "=")) Then
                     'Group Start
                     If sectionSignalLoc < commentLoc OrElse commentLoc = 0 Then
                         Dim groupEndLoc As Integer = InStr(FileContents(i), _groupEndDelim, CompareMethod.Text)
-                        Dim delimLen As Integer = Len(_groupEndDelim)
+                        Dim delimLen As Integer = Len(_groupDelim)
                         If groupEndLoc > 0 Then
                             ' The first space on the line ends the section name, which is
                             ' lowercased with spaces removed.
-                            CurrentSection = (Mid(FileContents(i), sectionSignalLoc + delimLen, groupEndLoc - sectionSignalLoc)).ToLower.Replace(" ", "")
+                            CurrentSection = (Mid(FileContents(i), sectionSignalLoc + delimLen, groupEndLoc - sectionSignalLoc - delimLen)).ToLower.Replace(" ", "")
                         Else
                             CurrentSection = (Mid(FileContents(i), sectionSignalLoc + delimLen)).ToLower.Replace(" ", "")
                         End If
@@ -538,13 +540,13 @@ ErrorHandler:
 
                 Dim commentLoc As Integer = InStr(FileContents(i), _commentDelim, CompareMethod.Text)
 
-                If sectionSignalLoc > 0 Then
+                If sectionSignalLoc > 0 AndAlso (valueSignalLoc = 0 OrElse sectionSignalLoc < valueSignalLoc) Then
                     'Group Start
                     If sectionSignalLoc < commentLoc OrElse commentLoc = 0 Then
                         Dim groupEndLoc As Integer = InStr(FileContents(i), _groupEndDelim, CompareMethod.Text)
-                        Dim delimLen As Integer = Len(_groupEndDelim)
+                        Dim delimLen As Integer = Len(_groupDelim)
                         If groupEndLoc > 0 Then
-                            CurrentSection = (Mid(FileContents(i), sectionSignalLoc + delimLen, groupEndLoc - sectionSignalLoc)).ToLower.Replace(" ", "")
+                            CurrentSection = (Mid(FileContents(i), sectionSignalLoc + delimLen, groupEndLoc - sectionSignalLoc - delimLen)).ToLower.Replace(" ", "")
                         Else
                             CurrentSection = (Mid(FileContents(i), sectionSignalLoc + delimLen)).ToLower.Replace(" ", "")
                         End If
@@ -679,7 +681,7 @@ ErrorHandler:
             'Write out data in unrecorded sections
             For Each param As KeyValuePair(Of String, Tuple(Of String, String, String)) In _dataDict
                 If writtenSection.ContainsKey(param.Value.Item2) = False Then
-                    If param.Key <> headTitle AndAlso param.Key <> miscTitle Then
+                    If param.Key <> headTitle AndAlso param.Value.Item2 <> miscTitle Then
                         writer.WriteLine(param.Value.Item3)
                     End If
                 End If
