@@ -433,7 +433,7 @@ Partial Public Class f
                         FeatVals.Add(CInt(Mid(Indxr(0), 15, 7)))
                         Indxr.RemoveAt(0)
                         If Indxr.Count = 0 Then
-                            Exit Do
+                            Continue Do
                         End If
                     End If
                 End If
