@@ -51,12 +51,13 @@ Partial Public Class f
 
         Dim aa() As String = New String(0) {}
         Dim ii As Integer = 0 ' If Demo is set, read data from this array.
+        Try
         Do
 
             If Demo <> "" Then
                 S = aa(ii) : ii += 1 : If ii = aa.Length Then Exit Do
             Else
-                S = STLin.ReadLine
+                S = If(STLin.ReadLine, "")
             End If
 
             Msg = S
@@ -126,6 +127,9 @@ Partial Public Class f
                 Col += 1 : If Col > 2 Then Col = 0
             End If
         Loop While (STLin Is Nothing OrElse Not STLin.EndOfStream)
+        Finally
+            STLin.Close()
+        End Try
         '
         If Demo = "" Then
             STLin.Close()
@@ -235,7 +239,7 @@ Partial Public Class f
         ' warn the user and load up what we've got for now...
         Dim FileLength As Integer = ((FacetCount * 50) + 83) ' size of current data
         '
-        If FileLength > Data.Length Then
+        If FileLength >= Data.Length Then
             ' Declining returns -3. Accepting loads only the whole facets present in the data.
             If MsgBox(LANG.Translate("STL file header has incorrect information. Attempt to load file anyway? Errors may occur", "."), vbYesNo, LANG.Translate("Incorrect STL Format")) = vbNo Then
                 StatusUpdate(LANG.Translate("User aborted import"), True)
