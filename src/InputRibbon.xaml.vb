@@ -412,7 +412,8 @@ Partial Public Class f
             For I = 0 To Vol.Count - 2
                 OutStream.Write(Vol(I).ToString & " ")
             Next
-            OutStream.Write(Vol(I).ToString & LF & "))" & LF)
+            If Vol.Count > 0 Then OutStream.Write(Vol(I).ToString)
+            OutStream.Write(LF & "))" & LF)
             Vol.Clear()
         Else
 
@@ -481,6 +482,7 @@ Partial Public Class f
             OutStream.Write(PctList(I) & LF)
         Next
 
+        OutStream.Flush()
         StatusUpdate(LANG.Translate("Done", ", ") & LANG.Translate("wrote", " ") & Format(OutStream.BaseStream.Length / 1000000, "###,###,###,###.0") & "MB", True)
         OutStream.Close()
 
@@ -555,6 +557,7 @@ Partial Public Class f
             Exit Sub
         End If
         OutStream.WriteLine("$EndElements")
+        OutStream.Flush()
         StatusUpdate(LANG.Translate("Wrote", " ") & Format(OutStream.BaseStream.Length, "###,###,###,###,###,###") & " " & LANG.Translate("Bytes"), True)
         OutStream.Close()
     End Sub
