@@ -97,22 +97,23 @@ Public Class Installer1
                         ' If we're here, the PATH variable is already setup on the computer.  We can simply
                         ' See if the path is included here, and add the installation directory to the PATH if it's not there.
                         ' Otherwise, add it and make the changes.
-                        If Not System.Environment.GetEnvironmentVariable(sName).Contains(sVal) Then
+                        If Not PathHasEntry(System.Environment.GetEnvironmentVariable(sName), sVal) Then
 
-                            ' String.Contains is an ordinal, case-sensitive substring test. Option
-                            ' Compare Text applies only to the = and Like operators, not to this
-                            ' call.
+                            ' PATH is split on ';' and each entry is compared whole, ignoring
+                            ' letter case.
                             Dim Err1 As String = ""
                             Try
                                 ' Entries are joined with ';', so "C:\A" plus "C:\B" gives
                                 ' "C:\A;C:\B".
-                                Dim sValue As String = System.Environment.GetEnvironmentVariable(sName) & ";" & sVal
+                                Dim sMachine As String = System.Environment.GetEnvironmentVariable(sName, EnvironmentVariableTarget.Machine)
+                                Dim sValue As String = If(String.IsNullOrEmpty(sMachine), sVal, sMachine & ";" & sVal)
                                 System.Environment.SetEnvironmentVariable(sName, sValue, EnvironmentVariableTarget.Machine)
 
                             Catch ex As Exception
                                 Err1 = ex.Message
                                 Try
-                                    Dim sValue As String = System.Environment.GetEnvironmentVariable(sName) & ";" & sVal
+                                    Dim sUser As String = System.Environment.GetEnvironmentVariable(sName, EnvironmentVariableTarget.User)
+                                    Dim sValue As String = If(String.IsNullOrEmpty(sUser), sVal, sUser & ";" & sVal)
                                     System.Environment.SetEnvironmentVariable(sName, sValue, EnvironmentVariableTarget.User)
                                 Catch ex2 As Exception
                                     MsgBox("Error: " & vbNewLine & Err1 & vbNewLine & ex2.Message)
@@ -138,5 +139,13 @@ Public Class Installer1
         End Try
 
     End Sub
+
+    Private Shared Function PathHasEntry(ByVal sPath As String, ByVal sEntry As String) As Boolean
+        Dim sWanted As String = sEntry.Trim().TrimEnd("\"c)
+        For Each sPart As String In sPath.Split(";"c)
+            If String.Equals(sPart.Trim().TrimEnd("\"c), sWanted, StringComparison.OrdinalIgnoreCase) Then Return True
+        Next
+        Return False
+    End Function
 
 End Class
