@@ -192,8 +192,10 @@ Partial Public Class f
         Max = New Point3D(Double.MinValue, Double.MinValue, Double.MinValue)
         Min = New Point3D(Double.MaxValue, Double.MaxValue, Double.MaxValue)
 
-        ' When Bodies is Nothing, Max and Min are returned still holding those start values.
+        ' When Bodies is Nothing, Max and Min are returned at the origin.
         If Bodies Is Nothing Then
+            Max = New Point3D(0, 0, 0)
+            Min = New Point3D(0, 0, 0)
             Return New Point3D(0, 0, 0)
         Else
             For i As Integer = 0 To Bodies.Length - 1
@@ -229,8 +231,8 @@ Partial Public Class f
             Return New System.Windows.Media.Media3D.Point3D((Max.X + Min.X) / 2, (Max.Y + Min.Y) / 2, (Max.Z + Min.Z) / 2)
         End If
 
-        ' Only body 0's Representation is checked, and under Option Compare Text the match ignores
-        ' case. When body 0 is suppressed, Max and Min keep their start values, so the bodies from
+        ' Suppressed bodies are skipped, and under Option Compare Text the match ignores case.
+        ' When body 0 is suppressed, Max and Min keep their start values, so the bodies from
         ' index 1 set them.
         If BodiesDisplay(0).Representation <> "SUPPRESSED" Then
             Max = Bodies(0).ExtentMax
@@ -245,6 +247,7 @@ Partial Public Class f
 
         If Bodies.Length > 1 Then
             For i As Integer = 1 To Bodies.Length - 1
+                If BodiesDisplay(i).Representation = "SUPPRESSED" Then Continue For
                 With Bodies(i)
                     If .ExtentMax.X > Max.X Then Max.X = .ExtentMax.X
                     If .ExtentMax.Y > Max.Y Then Max.Y = .ExtentMax.Y
@@ -389,10 +392,9 @@ Partial Public Class f
             TransformationGroup.Children.Add(TempMatrix)
             Dim V2 As Vector3D = Point3D.Subtract(NewLookAtPoint, LookAtPoint)
             TransformationGroup.Children.Add(New TranslateTransform3D(V2))
-            ' Group children apply in order, so this rotation comes after the translation. With no
-            ' center given it turns about the world origin, so the camera position swings along
-            ' with the direction.
-            TransformationGroup.Children.Add(New RotateTransform3D(Rotation))
+            ' Group children apply in order, so this rotation comes after the translation. It turns
+            ' about the fitted center, so the camera keeps facing it at the same distance.
+            If SetToClosestView Then TransformationGroup.Children.Add(New RotateTransform3D(Rotation, Pt))
             .Transform = TransformationGroup
         End With
 
@@ -466,7 +468,7 @@ Partial Public Class f
     Private Function ResetUpDirection(ByVal CurrentUpVector As Vector3D) As QuaternionRotation3D
         Dim AxisY As New Vector3D(0, -1, 0)
         Dim RotAxis As Vector3D = Vector3D.CrossProduct(AxisY, CurrentUpVector)
-        Dim RotAngle As Double = Math.Acos(Vector3D.DotProduct(AxisY, RotAxis)) / Math.PI * 180
+        Dim RotAngle As Double = Vector3D.AngleBetween(AxisY, CurrentUpVector)
 
         If RotAxis.X <> 0 Or RotAxis.Y <> 0 Or RotAxis.Z <> 0 Then
             If RotAngle <> 0 Then
@@ -517,13 +519,11 @@ Partial Public Class f
 #Region " Viewport Transformations "
 
     Private Function FindDisplayedCenter(ByRef Max As System.Windows.Media.Media3D.Point3D, ByRef Min As System.Windows.Media.Media3D.Point3D) As System.Windows.Media.Media3D.Point3D
-        ' When Vertices is Nothing or empty, and also for exactly one vertex, the function returns
-        ' the default Point3D, the origin. With one vertex, Max and Min stay as the caller passed
-        ' them.
+        ' When Vertices is Nothing or empty, the function returns the default Point3D, the origin.
         If Vertices Is Nothing OrElse Vertices.Count = 0 Then
             Max = New Point3D
             Min = New Point3D
-        ElseIf Vertices.Count > 1 Then
+        ElseIf Vertices.Count >= 1 Then
             Dim StartPt As Integer
             For i As Integer = 0 To Vertices.Count - 1
                 ' The first vertex flagged VertUsed seeds both Max and Min, so unused vertices
