@@ -91,11 +91,11 @@ Partial Public Class f
             MsgBox("Byte Length not valid")
             Return Nothing
         End If
-        HeadStr &= (",S=" & Format(GridSize, "0.0###########"))
+        HeadStr &= (",S=" & GridSize.ToString("0.0###########", System.Globalization.CultureInfo.InvariantCulture))
 
 
         Dim Vertex1 As New List(Of Char)
-        Dim VertexIndex As New Dictionary(Of Char(), Integer)
+        Dim VertexIndex As New Dictionary(Of String, Integer)
         ' Maps each original vertex index to its position in the written vertex block; face
         ' indices for formats 1 to 3 are rewritten through it.
         Dim NewVertIndex As New Dictionary(Of Integer, Integer)
@@ -127,7 +127,7 @@ Partial Public Class f
                 If VertexIndex.TryGetValue(tmpTxt, tmpInt) Then
                     NewVertIndex.Add(i, tmpInt)
                 Else
-                    VertexIndex.Add(tmpTxt, i)
+                    VertexIndex.Add(tmpTxt, VertIndex)
                     NewVertIndex.Add(i, VertIndex)
                     VertIndex += 1
                     For l = 0 To 5
@@ -163,7 +163,7 @@ Partial Public Class f
                 If VertexIndex.TryGetValue(tmpTxt, tmpInt) Then
                     NewVertIndex.Add(i, tmpInt)
                 Else
-                    VertexIndex.Add(tmpTxt, i)
+                    VertexIndex.Add(tmpTxt, VertIndex)
                     NewVertIndex.Add(i, VertIndex)
                     VertIndex += 1
                     For l = 0 To 2
@@ -203,7 +203,7 @@ Partial Public Class f
                 If VertexIndex.TryGetValue(tmpTxt, tmpInt) Then
                     NewVertIndex.Add(i, tmpInt)
                 Else
-                    VertexIndex.Add(tmpTxt, i)
+                    VertexIndex.Add(tmpTxt, VertIndex)
                     NewVertIndex.Add(i, VertIndex)
                     VertIndex += 1
                     For l = 0 To 8
