@@ -121,7 +121,8 @@ Partial Public Class f
             SW.Write("26       0       0       1" & Space(8 - VolMesh.Vertex.Length.ToString.Length) & VolMesh.Vertex.Length.ToString & Space(8 - m.ToString.Length) & m.ToString & "       0       0      -1") : SW.Write(CR)
 
             ' The date is written as month/day/year followed by the time.
-            SW.Write(Format$(Now.Month, "00") & "/" & Format$(Now.Day, "00") & "/" & Format$(Now.Year, "0000") & "  " & Format$(Now.Hour, "00") & ":" & Format$(Now.Minute, "00") & ":" & Format$(Now.Second, "00") & "      3.0") : SW.Write(CR)
+            Dim NowT As Date = Now
+            SW.Write(Format$(NowT.Month, "00") & "/" & Format$(NowT.Day, "00") & "/" & Format$(NowT.Year, "0000") & "  " & Format$(NowT.Hour, "00") & ":" & Format$(NowT.Minute, "00") & ":" & Format$(NowT.Second, "00") & "      3.0") : SW.Write(CR)
         End If
         StatusUpdate("", False)
 
@@ -171,7 +172,7 @@ Partial Public Class f
         End If
         StatusUpdate("", False)
 
-        If SaveStep = -1 Or SaveStep = 2 Then
+        If (SaveStep = -1 Or SaveStep = 2) AndAlso Not VolMesh.Element Is Nothing Then
             m = 0
             For n = 0 To VolMesh.Element.Length - 1
                 ' Linear types write every index. For the types that set MM below, only the first
@@ -208,7 +209,7 @@ Partial Public Class f
                         k = 5
                         i = 4
                         If Midsides Then MM = 3
-                    Case 314
+                    Case 313, 314
                         k = 9
                         i = 5
                         If Midsides Then MM = 5
@@ -326,7 +327,7 @@ Partial Public Class f
                 Next n
 
                 'Volume zones
-                If VolumeZones Then
+                If VolumeZones AndAlso Not VolMesh.Element Is Nothing Then
                     Dim ZoneGenericName As String
                     ' Every name index gets a volume zone. An empty name becomes "BODY" followed
                     ' by its index, and unlike face zone names it is not upper-cased.
@@ -338,8 +339,8 @@ Partial Public Class f
                         End If
                         m = 0
                         For i = 0 To VolMesh.Element.Length - 1
-                            ' An element belongs to volume zone n when its ID equals n.
-                            If VolMesh.Element(i).ID = n Then m = m + 1
+                            ' An element written in step 2 belongs to volume zone n when its ID equals n.
+                            If VolMesh.Element(i).ID = n And (VolMesh.Element(i).Type >= 34 Or SurfaceElements) Then m = m + 1
                         Next
 
                         MaxZone = MaxZone + 1
@@ -352,8 +353,10 @@ Partial Public Class f
 
                         'suddivido la sequenza di Elementi in piu' righe da 80 caratteri (max)
                         ZoneName = ""
+                        Dim ElemNo As Integer = 0
                         For i = 0 To VolMesh.Element.Length - 1
-                            If VolMesh.Element(i).ID = n Then
+                            If VolMesh.Element(i).Type >= 34 Or SurfaceElements Then ElemNo = ElemNo + 1
+                            If VolMesh.Element(i).ID = n And (VolMesh.Element(i).Type >= 34 Or SurfaceElements) Then
                                 Dim ZoneTypeID As String = "  "
                                 Select Case VolMesh.Element(i).Type
                                     Case 34, 310
@@ -371,7 +374,7 @@ Partial Public Class f
                                         ' header stays as it is.
                                         Exit For
                                 End Select
-                                ZoneName = ZoneName & "      " & ZoneTypeID & Space(8 - (i + 1).ToString.Length) & (i + 1).ToString
+                                ZoneName = ZoneName & "      " & ZoneTypeID & Space(8 - ElemNo.ToString.Length) & ElemNo.ToString
                             End If
                         Next i
                         Select Case ZoneName.Length Mod 80
@@ -401,6 +404,7 @@ Partial Public Class f
         If SaveStep = -1 Or SaveStep = 5 Then
             SW.Write("99       0       0       1       0       0       0       0       0")
             SW.Write(CR)
+            SW.Flush()
             StatusUpdate(LANG.Translate("Wrote", " ") & SW.BaseStream.Length.ToString & " " & LANG.Translate("bytes"), True)
         End If
 
