@@ -142,9 +142,12 @@ Partial Public Class f
                     d = .Normal.X * V0Point.X + .Normal.Y * V0Point.Y + .Normal.Z * V0Point.Z
                     'Calculate plane sphere intersection data for the feature
                     SphereData(BodyIndex).Center(FeatureIndex) = Bodies(BodyIndex).Feature(FeatureIndex).Centroid
-                    ' The radius is the distance from the centroid to the first end of edge 0.
+                    ' The radius is the largest distance from the centroid to the ends of edges 0 and 1.
                     FeatureCentroid = Point3D.Subtract(Vertices(Edges(.Edge(0)).P(0)).Location, SphereData(BodyIndex).Center(FeatureIndex))
                     dist = FeatureCentroid.Length
+                    dist = Math.Max(dist, Point3D.Subtract(Vertices(Edges(.Edge(0)).P(1)).Location, SphereData(BodyIndex).Center(FeatureIndex)).Length)
+                    dist = Math.Max(dist, Point3D.Subtract(Vertices(Edges(.Edge(1)).P(0)).Location, SphereData(BodyIndex).Center(FeatureIndex)).Length)
+                    dist = Math.Max(dist, Point3D.Subtract(Vertices(Edges(.Edge(1)).P(1)).Location, SphereData(BodyIndex).Center(FeatureIndex)).Length)
                     SphereData(BodyIndex).Radius(FeatureIndex) = dist
                 End With
                 With Features(BodyIndex)
@@ -177,7 +180,10 @@ Partial Public Class f
             MaxProcessors = 1
             ParallelProcess = False
         End If
-        If MaxProcessors <= 1 Then ParallelProcess = False      ' one or less Edge segments are non-parallel
+        If MaxProcessors <= 1 Then      ' one or less Edge segments are non-parallel
+            ParallelProcess = False
+            MaxProcessors = 1
+        End If
 
         ' Set up the parallel processing
         ParallelSegments = MaxProcessors * 100          ' Number of processes to be run at one time.
@@ -467,14 +473,17 @@ Partial Public Class f
                             ' get value for the edge
                             Vertex_A = Vertices(Edges(.Edge(EdgeElement)).P(0)).Location
                             LineComp = Point3D.Subtract(Vertices(Edges(.Edge(EdgeElement)).P(1)).Location, Vertex_A)
-                            ' Directions are compared after rounding to 7 decimals. Only edges
-                            ' pointing the same way take the collinear branch; opposite or
-                            ' different directions go to the crossing solve in the Else branch.
+                            ' Directions are compared after rounding to 7 decimals. Edges
+                            ' pointing the same or the opposite way take the collinear branch;
+                            ' other directions go to the crossing solve in the Else branch.
                             LineNormalized = LineComp.Length
                             ' if the vectors are parallel, find out it they are the same vector
-                            If Round(LineComp.X / LineNormalized, 7) = Round(LineVector.X / dist, 7) AndAlso _
+                            If (Round(LineComp.X / LineNormalized, 7) = Round(LineVector.X / dist, 7) AndAlso _
                                Round(LineComp.Y / LineNormalized, 7) = Round(LineVector.Y / dist, 7) AndAlso _
-                               Round(LineComp.Z / LineNormalized, 7) = Round(LineVector.Z / dist, 7) Then
+                               Round(LineComp.Z / LineNormalized, 7) = Round(LineVector.Z / dist, 7)) OrElse _
+                               (Round(-LineComp.X / LineNormalized, 7) = Round(LineVector.X / dist, 7) AndAlso _
+                               Round(-LineComp.Y / LineNormalized, 7) = Round(LineVector.Y / dist, 7) AndAlso _
+                               Round(-LineComp.Z / LineNormalized, 7) = Round(LineVector.Z / dist, 7)) Then
                                 Vertex_b = Vertices(Edges(.Edge(EdgeElement)).P(1)).Location
 
                                 ' see if the edge points intersect the feature
@@ -650,26 +659,26 @@ Partial Public Class f
                                             If UseZ Then    ' solve for y and chaeck that  
                                                 If LineVector.Y <> 0 Then
                                                     Dy = (Vertex_A.Y + Dx * LineComp.Y - V0.Y) / LineVector.Y
-                                                    If (Vertex_A.Z + Dx * LineComp.Z) <> (V0.Z + Dy * LineVector.Z) Then Dy = -1
+                                                    If Round(Vertex_A.Z + Dx * LineComp.Z, 7) <> Round(V0.Z + Dy * LineVector.Z, 7) Then Dy = -1
                                                 Else
                                                     Dy = (Vertex_A.Z + Dx * LineComp.Z - V0.Z) / LineVector.Z
-                                                    If (Vertex_A.Y + Dx * LineComp.Y) <> (V0.Y + Dy * LineVector.Y) Then Dy = -1
+                                                    If Round(Vertex_A.Y + Dx * LineComp.Y, 7) <> Round(V0.Y + Dy * LineVector.Y, 7) Then Dy = -1
                                                 End If
                                             ElseIf UseY Then
                                                 If LineVector.X <> 0 Then
                                                     Dy = (Vertex_A.X + Dx * LineComp.X - V0.X) / LineVector.X
-                                                    If (Vertex_A.Z + Dx * LineComp.Z) <> (V0.Z + Dy * LineVector.Z) Then Dy = -1
+                                                    If Round(Vertex_A.Z + Dx * LineComp.Z, 7) <> Round(V0.Z + Dy * LineVector.Z, 7) Then Dy = -1
                                                 Else
                                                     Dy = (Vertex_A.Z + Dx * LineComp.Z - V0.Z) / LineVector.Z
-                                                    If (Vertex_A.X + Dx * LineComp.X) <> (V0.X + Dy * LineVector.X) Then Dy = -1
+                                                    If Round(Vertex_A.X + Dx * LineComp.X, 7) <> Round(V0.X + Dy * LineVector.X, 7) Then Dy = -1
                                                 End If
                                             ElseIf UseX Then
                                                 If LineVector.X <> 0 Then
                                                     Dy = (Vertex_A.X + Dx * LineComp.X - V0.X) / LineVector.X
-                                                    If (Vertex_A.Y + Dx * LineComp.Y) <> (V0.Y + Dy * LineVector.Y) Then Dy = -1
+                                                    If Round(Vertex_A.Y + Dx * LineComp.Y, 7) <> Round(V0.Y + Dy * LineVector.Y, 7) Then Dy = -1
                                                 Else
                                                     Dy = (Vertex_A.Y + Dx * LineComp.Y - V0.Y) / LineVector.Y
-                                                    If (Vertex_A.X + Dx * LineComp.X) <> (V0.X + Dy * LineVector.X) Then Dy = -1
+                                                    If Round(Vertex_A.X + Dx * LineComp.X, 7) <> Round(V0.X + Dy * LineVector.X, 7) Then Dy = -1
                                                 End If
                                             End If
                                             If Dy > 0 AndAlso Dy < 1 Then           ' is Dy still between 0 and 1?
@@ -683,28 +692,28 @@ Partial Public Class f
                                         ' another coordinate and then checked.
                                         If Dy > 0 AndAlso Dy < 1 Then          ' if it is between 0 and 1, see in the distances comp to the line dist are the same
                                             If UseZ Then    ' solve for y and chaeck that  
-                                                If LineVector.Y <> 0 Then
+                                                If LineComp.Y <> 0 Then
                                                     Dx = (V0.Y + Dy * LineVector.Y - Vertex_A.Y) / LineComp.Y
-                                                    If (Vertex_A.Z + Dx * LineComp.Z) <> (V0.Z + Dy * LineVector.Z) Then Dx = -1
+                                                    If Round(Vertex_A.Z + Dx * LineComp.Z, 7) <> Round(V0.Z + Dy * LineVector.Z, 7) Then Dx = -1
                                                 Else
                                                     Dx = (V0.Z + Dy * LineVector.Z - Vertex_A.Z) / LineComp.Z
-                                                    If (Vertex_A.Y + Dx * LineComp.Y) <> (V0.Y + Dy * LineVector.Y) Then Dx = -1
+                                                    If Round(Vertex_A.Y + Dx * LineComp.Y, 7) <> Round(V0.Y + Dy * LineVector.Y, 7) Then Dx = -1
                                                 End If
                                             ElseIf UseY Then
-                                                If LineVector.X <> 0 Then
+                                                If LineComp.X <> 0 Then
                                                     Dx = (V0.X + Dy * LineVector.X - Vertex_A.X) / LineComp.X
-                                                    If (Vertex_A.Z + Dx * LineComp.Z) <> (V0.Z + Dy * LineVector.Z) Then Dx = -1
+                                                    If Round(Vertex_A.Z + Dx * LineComp.Z, 7) <> Round(V0.Z + Dy * LineVector.Z, 7) Then Dx = -1
                                                 Else
                                                     Dx = (V0.Z + Dy * LineVector.Z - Vertex_A.Z) / LineComp.Z
-                                                    If (Vertex_A.X + Dx * LineComp.X) <> (V0.X + Dy * LineVector.X) Then Dx = -1
+                                                    If Round(Vertex_A.X + Dx * LineComp.X, 7) <> Round(V0.X + Dy * LineVector.X, 7) Then Dx = -1
                                                 End If
                                             ElseIf UseX Then
-                                                If LineVector.X <> 0 Then
+                                                If LineComp.X <> 0 Then
                                                     Dx = (V0.X + Dy * LineVector.X - Vertex_A.X) / LineComp.X
-                                                    If (Vertex_A.Y + Dx * LineComp.Y) <> (V0.Y + Dy * LineVector.Y) Then Dx = -1
+                                                    If Round(Vertex_A.Y + Dx * LineComp.Y, 7) <> Round(V0.Y + Dy * LineVector.Y, 7) Then Dx = -1
                                                 Else
                                                     Dx = (V0.Y + Dy * LineVector.Y - Vertex_A.Y) / LineComp.Y
-                                                    If (Vertex_A.X + Dx * LineComp.X) <> (V0.X + Dy * LineVector.X) Then Dx = -1
+                                                    If Round(Vertex_A.X + Dx * LineComp.X, 7) <> Round(V0.X + Dy * LineVector.X, 7) Then Dx = -1
                                                 End If
                                             End If
                                             If Dx > 0 AndAlso Dx < 1 Then           ' is Dx still between 0 and 1?
