@@ -25,6 +25,7 @@ Partial Public Class f
         Try
             LANG.AutoTranslate()
         Catch ex As Exception
+            MsgBox(LANG.Translate("Error", ": ") & ex.Message)
 
         End Try
     End Sub
