@@ -50,6 +50,7 @@ Partial Public Class f
 
             ' Every line must hold one point that Point3D.Parse accepts. No blank or comment lines
             ' are skipped, so such a line raises an exception and ends the import.
+            Try
             Do
                 DataStr = fstr.ReadLine
                 ' Point3D.Parse uses the invariant culture, so coordinates in the file need '.'
@@ -57,7 +58,9 @@ Partial Public Class f
                 v.Add(System.Windows.Media.Media3D.Point3D.Parse(DataStr))
 
             Loop Until fstr.EndOfStream
-            fstr.Close()
+            Finally
+                fstr.Close()
+            End Try
 
             ReDim PointSet(v.Count - 1)
             v.CopyTo(PointSet)
@@ -415,6 +418,19 @@ Partial Public Class f
                         Next
                         fstr.WriteLine()
 
+                    ' Pyramid faces are four triangles meeting at vertex 4, then the quad base
+                    ' 0-3-2-1.
+                    Case eMeshType.eT4_Pyramid
+                        For Each fi As Integer() In New Integer()() {New Integer() {0, 1, 4}, New Integer() {1, 2, 4},
+                                                                      New Integer() {2, 3, 4}, New Integer() {0, 4, 3},
+                                                                      New Integer() {0, 3, 2, 1}}
+                            fstr.Write("f")
+                            For j = 0 To fi.Length - 1
+                                fstr.Write(" " + VolMesh.Element(i).VIndices(fi(j)).ToString())
+                            Next
+                            fstr.WriteLine()
+                        Next
+
                     ' Wedge faces are three quads joining the two triangle ends (0-1-2 and 3-4-5),
                     ' then the two end triangles.
                     Case eMeshType.eT6_Wedge
@@ -512,6 +528,7 @@ Partial Public Class f
             End With
         Next
 
+        fstr.Flush()
         StatusUpdate(LANG.Translate("Wrote", " ") + fstr.BaseStream.Length.ToString() + " " + LANG.Translate("bytes"), True)
 
         fstr.Close()
