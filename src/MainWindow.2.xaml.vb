@@ -59,10 +59,10 @@ Partial Public Class f
 
             Try
                 If _DesignLicenseOK OrElse _FELicenseOK Then
-                    ' A command line with more than one space-separated token means arguments
-                    ' were passed. The window stays invisible until startup finishes and
-                    ' Opacity is set back to 1 further down.
-                    Dim t() As String = Environment.CommandLine.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+                    ' A command line with more than one argument, the program path included,
+                    ' means arguments were passed. The window stays invisible until startup
+                    ' finishes and Opacity is set back to 1 further down.
+                    Dim t() As String = Environment.GetCommandLineArgs()
                     If t.Length > 1 Then
                         Me.Opacity = 0
                     End If
@@ -185,6 +185,7 @@ Partial Public Class f
             Catch ex As Exception
                 ErrorHandling(ex.Message, "Loading", ex)
                 Me.Close()
+                Exit Sub
             End Try
 
             AppErrs.FnPt = 18
@@ -546,6 +547,7 @@ Partial Public Class f
                 Catch ex2 As Exception
                 End Try
 
+                Me.Cursor = Nothing
                 MsgBox("Failed to compare user language. Using English as default")
             End Try
         End If
