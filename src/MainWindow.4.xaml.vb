@@ -77,7 +77,7 @@ Partial Public Class f
             ' Any error here is ignored, because the outcome has already been reported to the
             ' user.
             Try
-                My.Computer.FileSystem.DeleteFile(ConLoc, Microsoft.VisualBasic.FileIO.UIOption.OnlyErrorDialogs, Microsoft.VisualBasic.FileIO.RecycleOption.DeletePermanently)
+                If ConDel Then My.Computer.FileSystem.DeleteFile(ConLoc, Microsoft.VisualBasic.FileIO.UIOption.OnlyErrorDialogs, Microsoft.VisualBasic.FileIO.RecycleOption.DeletePermanently)
             Catch ex As Exception
 
             End Try
@@ -488,6 +488,7 @@ Partial Public Class f
             If Single.TryParse(LANG.FileVersion, langVerCheck) Then
                 If langVerCheck < AppInfo.AppNum Then
                     If MsgBox("Neue Sprach-Datei herunterladen?", MsgBoxStyle.YesNo, "Alte Sprach-Datei gefunden") = MsgBoxResult.Yes Then
+                        Dim RestoreOldLang As Boolean = False
                         Try
                             Dim DLanguage As New WebClient
 
@@ -497,9 +498,11 @@ Partial Public Class f
                                 ' "lang_OLD.xml". If that name already exists, RenameFile throws
                                 ' and the user sees "Fehlgeschlagen".
                                 My.Computer.FileSystem.RenameFile(AppInfo.AppPath & AppInfo.LangFileName, Mid(AppInfo.LangFileName, 1, Len(AppInfo.LangFileName) - 4) & "_OLD.xml")
+                                RestoreOldLang = True
                             End If
                             Me.Cursor = Cursors.Wait
                             DLanguage.DownloadFile(AppInfo.OnlineLanguageFiles(0), AppInfo.AppPath & AppInfo.LangFileName)
+                            RestoreOldLang = False
                             Me.Cursor = Nothing
                             AppInfo.SelLang = "GER"
 
@@ -514,6 +517,14 @@ Partial Public Class f
                                 Exit Sub
                             End Try
                         Catch ex As Exception
+                            Me.Cursor = Nothing
+                            If RestoreOldLang Then
+                                Try
+                                    If My.Computer.FileSystem.FileExists(AppInfo.AppPath & AppInfo.LangFileName) Then My.Computer.FileSystem.DeleteFile(AppInfo.AppPath & AppInfo.LangFileName)
+                                    My.Computer.FileSystem.RenameFile(AppInfo.AppPath & Mid(AppInfo.LangFileName, 1, Len(AppInfo.LangFileName) - 4) & "_OLD.xml", AppInfo.LangFileName)
+                                Catch exx As Exception
+                                End Try
+                            End If
                             MsgBox("Fehlgeschlagen", MsgBoxStyle.Critical)
                         End Try
                     End If
