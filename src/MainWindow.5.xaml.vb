@@ -330,6 +330,8 @@ Partial Public Class f
                         AppErrs.FnPt = 4
                     End If
                 Catch e As Exception
+                    GDMLBod.Solids = Nothing
+                    Throw
                 End Try
 
                 AppErrs.FnPt = 5
