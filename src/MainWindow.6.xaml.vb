@@ -465,7 +465,7 @@ Partial Public Class f
                 RefreshDisplayData()
 
                 AppErrs.FnPt = 6
-                .HeaderUpdate = "Inflate " & Bodies(_SelBody).Name
+                .HeaderUpdate = "Inflate " & If(_SelBody >= 0, Bodies(_SelBody).Name, "")
                 .SetUnits = CFG.WorkUnits
                 .Show()
 
@@ -625,9 +625,8 @@ Partial Public Class f
             Dim edgeOrder(Edges.Length - 1) As Integer
             For x = 0 To Edges.Length - 1
                 Dim vect As Vector3D = Point3D.Subtract(Vertices(Edges(x).P(0)).Location, Vertices(Edges(x).P(1)).Location)
-                ' Squared lengths are stored and printed, so an edge of length 0.5 is reported as
-                ' 0.25.
-                lengthArray(x) = CSng(vect.LengthSquared)
+                ' Edge lengths are stored and printed as distances.
+                lengthArray(x) = CSng(vect.Length)
                 edgeOrder(x) = x
             Next
             ' Sorting the keys carries the edge indices along, so edgeOrder(x) is always the edge
