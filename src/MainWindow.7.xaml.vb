@@ -73,17 +73,17 @@ Partial Public Class f
                 Case "DL", "D", "LD"
                     ' Each number is tried as written, then with the dot swapped for a comma. If
                     ' both fail the part becomes 0, so "D,x,1,abc,0" gives the direction (1,0,0).
-                    If Not Double.TryParse(DefParts(2), P1.X) Then
+                    If Not Double.TryParse(DefParts(2), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, P1.X) Then
                         If Not Double.TryParse(DefParts(2).Replace(".", ","), P1.X) Then
                             P1.X = 0
                         End If
                     End If
-                    If Not Double.TryParse(DefParts(3), P1.Y) Then
+                    If Not Double.TryParse(DefParts(3), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, P1.Y) Then
                         If Not Double.TryParse(DefParts(3).Replace(".", ","), P1.Y) Then
                             P1.Y = 0
                         End If
                     End If
-                    If Not Double.TryParse(DefParts(4), P1.Z) Then
+                    If Not Double.TryParse(DefParts(4), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, P1.Z) Then
                         If Not Double.TryParse(DefParts(4).Replace(".", ","), P1.Z) Then
                             P1.Z = 0
                         End If
@@ -98,24 +98,24 @@ Partial Public Class f
                 ' Needs five fields for the position. Range is read only when a sixth is present,
                 ' and attenuation only when there are at least eight.
                 Case "PL", "P", "LP"
-                    If Not Double.TryParse(DefParts(2), P2.X) Then
+                    If Not Double.TryParse(DefParts(2), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, P2.X) Then
                         If Not Double.TryParse(DefParts(2).Replace(".", ","), P2.X) Then
                             P2.X = 0
                         End If
                     End If
-                    If Not Double.TryParse(DefParts(3), P2.Y) Then
+                    If Not Double.TryParse(DefParts(3), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, P2.Y) Then
                         If Not Double.TryParse(DefParts(3).Replace(".", ","), P2.Y) Then
                             P2.Y = 0
                         End If
                     End If
-                    If Not Double.TryParse(DefParts(4), P2.Z) Then
+                    If Not Double.TryParse(DefParts(4), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, P2.Z) Then
                         If Not Double.TryParse(DefParts(4).Replace(".", ","), P2.Z) Then
                             P2.Z = 0
                         End If
                     End If
                     Dim pl As New Media3D.PointLight(ThisColor, P2)
                     If DefParts.Length >= 6 Then
-                        If Not Double.TryParse(DefParts(5), pl.Range) Then
+                        If Not Double.TryParse(DefParts(5), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, pl.Range) Then
                             If Not Double.TryParse(DefParts(5).Replace(".", ","), pl.Range) Then
                                 ' An unreadable range falls back to 1, not to the WPF default.
                                 pl.Range = 1
@@ -124,7 +124,7 @@ Partial Public Class f
                     End If
                     If DefParts.Length >= 8 Then
                         Dim dVal As Double
-                        If Not Double.TryParse(DefParts(7), dVal) Then
+                        If Not Double.TryParse(DefParts(7), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, dVal) Then
                             If Not Double.TryParse(DefParts(7).Replace(".", ","), dVal) Then
                                 dVal = 1
                             End If
@@ -140,13 +140,14 @@ Partial Public Class f
                             pl.QuadraticAttenuation = dVal
                         End If
                     End If
-                    ' The same light object is added to both groups, with its Color changed
-                    ' between the two Adds.
+                    ' With stereo on, the left group gets the light in LColor and the stereo
+                    ' group gets a copy in RColor.
                     If _3DEnabled = False Then
                         Group3D.Children.Add(pl)
                     Else
                         pl.Color = LColor
                         Group3D.Children.Add(pl)
+                        pl = pl.Clone()
                         pl.Color = RColor
                         Group3D_Stereo.Children.Add(pl)
                     End If
@@ -154,38 +155,38 @@ Partial Public Class f
                 ' Needs all thirteen fields (indexes 0 to 12). Unlike the point light, range and
                 ' attenuation are read without a length check.
                 Case "SL", "S", "LS"
-                    If Not Double.TryParse(DefParts(2), P2.X) Then
+                    If Not Double.TryParse(DefParts(2), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, P2.X) Then
                         If Not Double.TryParse(DefParts(2).Replace(".", ","), P2.X) Then
                             P2.X = 0
                         End If
                     End If
-                    If Not Double.TryParse(DefParts(3), P2.Y) Then
+                    If Not Double.TryParse(DefParts(3), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, P2.Y) Then
                         If Not Double.TryParse(DefParts(3).Replace(".", ","), P2.Y) Then
                             P2.Y = 0
                         End If
                     End If
-                    If Not Double.TryParse(DefParts(4), P2.Z) Then
+                    If Not Double.TryParse(DefParts(4), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, P2.Z) Then
                         If Not Double.TryParse(DefParts(4).Replace(".", ","), P2.Z) Then
                             P2.Z = 0
                         End If
                     End If
-                    If Not Double.TryParse(DefParts(8), P1.X) Then
+                    If Not Double.TryParse(DefParts(8), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, P1.X) Then
                         If Not Double.TryParse(DefParts(8).Replace(".", ","), P1.X) Then
                             P1.X = 0
                         End If
                     End If
-                    If Not Double.TryParse(DefParts(9), P1.Y) Then
+                    If Not Double.TryParse(DefParts(9), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, P1.Y) Then
                         If Not Double.TryParse(DefParts(9).Replace(".", ","), P1.Y) Then
                             P1.Y = 0
                         End If
                     End If
-                    If Not Double.TryParse(DefParts(10), P1.Z) Then
+                    If Not Double.TryParse(DefParts(10), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, P1.Z) Then
                         If Not Double.TryParse(DefParts(10).Replace(".", ","), P1.Z) Then
                             P1.Z = 0
                         End If
                     End If
                     Dim InnerCone As Double
-                    If Not Double.TryParse(DefParts(11), InnerCone) Then
+                    If Not Double.TryParse(DefParts(11), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, InnerCone) Then
                         If Not Double.TryParse(DefParts(11).Replace(".", ","), InnerCone) Then
                             ' An unreadable cone angle falls back to 1; WPF takes the cone angles
                             ' in degrees.
@@ -193,22 +194,22 @@ Partial Public Class f
                         End If
                     End If
                     Dim OuterCone As Double
-                    If Not Double.TryParse(DefParts(12), OuterCone) Then
+                    If Not Double.TryParse(DefParts(12), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, OuterCone) Then
                         If Not Double.TryParse(DefParts(12).Replace(".", ","), OuterCone) Then
                             OuterCone = 1
                         End If
                     End If
                     ' Argument order is color, position, direction, outer cone angle, inner cone
                     ' angle.
-                    Dim sl As New Media3D.SpotLight(ThisColor, P2, P1, InnerCone, OuterCone)
+                    Dim sl As New Media3D.SpotLight(ThisColor, P2, P1, OuterCone, InnerCone)
                     Dim dRange As Double
-                    If Not Double.TryParse(DefParts(5), dRange) Then
+                    If Not Double.TryParse(DefParts(5), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, dRange) Then
                         If Not Double.TryParse(DefParts(5).Replace(".", ","), dRange) Then
                             dRange = 1
                         End If
                     End If
                     Dim dAttenuationValue As Double
-                    If Not Double.TryParse(DefParts(7), dAttenuationValue) Then
+                    If Not Double.TryParse(DefParts(7), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, dAttenuationValue) Then
                         If Not Double.TryParse(DefParts(7).Replace(".", ","), dAttenuationValue) Then
                             dAttenuationValue = 1
                         End If
@@ -228,6 +229,7 @@ Partial Public Class f
                     Else
                         sl.Color = LColor
                         Group3D.Children.Add(sl)
+                        sl = sl.Clone()
                         sl.Color = RColor
                         Group3D_Stereo.Children.Add(sl)
                     End If
