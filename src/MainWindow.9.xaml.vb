@@ -68,7 +68,7 @@ Partial Public Class f
             ' The walk continues only while the first five header bytes equal one of these
             ' entries. Contains on the array compares exactly and case-sensitively, whatever
             ' Option Compare says, and "part " must include its trailing space.
-            Dim SuppFormats() As String = {"tria3", "quad4", "tetra", "pyram", "penta", "hexa8", "nface", "part "}
+            Dim SuppFormats() As String = {"tria3", "tria6", "quad4", "quad8", "tetra", "pyram", "penta", "hexa8", "nface", "part "}
             Me.Cursor = Cursors.Wait
 
             ' SURFACESONLY keeps surfaces only. TOSURFACE and any unlisted mode keep surfaces and
@@ -385,14 +385,13 @@ Partial Public Class f
                         Try
                             ' Growth rule: an array of more than one slot is extended by this
                             ' block's count, and a missing one is sized for it. An array of one
-                            ' slot or none is not appended to but sized or replaced for this block
-                            ' alone.
+                            ' slot is sized to hold the elements stored so far plus this block.
                             If VolMesh.Element IsNot Nothing AndAlso VolMesh.Element.Length > 1 Then
                                 ReDim Preserve VolMesh.Element(VolMesh.Element.Length - 1 + TetCount)
                             ElseIf VolMesh.Element Is Nothing Then
                                 VolMesh.SizeElementArray(TetCount - 1)
                             Else
-                                VolMesh = New Mesh(TetCount - 1)
+                                ReDim Preserve VolMesh.Element(CurrentIndex + TetCount - 1)
                             End If
                         Catch ex As Exception
                             VolMesh = New Mesh(TetCount - 1)
@@ -490,7 +489,7 @@ Partial Public Class f
                             ElseIf VolMesh.Element Is Nothing Then
                                 VolMesh.SizeElementArray(PyrCount - 1)
                             Else
-                                ReDim Preserve VolMesh.Element(PyrCount - 1)
+                                ReDim Preserve VolMesh.Element(CurrentIndex + PyrCount - 1)
                             End If
                         Catch ex As Exception
                             VolMesh = New Mesh(PyrCount - 1)
@@ -575,7 +574,7 @@ Partial Public Class f
                             ElseIf VolMesh.Element Is Nothing Then
                                 VolMesh.SizeElementArray(PntaCount - 1)
                             Else
-                                ReDim Preserve VolMesh.Element(PntaCount - 1)
+                                ReDim Preserve VolMesh.Element(CurrentIndex + PntaCount - 1)
                             End If
                         Catch ex As Exception
                             VolMesh.Element = New Elements(PntaCount - 1) {}
@@ -645,7 +644,7 @@ Partial Public Class f
                     If HaveElems = False Then
                         VNodePos = VElemPos + 84 + 1   'The 80 is a common start to a line
                     Else
-                        VNodePos = VElemPos + 84 + 1 + HexaCount * 8
+                        VNodePos = VElemPos + 84 + 1 + HexaCount * 4
                     End If
 
                     ' Each hexa is eight 4-byte indices, 32 bytes, so 2 hexas span 64 bytes. This
@@ -660,7 +659,7 @@ Partial Public Class f
                             ElseIf VolMesh.Element Is Nothing Then
                                 VolMesh.SizeElementArray(HexaCount - 1)
                             Else
-                                ReDim Preserve VolMesh.Element(HexaCount - 1)
+                                ReDim Preserve VolMesh.Element(CurrentIndex + HexaCount - 1)
                             End If
                         Catch ex As Exception
                             VolMesh = New Mesh(HexaCount - 1)
@@ -752,7 +751,7 @@ Partial Public Class f
                             ElseIf VolMesh.Element Is Nothing Then
                                 VolMesh.SizeElementArray(TriaCount - 1)
                             Else
-                                ReDim Preserve VolMesh.Element(TriaCount - 1)
+                                ReDim Preserve VolMesh.Element(CurrentIndex + TriaCount - 1)
                             End If
                         Catch ex As Exception
                             VolMesh = New Mesh(TriaCount - 1)
@@ -844,7 +843,7 @@ Partial Public Class f
                             ElseIf VolMesh.Element Is Nothing Then
                                 VolMesh.SizeElementArray(Tria6Count - 1)
                             Else
-                                ReDim Preserve VolMesh.Element(Tria6Count - 1)
+                                ReDim Preserve VolMesh.Element(CurrentIndex + Tria6Count - 1)
                             End If
                         Catch ex As Exception
                             VolMesh = New Mesh(Tria6Count - 1)
@@ -934,7 +933,7 @@ Partial Public Class f
                             ElseIf VolMesh.Element Is Nothing Then
                                 VolMesh.SizeElementArray(QuadCount - 1)
                             Else
-                                ReDim Preserve VolMesh.Element(QuadCount - 1)
+                                ReDim Preserve VolMesh.Element(CurrentIndex + QuadCount - 1)
                             End If
                         Catch ex As Exception
                             VolMesh = New Mesh(QuadCount - 1)
@@ -1023,7 +1022,7 @@ Partial Public Class f
                             ElseIf VolMesh.Element Is Nothing Then
                                 VolMesh.SizeElementArray(QuadCount - 1)
                             Else
-                                ReDim Preserve VolMesh.Element(QuadCount - 1)
+                                ReDim Preserve VolMesh.Element(CurrentIndex + QuadCount - 1)
                             End If
                         Catch ex As Exception
                             VolMesh = New Mesh(QuadCount - 1)
@@ -1365,6 +1364,10 @@ Partial Public Class f
 
         Catch ex As Exception
             StatusUpdate("Error: " + ex.Message, True)
+        Finally
+            If FELoad IsNot Nothing Then FELoad.Close()
+            If FELoadStream IsNot Nothing Then FELoadStream.Close()
+            Me.Cursor = Nothing
         End Try
     End Sub
 
