@@ -625,7 +625,7 @@ ContinueAction:
                     End If
 
                 Catch ex As Exception
-
+                    _CLcmd.WriteLine("Error running the decimation algorithm: " & ex.Message)
                 End Try
                 FnPt = 28
                 Try
