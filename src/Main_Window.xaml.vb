@@ -193,8 +193,9 @@ Partial Public Class f
             Dim vcData As Tuple(Of List(Of String), Boolean) = CType(CommandNames, Tuple(Of List(Of String), Boolean))
             Dim argList As New List(Of String)(vcData.Item1)
 
-            ' An empty name list returns before the cursor is set to Wait.
+            ' An empty name list restores the cursor and returns.
             If argList.Count = 0 Then
+                Cursor = Nothing
                 isInProcess = False
                 Return
             End If
@@ -238,6 +239,7 @@ Partial Public Class f
 
         ' An empty array, unlike Nothing, reports an invalid file.
         If useFileNames.Length = 0 Then
+            Cursor = Nothing
             StatusUpdate(LANG.Translate("File does not appear to be valid", "."), True)
             isInProcess = False
             Return
