@@ -944,8 +944,8 @@ Public Module modMeshClasses
 
         ''' <summary>
         ''' Keeps the caller's arrays, not copies, so the neighbor path writes into those elements
-        ''' and vertices. _meshIndex starts at 0 once per instance, and GetMeshFaces never resets
-        ''' it.
+        ''' and vertices. The dictionary overload of GetMeshFaces sets _meshIndex back to 0 on each
+        ''' call.
         ''' </summary>
         Public Sub New(ByRef Vertices() As Verts, ByRef Elements() As Elements, Optional ByVal GetInteriorFaces As Boolean = True, Optional UseDirectDictionaryMethod As Boolean = True)
             'Instantiates the MeshFaceSeparator
@@ -1031,6 +1031,7 @@ Public Module modMeshClasses
             End Try
 
             Try
+                _meshIndex = 0
                 errorI = 2
                 ' Starts at 2.2 slots per element. Example: 1,000 elements give an upper bound of
                 ' 2,200, which is 2,201 slots. ResizeFaceMeshes adds room when that runs out.
@@ -1172,6 +1173,11 @@ next_i:
                     ReDim Preserve _mf6(_meshIndex - 1)
                 Catch ex As Exception
                     MsgBox("Failed to resize from " & _mf6.Length & " to " & _meshIndex.ToString)
+                    If _showStat Then
+                        _statWin.Close()
+                        _statWin = Nothing
+                    End If
+                    Return Nothing
                 End Try
 
                 If _showStat Then UpdateStatus("Splitting " & Format(_meshIndex, "###,###,###,###,###") & " faces" & vbCrLf)
@@ -1189,6 +1195,10 @@ next_i:
                 Catch ex2 As Exception
                 End Try
                 MsgBox("Error: " & vbCrLf & ex.Message & vbCrLf & vbCrLf & "El Num=     " & i.ToString & vbCrLf & "fDict.Len=  " & _faceDictionary.Count & vbCrLf & "mshList.Len=" & _mf1.Count.ToString & vbCrLf & "Dictionary Use: " & resizing.ToString & vbCrLf & "Dict Limit: " & dictLimit)
+                If _showStat Then
+                    _statWin.Close()
+                    _statWin = Nothing
+                End If
                 Return Nothing
             End Try
 
@@ -1258,6 +1268,11 @@ next_i:
                 GC.Collect()
             Catch ex As Exception
                 MsgBox("Failed to generate lists: " & ex.Message & vbCrLf & "External Size: " & _intI.ToString & vbCrLf & "Internal Size: " & _extI.ToString)
+                If _showStat Then
+                    _statWin.Close()
+                    _statWin = Nothing
+                End If
+                Return Nothing
             End Try
 
             If _showStat Then
@@ -1306,6 +1321,7 @@ next_i:
                 useMultiProcs = False
                 MaxProcessors = 1
             End If
+            If MaxProcessors > 24 Then MaxProcessors = 24
             Dim ArrayStarts(MaxProcessors - 1), ArrayEnds(MaxProcessors - 1) As Integer
             If useMultiProcs Then
                 ' Splits the element positions into MaxProcessors inclusive ranges. Each range
@@ -1317,7 +1333,7 @@ next_i:
                 ArrayEnds(0) = bucket
                 For i = 1 To MaxProcessors - 1
                     ArrayStarts(i) = ArrayEnds(i - 1) + 1
-                    ArrayEnds(i) = ArrayStarts(i) + bucket
+                    ArrayEnds(i) = Math.Min(ArrayStarts(i) + bucket, _elements.Length - 1)
                 Next
                 ArrayEnds(ArrayEnds.Length - 1) = _elements.Length - 1
             End If
@@ -1531,7 +1547,10 @@ next_i:
                                 Dim neighborIndex As Integer = el.Neighbor(i)
                                 SetFaceData(el.Type, el.VIndices, myInc, i, e, neighborIndex)
                                 myInc += 1
-                                If myInc > _mf1.Length - 1 Then ResizeFaceMeshes()
+                                If myInc > _mf1.Length - 1 Then
+                                    _meshIndex = myInc
+                                    ResizeFaceMeshes()
+                                End If
                                 el.FaceUse(i) = True
                                 ' TagNeighborIndices turned each element's Tag into a map from a
                                 ' neighbor element to the face slot that faces it. Marking that
@@ -1707,6 +1726,7 @@ next_i:
         Private Sub SetFaceData(ByVal Type As Integer, ByVal VIndices() As Integer, ByVal Index As Integer, ByVal FaceNum As Integer, ByVal SourceElement As Integer, ByVal NeighborElement As Integer)
             Select Case Type
                 Case 34
+                    _mf4(Index) = -1
                     Select Case FaceNum
                         Case 0
                             _mf1(Index) = VIndices(0)
@@ -2536,9 +2556,11 @@ next_i:
                 Return _length
             End Get
             Set(ByVal value As Single)
-                X *= _length * value
-                Y *= _length * value
-                Z *= _length * value
+                Dim scale As Single = value / GetActualLength()
+                X *= scale
+                Y *= scale
+                Z *= scale
+                _length = GetActualLength()
             End Set
         End Property
 
