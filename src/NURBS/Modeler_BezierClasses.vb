@@ -150,6 +150,7 @@ Public Class Bezier
         Get
             ' recalc from PassThroughPoints
             Dim solution As Tuple(Of Integer, Point3D()) = SolveSplitCubicBezier(PassThroughPoints)
+            If solution Is Nothing Then Return Nothing
             _knots = solution.Item2
             Return _knots
         End Get
