@@ -310,7 +310,9 @@ Public Class PatchSeparator
         Dim maxAngle As Double = (MaxAngleDeviation / 180) * PI
 
         ' Nothing in gives Nothing out.
-        If Groups Is Nothing OrElse Groups(0) Is Nothing Then Return Nothing
+        If Groups Is Nothing Then Return Nothing
+        If Groups.Count = 0 Then Return NewGroups
+        If Groups(0) Is Nothing Then Return Nothing
 
         For n As Integer = 0 To Groups.Count - 1                                    '< for each group
             Dim newGroup As New List(Of Integer)
@@ -549,17 +551,20 @@ Public Class PatchSeparator
             Dim vect As Vector3D = _body.Feature(Group(i)).Normal
             If vect.X > MaxX Then
                 MaxX = vect.X
-            ElseIf vect.X < MinX Then
+            End If
+            If vect.X < MinX Then
                 MinX = vect.X
             End If
             If vect.Y > MaxY Then
                 MaxY = vect.Y
-            ElseIf vect.Y < MinY Then
+            End If
+            If vect.Y < MinY Then
                 MinY = vect.Y
             End If
             If vect.Z > MaxZ Then
                 MaxZ = vect.Z
-            ElseIf vect.Z < MinZ Then
+            End If
+            If vect.Z < MinZ Then
                 MinZ = vect.Z
             End If
         Next
@@ -805,6 +810,7 @@ Public Class PatchSeparator
                         If StartEdge.Count = 2 Then Exit For
                     End If
                 Next
+                If _edges(StartEdge.Item(0)).P(0) <> ends(0) AndAlso _edges(StartEdge.Item(0)).P(1) <> ends(0) Then StartEdge.Reverse()
                 AEDG1 = _edges(StartEdge.Item(0)).AssocFeats.ToArray
                 AEDG2 = _edges(StartEdge.Item(1)).AssocFeats.ToArray
                 If AEDG1 Is Nothing Then AEDG1 = New Integer() {-1, -1}
@@ -827,19 +833,21 @@ Public Class PatchSeparator
                 End If
                 Dim StartVertex As Integer = -1
                 For j As Integer = 0 To _body.Feature(Sourcefeat1).Edge.Length - 1
-                    ' ends(0) is chosen when it is the head of its edge as the feature orients it:
+                    ' ends(0) is chosen when it is the head of its start edge as the feature orients it:
                     ' P(1) when the edge is not flipped, P(0) when it is. Otherwise ends(1) is
                     ' tested the same way against the second start edge's feature.
-                    If (_edges(_body.Feature(Sourcefeat1).Edge(j)).P(0) = ends(0) AndAlso _body.Feature(Sourcefeat1).EdgeFlip(j) = True) OrElse _
-                        (_edges(_body.Feature(Sourcefeat1).Edge(j)).P(1) = ends(0) AndAlso _body.Feature(Sourcefeat1).EdgeFlip(j) = False) Then
+                    If _body.Feature(Sourcefeat1).Edge(j) = StartEdge(0) AndAlso _
+                        ((_edges(_body.Feature(Sourcefeat1).Edge(j)).P(0) = ends(0) AndAlso _body.Feature(Sourcefeat1).EdgeFlip(j) = True) OrElse _
+                        (_edges(_body.Feature(Sourcefeat1).Edge(j)).P(1) = ends(0) AndAlso _body.Feature(Sourcefeat1).EdgeFlip(j) = False)) Then
                         StartVertex = ends(0)
                         Exit For
                     End If
                 Next
                 If StartVertex = -1 Then
                     For j As Integer = 0 To _body.Feature(Sourcefeat2).Edge.Length - 1
-                        If (_edges(_body.Feature(Sourcefeat2).Edge(j)).P(0) = ends(1) AndAlso _body.Feature(Sourcefeat2).EdgeFlip(j) = True) OrElse _
-                            (_edges(_body.Feature(Sourcefeat2).Edge(j)).P(1) = ends(1) AndAlso _body.Feature(Sourcefeat2).EdgeFlip(j) = False) Then
+                        If _body.Feature(Sourcefeat2).Edge(j) = StartEdge(1) AndAlso _
+                            ((_edges(_body.Feature(Sourcefeat2).Edge(j)).P(0) = ends(1) AndAlso _body.Feature(Sourcefeat2).EdgeFlip(j) = True) OrElse _
+                            (_edges(_body.Feature(Sourcefeat2).Edge(j)).P(1) = ends(1) AndAlso _body.Feature(Sourcefeat2).EdgeFlip(j) = False)) Then
                             StartVertex = ends(1)
                             Exit For
                         End If
@@ -963,6 +971,8 @@ NextEdge:
         _bIndex = BodyIndex
         _vertices = Vertices
         _edges = Edges
+
+        NormalizeNormals()
 
         Dim ids = FindNurbsCandidates(_body)
         _candidates = ids.Item1
