@@ -22,8 +22,10 @@ Public Class OnlineData
         charLF(2) = ControlChars.Lf
 
         Try
-            Dim webClient As New System.Net.WebClient
-            Dim result As String = webClient.DownloadString(_url) ' get the file
+            Dim result As String
+            Using webClient As New System.Net.WebClient
+                result = webClient.DownloadString(_url) ' get the file
+            End Using
             res = "OK," & result.Length
 
             file = result.Split(charLF) ' split into lines
