@@ -247,7 +247,10 @@ Public Class OnshapeData
                 wq.ContentType = "application/x-www-form-urlencoded"
 
                 Dim wr = New IO.StreamWriter(wq.GetRequestStream)
-                wr.Write(FormAuthReq)
+                wr.Write("grant_type=refresh_token" +
+                         "&refresh_token=" + Web.HttpUtility.UrlEncode(RefreshToken) +
+                         "&client_id=" + Web.HttpUtility.UrlEncode(CLIENT_ID) +
+                         "&client_secret=" + Web.HttpUtility.UrlEncode(CLIENT_SECRET))
                 wr.Flush()
                 wr.Close()
 
@@ -298,9 +301,11 @@ Public Class OnshapeData
             Listen()
             p.Close()
             GetTokens()
-            If Status <> OnshapeOAuthStatus.Error Then
+            If Status <> OnshapeOAuthStatus.Error AndAlso Not String.IsNullOrEmpty(AccessToken) Then
                 Status = OnshapeOAuthStatus.Authenticated
                 AddLogEntry("Authentication completed...")
+            Else
+                Status = OnshapeOAuthStatus.Error
             End If
         End Sub
 #End Region
@@ -331,7 +336,7 @@ Public Class OnshapeData
         Private Sub ListenExpire(state As Object)
             isAborted = True
             Try
-                If Not hlListener.IsListening Then listenerRegTimer.Dispose()
+                listenerRegTimer.Dispose()
             Catch ex As Exception
                 listenerRegTimer = Nothing
             End Try
@@ -432,9 +437,16 @@ Public Class OnshapeData
                 Catch WebExcp As Net.WebException
                 Catch ex As Exception
                 End Try
-                If wp Is Nothing Then Exit Sub
+                If wp Is Nothing Then
+                    Status = OnshapeOAuthStatus.Error
+                    AddLogEntry("No valid response received in GetTokens")
+                    Exit Sub
+                End If
                 AddLogEntry("Processing response...")
-                sResp = New IO.StreamReader(wp.GetResponseStream).ReadToEnd()
+                Dim sr = New IO.StreamReader(wp.GetResponseStream)
+                sResp = sr.ReadToEnd()
+                sr.Close()
+                wp.Close()
 
                 Dim s = New Serializer(sResp)
 
@@ -1186,7 +1198,7 @@ Public Class OnshapeData
 #Region "Upload New Generic Element"
         Public Sub UploadNewElement(Data() As Byte, DocID As String, Optional ByRef response As Object = Nothing, Optional DataType As String = "application/octet-stream")
             Dim msg = "/api/elements/upload/" + DocID + "?"
-            response = PostWebRequest(msg, Data, DataType, "")
+            response = PostWebRequest(msg, Data, "", DataType)
         End Sub
 #End Region
 
@@ -1590,8 +1602,8 @@ Public Class OnshapeData
             Catch ex As Exception
 
                 Dim rs As String = ""
-                Dim keyRs As List(Of String) = ex.Data.Keys
-                Dim valRs As List(Of String) = ex.Data.Values
+                Dim keyRs As List(Of String) = ex.Data.Keys.Cast(Of Object).Select(Function(k) Convert.ToString(k)).ToList
+                Dim valRs As List(Of String) = ex.Data.Values.Cast(Of Object).Select(Function(v) Convert.ToString(v)).ToList
                 For dn As Integer = 0 To keyRs.Count - 1
                     rs += keyRs(dn) + ":" + valRs(dn) + vbCrLf
                 Next
@@ -1671,6 +1683,7 @@ Public Class OnshapeData
                 resp = CType(wr.GetResponse(), Net.HttpWebResponse)
             Catch ex As Net.WebException
                 resp = CType(ex.Response, Net.HttpWebResponse)
+                If resp Is Nothing Then Return Nothing
                 rc = CInt(resp.StatusCode)
             End Try
             If rc > 309 Then
@@ -1729,16 +1742,12 @@ Public Class OnshapeData
             Dim req As Net.HttpWebRequest = Net.HttpWebRequest.Create(SERVER_PATH + Folder)
             Dim params As New Dictionary(Of String, String)
             Dim boundary = DateTime.Now.Ticks.ToString("x")
-            Dim ms As IO.MemoryStream = PackageFileContents(BodyData, boundary, fileName)
+            Dim ms As IO.MemoryStream = If(contentType = "application/octet-stream", PackageOctetFileContents(BodyData, boundary, fileName), PackageFileContents(BodyData, boundary, fileName))
             Dim rstr As String = Nothing
             Try
                 req.Headers.Add("Authorization: Bearer " + _token)
                 req.Method = "POST"
-                If contentType = "" Then
-                    req.ContentType = "multipart/form-data; boundary=" + boundary
-                Else
-                    req.ContentType = contentType
-                End If
+                req.ContentType = "multipart/form-data; boundary=" + boundary
                 req.ContentLength = ms.Length
                 Dim s1 As IO.Stream = Nothing
                 Dim cancelled As Object = Nothing
@@ -2290,7 +2299,7 @@ Public Class OnshapeData
                 Dim s As String = ""
                 If sA.Length > 2 Then
                     For m As Integer = 0 To sA.Length - 2
-                        s += sA(m) + "."
+                        s += If(m > 0, ".", "") + sA(m)
                     Next
                 Else
                     s = sA(0)
@@ -2468,7 +2477,7 @@ Public Class OnshapeData
                     End If
 
                 Else
-                    _size = -1
+                    _lastMod = ""
                 End If
                 If dic.TryGetValue("href", o) Then
                     If o IsNot Nothing Then
@@ -2728,7 +2737,7 @@ Public Class OnshapeData
 
 #Region "Get Thumbnail"
         Private Sub LoadThumbnail(Token As String)
-            If _thumbnailIsAvailable Then
+            If _thumbnailIsAvailable AndAlso Not _thumbnailIsLoaded Then
                 Dim WebClient = New Net.WebClient()
                 WebClient.Headers.Add("Authorization: Bearer " + Token)
                 Dim imageBytes As Byte() = WebClient.DownloadData(CStr(_thumbnail))
@@ -2742,7 +2751,7 @@ Public Class OnshapeData
                 bmp.EndInit()
                 image.Source = bmp
                 _thumbnail = image
-                _thumbnailIsLoaded = False
+                _thumbnailIsLoaded = True
             End If
         End Sub
 #End Region
