@@ -70,8 +70,7 @@ Public Class VolMeshCheck
         Dim R2Area As Vector3D = Vector3D.CrossProduct(V4, V5) / 2
 
         V3 = Point3D.Subtract(Points(4), Points(0))
-        V6 = Point3D.Subtract(Points(2), Points(0))
-        Dim dist As Double = Math.Sin(Math.Acos(Vector3D.DotProduct(V3, V6))) * V3.Length
+        Dim dist As Double = Math.Abs(Vector3D.DotProduct(V3, R1Area)) / R1Area.Length
 
         ' Only lengths enter here, so vertex order does not set the sign as it does in the
         ' triple-product methods.
@@ -453,6 +452,7 @@ Public Class IndexSort
     ''' Example: {3,1,3} gives counts [0,1,0,2] and the array becomes {1,3,3}.
     ''' </summary>
     Public Function IndexedSort() As Integer()
+        If _array.Length = 0 Then Return _array
         Dim SortedArray(_range(1)) As Integer
         Dim i, ctr, j As Integer
         For i = 0 To _array.Length - 1
@@ -471,6 +471,7 @@ Public Class IndexSort
     Public Function ParallelIndexedSort(ByVal NumberOfProcesses As Integer) As Integer()
         ' Count slots are indexed directly by value, so inputs must be non-negative. Slots below
         ' the minimum stay zero.
+        If _array.Length = 0 Then Return _array
         Dim SortedArray(_range(1)) As Integer
         Dim SortedArray2(_array.Length - 1) As Integer
         Dim i, StSt, EndSt As Integer
