@@ -78,9 +78,9 @@ Public Class VolumeBox
 
     Public Function FacetIntersectsBox(ByVal BoxMinPoint As Point3D, ByVal BoxMaxPoint As Point3D) As Boolean
 
-        Dim MinLow As Boolean = BoxMinPoint.X < MinPt.X AndAlso BoxMinPoint.Y < MinPt.Y AndAlso BoxMinPoint.Z < MinPt.Z
-        Dim MaxHigh As Boolean = BoxMaxPoint.X > MaxPt.X AndAlso BoxMaxPoint.Y > MaxPt.Y AndAlso BoxMaxPoint.Z > MaxPt.Z
-        If MaxHigh AndAlso Not MinLow = Nothing Then Return True
+        Dim MinLow As Boolean = BoxMaxPoint.X < MinPt.X OrElse BoxMaxPoint.Y < MinPt.Y OrElse BoxMaxPoint.Z < MinPt.Z
+        Dim MaxHigh As Boolean = BoxMinPoint.X > MaxPt.X OrElse BoxMinPoint.Y > MaxPt.Y OrElse BoxMinPoint.Z > MaxPt.Z
+        If MinLow OrElse MaxHigh Then Return False
         If Not MinLow AndAlso Not MaxHigh Then Return True
         Return False
 
