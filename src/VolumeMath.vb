@@ -192,7 +192,7 @@ Public Class VolumeMath
         ' The three tetrahedra mix facet points (_pts) with their projections (_oPts); which
         ' corners each one uses fixes the total.
         _vol(0) = TetraVolume(New Point3D() {_pts(0), _oPts(0), _oPts(1), _oPts(2)})
-        _vol(1) = TetraVolume(New Point3D() {_pts(0), _oPts(1), _pts(2), _oPts(2)})
+        _vol(1) = TetraVolume(New Point3D() {_pts(0), _oPts(1), _pts(1), _oPts(2)})
         _vol(2) = TetraVolume(New Point3D() {_oPts(2), _pts(0), _pts(1), _pts(2)})
         Return (_vol(0) + _vol(1) + _vol(2)) * dblSign
 
@@ -352,8 +352,8 @@ Public Class VolumeMath
                 Dim colMax As Double = Math.Abs(result(j, j))
                 Dim piv As Integer = j
                 For i As Integer = j + 1 To rowCount - 1
-                    If result(i, j) > colMax Then
-                        colMax = result(i, j)
+                    If Math.Abs(result(i, j)) > colMax Then
+                        colMax = Math.Abs(result(i, j))
                         piv = i
                     End If
                 Next i
