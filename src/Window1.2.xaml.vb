@@ -86,10 +86,10 @@ Inherits Window
 			Return
 		End If
 
-		Description += ",S=" + Format(MaxSize, "0.0###########")     ' Scaling Factor
+		Description += ",S=" + MaxSize.ToString("0.0###########", System.Globalization.CultureInfo.InvariantCulture)     ' Scaling Factor
 
 		Dim FullVertexData As New List(Of Char)
-		Dim CharData As New Dictionary(Of Char(), Integer)
+		Dim CharData As New Dictionary(Of String, Integer)
 		Dim VertexMap As New Dictionary(Of Integer, Integer)
 		Dim VertexIndex As Integer = 0
 		Dim FoundCount As Integer = 0
@@ -114,10 +114,10 @@ Inherits Window
 				' A vertex whose encoded characters are already present is mapped to the earlier
 				' entry and not written again. VertexIndex counts only the vertices actually
 				' written.
-				If CharData.TryGetValue(Data, FoundCount) Then         ' Duplicate Vertex Found
+				If CharData.TryGetValue(New String(Data), FoundCount) Then         ' Duplicate Vertex Found
 					VertexMap.Add(VertexCount, FoundCount)
 				Else
-					CharData.Add(Data, VertexCount)
+					CharData.Add(New String(Data), VertexIndex)
 					VertexMap.Add(VertexCount, VertexIndex)
 					VertexIndex += 1                          ' VertexIndex one larger than last found Vertex
 					For LocalSaveCount = 0 To 5
@@ -153,10 +153,10 @@ Inherits Window
 					Data(2) = Chr(Z)
 				End With
 
-				If CharData.TryGetValue(Data, FoundCount) Then         ' Duplicate Vertex Found
+				If CharData.TryGetValue(New String(Data), FoundCount) Then         ' Duplicate Vertex Found
 					VertexMap.Add(VertexCount, FoundCount)
 				Else
-					CharData.Add(Data, VertexCount)
+					CharData.Add(New String(Data), VertexIndex)
 					VertexMap.Add(VertexCount, VertexIndex)
 					VertexIndex += 1
 					For LocalSaveCount = 0 To 2
@@ -193,10 +193,10 @@ Inherits Window
 					Data(8) = Chr(Z(0))
 				End With
 
-				If CharData.TryGetValue(Data, FoundCount) Then         ' Duplicate Vertex Found
+				If CharData.TryGetValue(New String(Data), FoundCount) Then         ' Duplicate Vertex Found
 					VertexMap.Add(VertexCount, FoundCount)
 				Else
-					CharData.Add(Data, VertexCount)
+					CharData.Add(New String(Data), VertexIndex)
 					VertexMap.Add(VertexCount, VertexIndex)
 					VertexIndex += 1
 					For LocalSaveCount = 0 To 8
@@ -463,11 +463,12 @@ Inherits Window
 		If Output Is Nothing Then
 			' FileMode.Create replaces any existing file. The buffer is sized to the whole stream,
 			' which is never empty because the header has already been written.
-			Dim WriteFile As New FileStream(FileName, FileMode.Create, FileAccess.Write, FileShare.None, CInt(CWFIO.Length), FileOptions.WriteThrough)
+			Using WriteFile As New FileStream(FileName, FileMode.Create, FileAccess.Write, FileShare.None, CInt(CWFIO.Length), FileOptions.WriteThrough)
 			CWFIO.WriteTo(WriteFile)
 			StatusUpdate(LANG.Translate("Wrote", " ") + Format(CWFIO.Length, "###,###,###,###,###,###,###") + " " + LANG.Translate("bytes"), True)
 			WriteFile.Close()
 			WriteFile.Dispose()
+			End Using
 		Else
 			' Only the byte array output gets a trailing line break. The file output ends directly
 			' after the last face.
