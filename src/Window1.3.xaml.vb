@@ -188,7 +188,7 @@ Partial Public Class f
 
                 If ThisFacet.Tag IsNot Nothing Then
                     NewFacetArr(NewFacetCount).Tag = DirectCast(ThisFacet.Tag.Clone(), Integer())
-                    NewFacetArr(NewFacetCount).Tag = DirectCast(ThisFacet.Color.Clone(), Integer())
+                    NewFacetArr(NewFacetCount).Color = DirectCast(ThisFacet.Color.Clone(), Color())
                 End If
 
             End If
@@ -275,6 +275,7 @@ Partial Public Class f
         Dim FacetNumber As Integer
         For m As Integer = 0 To VolMesh.Element.Length - 1
             If VolMesh.Element(m).Type < 30 Then
+                If FacetNumber > OBJ.Body(0).Facet.Length - 1 Then ReDim Preserve OBJ.Body(0).Facet(FacetNumber + 10000)
                 OBJ.Body(0).Facet(FacetNumber).Vertices = VolMesh.Element(m).VIndices
                 For v As Integer = 0 To VolMesh.Element(m).VIndices.Length - 1
                     CurrentVertex = VolMesh.Element(m).VIndices(v)
@@ -282,7 +283,7 @@ Partial Public Class f
                     ' to the highest used index at the end. Unreferenced indices keep the default
                     ' Point3D (0,0,0).
                     If CurrentVertex > OBJ.Vertex.Length - 1 Then ReDim Preserve OBJ.Vertex(CurrentVertex + 10000)
-                    OBJ.Vertex(CurrentVertex) = Point3Ds.CPt3D(VolMesh.Vertex(VolMesh.Element(m).VIndices(v)).Loc)
+                    OBJ.Vertex(CurrentVertex) = Point3Ds.CPt3D(VolMesh.Vertex(VolMesh.Element(m).VIndices(v) - 1).Loc)
                     If CurrentVertex > VertexMax Then VertexMax = CurrentVertex
                 Next
                 FacetNumber = FacetNumber + 1
