@@ -55,9 +55,9 @@ Partial Public Class f
                 ln = Mid(ln, InStr(ln, "<", CompareMethod.Text))
                 Parse = ln.Split(parseChar)
                 ' Names like "v12" carry their own index, e.g. v12 is stored at OBJ.Vertex(12).
-                ' Names containing "_" are numbered in file order instead.
+                ' Other names, such as those containing "_", are numbered in file order instead.
                 If Mid(Parse(1), 1, 1).ToLower = "v" Then
-                    If InStr(Parse(1), "_", CompareMethod.Text) = 0 Then
+                    If InStr(Parse(1), "_", CompareMethod.Text) = 0 AndAlso Integer.TryParse(Mid(Parse(1), 2), newBody) Then
                         newBody = CInt(Mid(Parse(1), 2))
 
                         If newBody >= OBJ.Vertex.Length Then
@@ -68,7 +68,7 @@ Partial Public Class f
                         ' Every later value is converted the same way.
                         If fCoordinate Then
                             Dim tp As Double
-                            If Double.TryParse(Parse(5), tp) = False Then
+                            If Double.TryParse(Parse(5), Globalization.NumberStyles.Float, Nothing, tp) = False Then
                                 If Double.TryParse(Parse(5).Replace(".", ","), tp) = False Then
                                     MsgBox(LANG.Translate("Comma/Point Delimiting failed. Please report issue", "."))
                                 Else
@@ -111,7 +111,7 @@ Partial Public Class f
                         End If
                         If fCoordinate Then
                             Dim tp As Double
-                            If Double.TryParse(Parse(5), tp) = False Then
+                            If Double.TryParse(Parse(5), Globalization.NumberStyles.Float, Nothing, tp) = False Then
                                 If Double.TryParse(Parse(5).Replace(".", ","), tp) = False Then
                                     MsgBox(LANG.Translate("Comma/Point Delimiting failed. Please report issue", "."))
                                 Else
@@ -239,16 +239,21 @@ Partial Public Class f
                         If InStr(ln.ToLower, "<position", CompareMethod.Text) > 0 Then
                             Parse = ln.Split(parseChar)
                             ' The position is expected as name="..." x="..." y="..." z="..." with
-                            ' x at 3. The strings are converted implicitly.
-                            thisOffset = New Media3D.Vector3D(Parse(3), Parse(5), Parse(7))
+                            ' x at 3. The strings are converted like the vertex coordinates.
+                            If toggledecimalcomma = True Then
+                                Parse(3) = Replace(Parse(3), ".", ",")
+                                Parse(5) = Replace(Parse(5), ".", ",")
+                                Parse(7) = Replace(Parse(7), ".", ",")
+                            End If
+                            thisOffset = New Media3D.Vector3D(Double.Parse(Parse(3)), Double.Parse(Parse(5)), Double.Parse(Parse(7)))
                         ElseIf InStr(ln.ToLower, "<volumeref", CompareMethod.Text) > 0 Then
                             Parse = ln.Split(New Char() {""""c}, StringSplitOptions.RemoveEmptyEntries)
                             volName = Parse(1)
                         End If
                     Loop While InStr(ln.ToLower, "</physvol>", CompareMethod.Text) <= 0
-                    ' Add throws if two physvols reference the same volume. volName is empty when
-                    ' no volumeref was found.
-                    offset.Add(volName, thisOffset)
+                    ' A later physvol referencing the same volume replaces the earlier offset. volName
+                    ' is empty when no volumeref was found.
+                    offset(volName) = thisOffset
                     foundPosition = True
                 End If
             End If
