@@ -176,13 +176,14 @@ Public Class windowTransforms
     Private Sub windowTransforms_KeyDown(ByVal sender As System.Object, ByVal e As System.Windows.Input.KeyEventArgs) Handles Me.KeyDown
         If e.Key = Key.F1 Then
             Try
-                Dim Browser As New Process
+                Using Browser As New Process
                 Dim Help As New ProcessStartInfo("http://www.vendor-help.example/instep/help/hlpdynamictransform.htm")
                 ' Shell execute passes the address to the default browser.
                 Help.UseShellExecute = True
                 Help.WindowStyle = ProcessWindowStyle.Normal
                 Browser.StartInfo = Help
                 Browser.Start()
+                End Using
             Catch ex As Exception
                 MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
             End Try
