@@ -150,6 +150,7 @@ Partial Public Class windowFixer2
         If _faceDict.TryGetValue(Centroid, VertPtr) Then
             ' Guards against a dictionary entry that points past the end of faces.
             If VertPtr > faces.Count - 1 Then Exit Sub
+            Dim ClickedFacet As Integer = VertPtr
 
             'the facet is selected together with its group, if it belongs to one
             Dim EdgePtr As Integer
@@ -173,8 +174,8 @@ Partial Public Class windowFixer2
                     For EdgePtr = 0 To tList.Count - 1
 
                         ' VertPtr is reused as the loop variable. After the loops it holds the
-                        ' last facet in tList, and that facet is what SelectSimilarFacets
-                        ' receives.
+                        ' last facet in tList, so SelectSimilarFacets receives ClickedFacet
+                        ' instead.
                         VertPtr = tList(EdgePtr)
                         faces(VertPtr).isSelected = False
                         For i = 0 To fSelections.Count - 1
@@ -251,10 +252,10 @@ Partial Public Class windowFixer2
                     vSelections.Clear()
                 End If
             End If
-            ' This is an exact Alt match, as in EdgeClick. VertPtr is the last facet of tList
-            ' here, or the clicked facet when selMode matched no branch.
+            ' This is an exact Alt match, as in EdgeClick. The expansion starts from the clicked
+            ' facet.
             If Keyboard.Modifiers = ModifierKeys.Alt Then
-                SelectSimilarFacets(VertPtr)
+                SelectSimilarFacets(ClickedFacet)
             End If
 
             'and then redraw the view port with the selected facets highlighted
