@@ -445,7 +445,7 @@ Public Class XAMLCustomWriter
             Next i
             ans += """" & ControlChars.NewLine
             ans += "              TriangleIndices="""
-            For i = 0 To 3 * _Geom(mshi).VertexLocation.Length - 1
+            For i = 0 To _Geom(mshi).VertexLocation.Length - 1
                 ans += " " & i
             Next i
             ans += """ />" & ControlChars.NewLine
@@ -571,8 +571,8 @@ Public Class XAMLCustomWriter
             data = _Lights
         End If
 
-        Ans += "        <Viewport3D Name=""vp1"" Opacity=""" & Opacity & """ Grid.Row=""1"" Grid.Column=""1"" Panel.ZIndex=""-1"">" & ControlChars.NewLine
-        Ans += "            <ModelVisual3D x:Name=""VisMod"">" & ControlChars.NewLine
+        Ans += "        <Viewport3D Name=""" & If(UseAltLights, "vp2", "vp1") & """ Opacity=""" & Opacity & """ Grid.Row=""1"" Grid.Column=""1"" Panel.ZIndex=""-1"">" & ControlChars.NewLine
+        Ans += "            <ModelVisual3D x:Name=""" & If(UseAltLights, "VisMod2", "VisMod") & """>" & ControlChars.NewLine
         Ans += "                <ModelVisual3D.Content>" & ControlChars.NewLine
         Ans += "                    <Model3DGroup>" & ControlChars.NewLine
         For mshi = 0 To _Geom.Length - 1
