@@ -160,8 +160,8 @@ Partial Public Class f
 
     End Try
     StatusUpdate(LANG.Translate("Loaded", " ") & FacetList.Count & " " & LANG.Translate("Facets"), True)
-    ' Conversion to bodies runs only when facets exist in STL.
-    If STL.Length >= 1 Then
+    ' Conversion to bodies runs only when this load produced facets and they exist in STL.
+    If FacetList.Count >= 1 AndAlso STL IsNot Nothing AndAlso STL.Length >= 1 Then
       ModifyUnits(CFG.STLImportUnit, CFG.WorkUnits, MeshSource.STL)
       Dim CADSurfs As ArrayList = STLtoOBJ(True)
       FindOBJBodies(CADSurfs)
@@ -205,7 +205,8 @@ Partial Public Class f
             Else
               strtmp = LineStr.Split(Delimiter, StringSplitOptions.RemoveEmptyEntries)
               ' Drops the last token of each index line, the -1 that closes a face in X3D
-              ' coordIndex.
+              ' coordIndex. Blank lines are skipped.
+              If strtmp.Length = 0 Then Continue Do
               ReDim Preserve strtmp(0 To strtmp.Length - 2)
               ' A count that is not a multiple of 3 means non-numeric tokens such as the attribute
               ' name are present; only integer tokens are kept.
@@ -222,13 +223,24 @@ Partial Public Class f
               End If
               ' A line with no index tokens ends the face block.
               If strtmp.Length = 0 Then Exit Do
-              ' Only the first three indices of a face are stored. Swapping the second and third
-              ' flips the winding, so "4 7 9 -1" becomes {4, 9, 7}.
-              ReDim iListCoords(0 To strtmp.Length - 1)
-              iListCoords(0) = CInt(strtmp(0))
-              iListCoords(1) = CInt(strtmp(2)) 'reverse vertex sequence 
-              iListCoords(2) = CInt(strtmp(1))
-              SortedList.Add(iListCoords)
+              ' Each face, closed by -1 or the line end, keeps its first index and reverses the
+              ' rest, which flips the winding, so "4 7 9 -1" becomes {4, 9, 7}.
+              Dim faceTmp As New List(Of Integer)
+              For fi As Integer = 0 To strtmp.Length
+                If fi = strtmp.Length OrElse CInt(strtmp(fi)) = -1 Then
+                  If faceTmp.Count >= 3 Then
+                    ReDim iListCoords(0 To faceTmp.Count - 1)
+                    iListCoords(0) = faceTmp(0)
+                    For m As Integer = 1 To faceTmp.Count - 1
+                      iListCoords(m) = faceTmp(faceTmp.Count - m) 'reverse vertex sequence
+                    Next
+                    SortedList.Add(iListCoords)
+                  End If
+                  faceTmp = New List(Of Integer)
+                Else
+                  faceTmp.Add(CInt(strtmp(fi)))
+                End If
+              Next
             End If
           Loop Until sr.EndOfStream
         Else
@@ -250,7 +262,7 @@ Partial Public Class f
                   lisnTmp.CopyTo(strtmp)
                 End If
                 ' One triple per line is taken; extra values on the same line are not read.
-                If strtmp.Length > 1 Then
+                If strtmp.Length > 2 Then
                   If commaflag Then
                     strtmp(0) = strtmp(0).Replace(".", ",")
                     strtmp(1) = strtmp(1).Replace(".", ",")
@@ -273,7 +285,8 @@ Partial Public Class f
         End If
       Loop Until sr.EndOfStream
     Catch ex As Exception
-      Throw ex
+      sr.Close()
+      Throw
     End Try
     StatusUpdate(LANG.Translate("Loaded", " ") & SortedList.Count & " " & LANG.Translate("Facets"), True)
     sr.Close()
@@ -327,7 +340,7 @@ Partial Public Class f
       cdata = LineStr.Split(New Char() {"#"c}, StringSplitOptions.RemoveEmptyEntries)
       If cdata.Length > 1 Then isblank1 = True
 
-      If Integer.TryParse(Mid(cdata(0), 1), ichecktmp) Then
+      If cdata.Length > 0 AndAlso Integer.TryParse(Mid(cdata(0), 1), ichecktmp) Then
         If ichecktmp > 0 Then
           wflag = True
           Exit Do
@@ -337,6 +350,7 @@ Partial Public Class f
     Loop Until sr.EndOfStream OrElse counter > 100
     If wflag = False OrElse ichecktmp <> 2411 Then
       StatusUpdate(LANG.Translate("File does not appear to be valid"), True)
+      sr.Close()
       Exit Sub
     End If
 
@@ -355,9 +369,10 @@ Partial Public Class f
           If lNumber < Node.Length - 1 Then
             inode = lNumber
           Else
+            inode = lNumber
             ReDim Preserve Node(0 To inode + 10000)
-            If inode > ittmp Then ittmp = inode
           End If
+          If inode > ittmp Then ittmp = inode
           Node(inode).IsUsed = True
           Node(inode).Tag = iind
           ValStr = ValStr.Replace("D", "E") 'convert from FORTRAN exponent
@@ -404,10 +419,12 @@ Partial Public Class f
 
           End Select
           MsgBox("TODO")
+          sr.Close()
           Exit Sub
         End If
       End If
     Loop Until sr.EndOfStream
+    sr.Close()
 
   End Sub
   ''' <summary>
@@ -436,7 +453,7 @@ Partial Public Class f
       If cdata.Length > 1 Then isblank = True
 
       ' Lines shorter than 20 characters cannot hold both counts and are skipped.
-      If cdata(0).Length < 20 Then
+      If cdata.Length = 0 OrElse cdata(0).Length < 20 Then
       Else
         If Integer.TryParse(Mid(cdata(0), 1, 10), numVert) Then
           If Integer.TryParse(Mid(cdata(0), 11, 10), numElem) Then
@@ -449,6 +466,7 @@ Partial Public Class f
     Loop Until sr.EndOfStream OrElse counter > 100
     If filelock = False Then
       StatusUpdate(LANG.Translate("File does not appear to be valid"), True)
+      sr.Close()
       Exit Sub
     End If
     ' Every record takes at least one byte, so counts whose sum exceeds the file length cannot be
@@ -500,9 +518,9 @@ Partial Public Class f
         End If
         itmp += 1
       Else
-        eod(0) = Double.TryParse(Mid(LineStr, 1, 10), x)
-        eod(1) = Double.TryParse(Mid(LineStr, 11, 10), y)
-        eod(2) = Double.TryParse(Mid(LineStr, 21, 10), z)
+        eod(0) = Double.TryParse(Mid(LineStr, 1, 10), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, x)
+        eod(1) = Double.TryParse(Mid(LineStr, 11, 10), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, y)
+        eod(2) = Double.TryParse(Mid(LineStr, 21, 10), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, z)
         ' A vertex record must be exactly 30 characters, three 10-character fields; other lengths
         ' are skipped.
         If LineStr.Length = 30 Then
@@ -519,6 +537,8 @@ Partial Public Class f
       End If
     Loop Until sr.EndOfStream OrElse itmp = Verts.Length + Elems.Length
     sr.Close()
+    ReDim Preserve Elems(0 To curElem - 1)
+    ReDim Preserve Verts(0 To curVert - 1)
 
     VolMesh = New Mesh(Elems, Verts)
     If corrupt > 0 Then
@@ -541,13 +561,16 @@ Partial Public Class f
     Dim sr As IO.StreamReader = New IO.StreamReader(FileName, AppInfo.SysEncoding)
     Dim LineStr As String
     Dim gridlist As New Collections.Generic.List(Of Point3D)
-    Do
-      ' Each line must hold one point in a form Point3D.Parse accepts; a line that does not parse
-      ' throws out of this function.
-      LineStr = sr.ReadLine()
-      gridlist.Add(Point3D.Parse(LineStr))
-    Loop Until sr.EndOfStream
-    sr.Close()
+    Try
+      Do
+        ' Each line must hold one point in a form Point3D.Parse accepts; a line that does not parse
+        ' throws out of this function.
+        LineStr = sr.ReadLine()
+        gridlist.Add(Point3D.Parse(LineStr))
+      Loop Until sr.EndOfStream
+    Finally
+      sr.Close()
+    End Try
 
     Dim PointList(0 To gridlist.Count - 1) As Point3D
     gridlist.CopyTo(PointList)
