@@ -34,15 +34,15 @@ Public Class commandLine
         Try
             'clear last error
             Err.Clear()
-            ' The Err.Clear above makes Err.Number here reflect only this attach call.
-            _isAttached = Not AttachConsole(ProcID)
-            If Err.Number <> 0 Then
+            ' The attach call reports failure through its return value.
+            _isAttached = AttachConsole(ProcID)
+            If Not _isAttached Then
                 _hasErrs = True
                 Dim Notes As Integer = Err.LastDllError
-                _errs.Add(Err.Description)
+                _errs.Add("AttachConsole failed with error " & Notes.ToString)
                 _isAttached = False
-            Else
                 AllocConsole()
+            Else
                 _hasErrs = False
                 _isAttached = True
             End If
@@ -232,10 +232,9 @@ Public Class commandLine
 
     Public Sub WriteStatusValue(ByVal NewValue As Integer, ByVal BackSpaces As Integer, ByVal Units As String)
         Dim i As Integer
-        ' The loop is inclusive, so BackSpaces + 1 backspaces are written; BackSpaces = 3
-        ' writes 4. A backspace only moves the cursor, so a shorter new value leaves old
-        ' characters visible.
-        For i = 0 To BackSpaces
+        ' BackSpaces backspaces are written; BackSpaces = 3 writes 3. A backspace only moves
+        ' the cursor, so a shorter new value leaves old characters visible.
+        For i = 1 To BackSpaces
             Console.Write(Chr(8))
         Next
         Console.Write(NewValue.ToString)
@@ -244,8 +243,8 @@ Public Class commandLine
 
     Public Sub WriteStatusValue(ByVal OldValue As String, ByVal NewValue As String)
         Dim i As Integer
-        ' Writes OldValue.Length + 1 backspaces, so "42%" gives 4. A Nothing OldValue throws.
-        For i = 0 To OldValue.Length
+        ' Writes OldValue.Length backspaces, so "42%" gives 3. A Nothing OldValue throws.
+        For i = 1 To OldValue.Length
             Console.Write(Chr(8))
         Next
         Console.Write(NewValue.ToString)
