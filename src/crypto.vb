@@ -29,17 +29,20 @@ Public Class crypto
 
     Dim fsInput As New FileStream(sInputFilename, FileMode.Open, FileAccess.Read)
     Dim fsEncrypted As New FileStream(sOutputFilename, FileMode.Create, FileAccess.Write)
-    Dim DES As New DESCryptoServiceProvider()
-    DES.Key = ASCIIEncoding.ASCII.GetBytes(sKey)
-    DES.IV = ASCIIEncoding.ASCII.GetBytes(sKey)
-    Dim desencrypt As ICryptoTransform = DES.CreateEncryptor()
-    Dim cryptostream As New CryptoStream(fsEncrypted, desencrypt, CryptoStreamMode.Write)
-    Dim bytearrayinput(CInt(fsInput.Length - 1)) As Byte
-    fsInput.Read(bytearrayinput, 0, bytearrayinput.Length)
-    cryptostream.Write(bytearrayinput, 0, bytearrayinput.Length)
-    cryptostream.Close()
-    fsInput.Close()
-    fsEncrypted.Close()
+    Try
+      Dim DES As New DESCryptoServiceProvider()
+      DES.Key = ASCIIEncoding.ASCII.GetBytes(sKey)
+      DES.IV = ASCIIEncoding.ASCII.GetBytes(sKey)
+      Dim desencrypt As ICryptoTransform = DES.CreateEncryptor()
+      Dim cryptostream As New CryptoStream(fsEncrypted, desencrypt, CryptoStreamMode.Write)
+      Dim bytearrayinput(CInt(fsInput.Length - 1)) As Byte
+      fsInput.Read(bytearrayinput, 0, bytearrayinput.Length)
+      cryptostream.Write(bytearrayinput, 0, bytearrayinput.Length)
+      cryptostream.Close()
+    Finally
+      fsInput.Close()
+      fsEncrypted.Close()
+    End Try
 
   End Sub
 
@@ -71,29 +74,25 @@ Public Class crypto
     ByVal sKey As String, _
     ByVal EncryptionService As crypto.Service)
 
-    Dim fsInput As FileStream = _
-        New FileStream(sInputFilename, FileMode.Open, FileAccess.Read)
-    Dim fsEncrypted As FileStream = _
-        New FileStream(sOutputFilename, FileMode.Create, FileAccess.Write)
     Dim Algo As ICryptoTransform
 
     Select Case EncryptionService
       Case Service.AES
         Dim AES As New AesCryptoServiceProvider()
         AES.Key = ASCIIEncoding.ASCII.GetBytes(sKey)
-        AES.IV = ASCIIEncoding.ASCII.GetBytes(sKey)
+        AES.IV = KeyToIV(sKey, AES.BlockSize)
         Algo = AES.CreateEncryptor()
 
       Case Service.RC2
         Dim RC2 As New RC2CryptoServiceProvider
         RC2.Key = ASCIIEncoding.ASCII.GetBytes(sKey)
-        RC2.IV = ASCIIEncoding.ASCII.GetBytes(sKey)
+        RC2.IV = KeyToIV(sKey, RC2.BlockSize)
         Algo = RC2.CreateEncryptor()
 
       Case Service.TrippleDES
         Dim TDES As New TripleDESCryptoServiceProvider
         TDES.Key = ASCIIEncoding.ASCII.GetBytes(sKey)
-        TDES.IV = ASCIIEncoding.ASCII.GetBytes(sKey)
+        TDES.IV = KeyToIV(sKey, TDES.BlockSize)
         Algo = TDES.CreateEncryptor()
 
       Case Else
@@ -104,13 +103,20 @@ Public Class crypto
         Algo = DES.CreateEncryptor()
 
     End Select
-    Dim cryptostream As New CryptoStream(fsEncrypted, Algo, CryptoStreamMode.Write)
-    Dim bytearrayinput(CInt(fsInput.Length - 1)) As Byte
-    fsInput.Read(bytearrayinput, 0, bytearrayinput.Length)
-    cryptostream.Write(bytearrayinput, 0, bytearrayinput.Length)
-    cryptostream.Close()
-    fsInput.Close()
-    fsEncrypted.Close()
+    Dim fsInput As FileStream = _
+        New FileStream(sInputFilename, FileMode.Open, FileAccess.Read)
+    Dim fsEncrypted As FileStream = _
+        New FileStream(sOutputFilename, FileMode.Create, FileAccess.Write)
+    Try
+      Dim cryptostream As New CryptoStream(fsEncrypted, Algo, CryptoStreamMode.Write)
+      Dim bytearrayinput(CInt(fsInput.Length - 1)) As Byte
+      fsInput.Read(bytearrayinput, 0, bytearrayinput.Length)
+      cryptostream.Write(bytearrayinput, 0, bytearrayinput.Length)
+      cryptostream.Close()
+    Finally
+      fsInput.Close()
+      fsEncrypted.Close()
+    End Try
 
   End Sub
 
@@ -132,10 +138,10 @@ Public Class crypto
     fsInput.Read(bytearrayinput, 0, bytearrayinput.Length)
     fsInput.Close()
 
-    Dim fsEncrypted As New FileStream(Filename, FileMode.Create, FileAccess.Write)
     Dim DES As New DESCryptoServiceProvider()
     DES.Key = ASCIIEncoding.ASCII.GetBytes(sKey)
     DES.IV = ASCIIEncoding.ASCII.GetBytes(sKey)
+    Dim fsEncrypted As New FileStream(Filename, FileMode.Create, FileAccess.Write)
     Dim desencrypt As ICryptoTransform = DES.CreateEncryptor()
     Dim cryptostream As New CryptoStream(fsEncrypted, desencrypt, CryptoStreamMode.Write)
     cryptostream.Write(bytearrayinput, 0, bytearrayinput.Length)
@@ -168,26 +174,25 @@ Public Class crypto
     fsInput.Read(bytearrayinput, 0, bytearrayinput.Length)
     fsInput.Close()
 
-    Dim fsEncrypted As New FileStream(Filename, FileMode.Create, FileAccess.Write)
     Dim Algo As ICryptoTransform
 
     Select Case EncryptionService
       Case Service.AES
         Dim AES As New AesCryptoServiceProvider()
         AES.Key = ASCIIEncoding.ASCII.GetBytes(sKey)
-        AES.IV = ASCIIEncoding.ASCII.GetBytes(sKey)
+        AES.IV = KeyToIV(sKey, AES.BlockSize)
         Algo = AES.CreateEncryptor()
 
       Case Service.RC2
         Dim RC2 As New RC2CryptoServiceProvider
         RC2.Key = ASCIIEncoding.ASCII.GetBytes(sKey)
-        RC2.IV = ASCIIEncoding.ASCII.GetBytes(sKey)
+        RC2.IV = KeyToIV(sKey, RC2.BlockSize)
         Algo = RC2.CreateEncryptor
 
       Case Service.TrippleDES
         Dim TDES As New TripleDESCryptoServiceProvider
         TDES.Key = ASCIIEncoding.ASCII.GetBytes(sKey)
-        TDES.IV = ASCIIEncoding.ASCII.GetBytes(sKey)
+        TDES.IV = KeyToIV(sKey, TDES.BlockSize)
         Algo = TDES.CreateEncryptor
 
       Case Else
@@ -198,6 +203,7 @@ Public Class crypto
         Algo = DES.CreateEncryptor
     End Select
 
+    Dim fsEncrypted As New FileStream(Filename, FileMode.Create, FileAccess.Write)
     Dim cryptostream As New CryptoStream(fsEncrypted, Algo, CryptoStreamMode.Write)
     cryptostream.Write(bytearrayinput, 0, bytearrayinput.Length)
     cryptostream.Close()
@@ -225,10 +231,18 @@ ByVal sKey As String)
     Dim fsread As New FileStream(sInputFilename, FileMode.Open, FileAccess.Read)
     Dim desdencrypt As ICryptoTransform = DES.CreateDecryptor()
     Dim cryptostreamDecr As New CryptoStream(fsread, desdencrypt, CryptoStreamMode.Read)
-    Dim fsDecrypted As New StreamWriter(sOutputFilename)
-    fsDecrypted.Write(New StreamReader(cryptostreamDecr).ReadToEnd)
-    fsDecrypted.Flush()
-    fsDecrypted.Close()
+    Try
+      Dim fsDecrypted As New FileStream(sOutputFilename, FileMode.Create, FileAccess.Write)
+      Try
+        CopyStream(cryptostreamDecr, fsDecrypted)
+        fsDecrypted.Flush()
+      Finally
+        fsDecrypted.Close()
+      End Try
+      cryptostreamDecr.Close()
+    Finally
+      fsread.Close()
+    End Try
 
   End Sub
 
@@ -248,19 +262,19 @@ ByVal sKey As String)
       Case Service.AES
         Dim AES As New AesCryptoServiceProvider()
         AES.Key = ASCIIEncoding.ASCII.GetBytes(sKey)
-        AES.IV = ASCIIEncoding.ASCII.GetBytes(sKey)
+        AES.IV = KeyToIV(sKey, AES.BlockSize)
         Algo = AES.CreateDecryptor()
 
       Case Service.RC2
         Dim RC2 As New RC2CryptoServiceProvider
         RC2.Key = ASCIIEncoding.ASCII.GetBytes(sKey)
-        RC2.IV = ASCIIEncoding.ASCII.GetBytes(sKey)
+        RC2.IV = KeyToIV(sKey, RC2.BlockSize)
         Algo = RC2.CreateDecryptor()
 
       Case Service.TrippleDES
         Dim TDES As New TripleDESCryptoServiceProvider
         TDES.Key = ASCIIEncoding.ASCII.GetBytes(sKey)
-        TDES.IV = ASCIIEncoding.ASCII.GetBytes(sKey)
+        TDES.IV = KeyToIV(sKey, TDES.BlockSize)
         Algo = TDES.CreateDecryptor()
 
       Case Else
@@ -273,11 +287,16 @@ ByVal sKey As String)
     End Select
 
     Dim fsread As New FileStream(sInputFilename, FileMode.Open, FileAccess.Read)
-    Dim cryptostreamDecr As New CryptoStream(fsread, Algo, CryptoStreamMode.Read)
-    Dim fsDecrypted As New StreamWriter(sOutputFilename)
-    fsDecrypted.Write(New StreamReader(cryptostreamDecr).ReadToEnd)
-    fsDecrypted.Flush()
-    fsDecrypted.Close()
+    Try
+      Dim cryptostreamDecr As New CryptoStream(fsread, Algo, CryptoStreamMode.Read)
+      Dim fsDecrypted As New FileStream(sOutputFilename, FileMode.Create, FileAccess.Write)
+      CopyStream(cryptostreamDecr, fsDecrypted)
+      fsDecrypted.Flush()
+      fsDecrypted.Close()
+      cryptostreamDecr.Close()
+    Finally
+      fsread.Close()
+    End Try
 
   End Sub
 
@@ -291,25 +310,24 @@ ByVal sKey As String)
     ByVal DecryptionService As crypto.Service)
 
     Dim Algo As ICryptoTransform = Nothing
-    Dim fread As New FileStream(Filename, FileMode.Open, FileAccess.Read)
 
     Select Case DecryptionService
       Case Service.AES
         Dim AES As New AesCryptoServiceProvider()
         AES.Key = ASCIIEncoding.ASCII.GetBytes(sKey)
-        AES.IV = ASCIIEncoding.ASCII.GetBytes(sKey)
+        AES.IV = KeyToIV(sKey, AES.BlockSize)
         Algo = AES.CreateDecryptor()
 
       Case Service.RC2
         Dim RC2 As New RC2CryptoServiceProvider
         RC2.Key = ASCIIEncoding.ASCII.GetBytes(sKey)
-        RC2.IV = ASCIIEncoding.ASCII.GetBytes(sKey)
+        RC2.IV = KeyToIV(sKey, RC2.BlockSize)
         Algo = RC2.CreateDecryptor()
 
       Case Service.TrippleDES
         Dim TDES As New TripleDESCryptoServiceProvider
         TDES.Key = ASCIIEncoding.ASCII.GetBytes(sKey)
-        TDES.IV = ASCIIEncoding.ASCII.GetBytes(sKey)
+        TDES.IV = KeyToIV(sKey, TDES.BlockSize)
         Algo = TDES.CreateDecryptor()
 
       Case Else
@@ -321,14 +339,15 @@ ByVal sKey As String)
 
     End Select
 
+    Dim fread As New FileStream(Filename, FileMode.Open, FileAccess.Read)
     Dim cryptostreamDecr As New CryptoStream(fread, Algo, CryptoStreamMode.Read)
 
-    Dim sDecrypted As String
-    sDecrypted = New StreamReader(cryptostreamDecr).ReadToEnd
+    Dim msDecrypted As New MemoryStream
+    CopyStream(cryptostreamDecr, msDecrypted)
     fread.Close()
 
-    Dim fsDecrypted As New StreamWriter(Filename)
-    fsDecrypted.Write(sDecrypted)
+    Dim fsDecrypted As New FileStream(Filename, FileMode.Create, FileAccess.Write)
+    msDecrypted.WriteTo(fsDecrypted)
     fsDecrypted.Flush()
     fsDecrypted.Close()
 
@@ -339,6 +358,27 @@ ByVal sKey As String)
   Public Shared Function ZeroMemory(ByRef Destination As String, _
 ByVal Length As Integer) As Boolean
   End Function
+
+  <DllImport("KERNEL32.DLL", EntryPoint:="RtlZeroMemory")> _
+  Private Shared Sub ZeroMemory(ByVal Destination As IntPtr, _
+ByVal Length As Integer)
+  End Sub
+
+  Private Shared Function KeyToIV(ByVal sKey As String, ByVal BlockSize As Integer) As Byte()
+    Dim bKey() As Byte = ASCIIEncoding.ASCII.GetBytes(sKey)
+    Dim bIV(BlockSize \ 8 - 1) As Byte
+    Array.Copy(bKey, bIV, Math.Min(bKey.Length, bIV.Length))
+    Return bIV
+  End Function
+
+  Private Shared Sub CopyStream(ByVal Source As Stream, ByVal Target As Stream)
+    Dim buffer(4095) As Byte
+    Dim count As Integer = Source.Read(buffer, 0, buffer.Length)
+    Do While count > 0
+      Target.Write(buffer, 0, count)
+      count = Source.Read(buffer, 0, buffer.Length)
+    Loop
+  End Sub
 
   Public Function GenerateKey(ByVal EncryptionService As crypto.Service, ByVal asHex As Boolean) As String
 
@@ -454,7 +494,7 @@ ByVal Length As Integer) As Boolean
       Dim x As Integer
       Dim sTemp As String = ""
       For x = 0 To bTemp.Length - 1
-        sTemp += Hex(bTemp(x))
+        sTemp += bTemp(x).ToString("X2")
       Next
       key = sTemp
     Else
@@ -477,7 +517,7 @@ ByVal Length As Integer) As Boolean
       Dim x As Integer
       Dim sTemp As String = ""
       For x = 0 To bTemp.Length - 1
-        sTemp += Hex(bTemp(x))
+        sTemp += bTemp(x).ToString("X2")
       Next
       key = sTemp
     Else
@@ -500,7 +540,7 @@ ByVal Length As Integer) As Boolean
       Dim x As Integer
       Dim sTemp As String = ""
       For x = 0 To bTemp.Length - 1
-        sTemp += Hex(bTemp(x))
+        sTemp += bTemp(x).ToString("X2")
       Next
       key = sTemp
     Else
@@ -523,7 +563,7 @@ ByVal Length As Integer) As Boolean
       Dim x As Integer
       Dim sTemp As String = ""
       For x = 0 To bTemp.Length - 1
-        sTemp += Hex(bTemp(x))
+        sTemp += bTemp(x).ToString("X2")
       Next
       key = sTemp
     Else
