@@ -79,8 +79,9 @@ Partial Public Class f
         tempOut &= "26" & "       0" & "       0" & "       1" & Space(8 - VolMesh.Vertex.Length.ToString.Length) & VolMesh.Vertex.Length.ToString & Space(8 - usenelem.ToString.Length) & usenelem.ToString & "       0" & "       0" & "      -1"
         tempOut &= vertLine
 
-        Dim dtstring As String = Format(Now.Month, "00") & "/" & Format(Now.Day, "00") & "/" & Format(Now.Year, "0000") & "  "
-        dtstring &= Format(Now.Hour, "00") & ":" & Format(Now.Minute, "00") & ":" & Format(Now.Second, "00") & "      3.0"
+        Dim NowT As Date = Now
+        Dim dtstring As String = Format(NowT.Month, "00") & "/" & Format(NowT.Day, "00") & "/" & Format(NowT.Year, "0000") & "  "
+        dtstring &= Format(NowT.Hour, "00") & ":" & Format(NowT.Minute, "00") & ":" & Format(NowT.Second, "00") & "      3.0"
         tempOut &= dtstring
         tempOut &= vertLine
         StatusUpdate("", False)
@@ -128,7 +129,9 @@ Partial Public Class f
 
         ' part two: write elements
         p = 0
-        For i = 0 To VolMesh.Element.Length - 1
+        Dim packetID(-1) As Integer
+        If VolMesh.Element IsNot Nothing Then ReDim packetID(VolMesh.Element.Length - 1)
+        For i = 0 To If(VolMesh.Element Is Nothing, -1, VolMesh.Element.Length - 1)
             ' Last index of the connectivity to write. For the second group of type codes it is
             ' cut down below, so only the leading entries go out. For example, type 310 writes
             ' VIndices(0) to VIndices(3).
@@ -147,7 +150,7 @@ Partial Public Class f
                 Case 26 : Surfkey = 3 : VolKey = 3 : If Use1000style = True Then pt = 2
                 Case 28 : Surfkey = 4 : VolKey = 4 : If Use1000style = True Then pt = 3
                 Case 310 : Surfkey = 5 : VolKey = 4 : If Use1000style = True Then pt = 3
-                Case 314 : Surfkey = 9 : VolKey = 5 : If Use1000style = True Then pt = 5
+                Case 313, 314 : Surfkey = 9 : VolKey = 5 : If Use1000style = True Then pt = 5
                 Case 315 : Surfkey = 7 : VolKey = 6 : If Use1000style = True Then pt = 5
                 Case 320 : Surfkey = 8 : VolKey = 8 : If Use1000style = True Then pt = 7
             End Select
@@ -156,6 +159,7 @@ Partial Public Class f
                 ' p numbers only the elements actually written, so packet IDs run 1..n without
                 ' gaps.
                 p += 1
+                packetID(i) = p
 
                 '1         2         3         4         5         6         7
                 '123456789 123456789 123456789 123456789 123456789 123456789 123456789
@@ -226,7 +230,7 @@ Partial Public Class f
                     '          1        2       0 0.000000000E+00 0.000000000E+00 0.000000000E+00 1
                     '          34520    34521    34522    34523    34524    34525    34526    34527  1
                     '        4134528    34529    34530
-                    tempOut &= "21" & Space(8 - elemNum.ToString.Length) & elemNum.ToString & Space(8 - (2 * pt).ToString.Length) & (2 * pt).ToString & Space(8 - CInt(1 + (2 * pt + 9) / 10).ToString.Length) & CInt(1 + (2 * pt + 9) / 10).ToString & "       0       0       0       0       0"
+                    tempOut &= "21" & Space(8 - elemNum.ToString.Length) & elemNum.ToString & Space(8 - (2 * pt).ToString.Length) & (2 * pt).ToString & Space(8 - (1 + (2 * pt + 9) \ 10).ToString.Length) & (1 + (2 * pt + 9) \ 10).ToString & "       0       0       0       0       0"
                     tempOut &= vertLine
                     tempOut &= VolMeshNames(i).ToUpper
                     tempOut &= vertLine
@@ -270,7 +274,7 @@ Partial Public Class f
 
                     'count elements
                     pt = 0
-                    For p = 0 To VolMesh.Element.Length - 1
+                    For p = 0 To If(VolMesh.Element Is Nothing, -1, VolMesh.Element.Length - 1)
                         ' Element ID is the body index, the same way vertex Tag is the group index
                         ' above.
                         If VolMesh.Element(p).ID = i Then pt += 1
@@ -287,7 +291,7 @@ Partial Public Class f
                     '123456789 123456789 123456789 123456789 123456789 123456789 123456789
                     '21      14      10      14       1       0       0       0       0       000000
                     '          1      304       1                         x
-                    tempOut &= "21" & Space(8 - elemNum.ToString.Length) & elemNum.ToString & Space(8 - (2 * pt).ToString.Length) & (2 * pt).ToString & Space(8 - CInt(1 + (2 * pt + 9) / 10).ToString.Length) & CInt(1 + (2 * pt + 9) / 10).ToString & "       0       0       0       0       0"
+                    tempOut &= "21" & Space(8 - elemNum.ToString.Length) & elemNum.ToString & Space(8 - (2 * pt).ToString.Length) & (2 * pt).ToString & Space(8 - (1 + (2 * pt + 9) \ 10).ToString.Length) & (1 + (2 * pt + 9) \ 10).ToString & "       0       0       0       0       0"
                     tempOut &= vertLine
                     tempOut &= vBodyName
                     tempOut &= vertLine
@@ -296,14 +300,14 @@ Partial Public Class f
 
                     Dim sComp As String = ""
                     Dim nString As String
-                    For p = 0 To VolMesh.Element.Length - 1
+                    For p = 0 To If(VolMesh.Element Is Nothing, -1, VolMesh.Element.Length - 1)
                         If VolMesh.Element(p).ID = i Then
                             nString = "  "
                             ' Two-character shape code. With six spaces in front it fills the
                             ' first 8-column field.
                             Select Case VolMesh.Element(p).Type
                                 Case 34, 310 : nString = " 9"
-                                Case 35, 313 : nString = "11"
+                                Case 35, 313, 314 : nString = "11"
                                 Case 36, 315 : nString = "11"
                                 Case 38, 320 : nString = "12"
                                 Case Else
@@ -313,7 +317,7 @@ Partial Public Class f
                                     Exit For
                             End Select
 
-                            sComp &= "      " & nString & Space(8 - (p + 1).ToString.Length) & (p + 1).ToString
+                            sComp &= "      " & nString & Space(8 - packetID(p).ToString.Length) & packetID(p).ToString
                         End If
                     Next
                     Select Case sComp.Length Mod 80
