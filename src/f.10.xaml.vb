@@ -226,7 +226,7 @@ Partial Public Class f
                     If Not Single.TryParse(InputBox("Total Push Distance:", "Define distance to test-push Vertices", "0.001"), TestPushSize) Then
                         MsgBox(LANG.Translate("Input not understood")) : Exit Sub
                     End If
-                    If Not Single.TryParse(InputBox("Incremental Distance:", "Define step size to test-push Vertices", "0.00001"), StepDistance) Then
+                    If Not Single.TryParse(InputBox("Incremental Distance:", "Define step size to test-push Vertices", "0.00001"), StepDistance) OrElse StepDistance = 0 Then
                         MsgBox(LANG.Translate("Input not understood")) : Exit Sub
                     End If
                     OffsetVertexIndicesToZero()
@@ -338,7 +338,7 @@ Partial Public Class f
                             ' A row looks like "Element,12,Centroid (X/Y/Z):,1.5,2,0.25,Type:,"
                             ' followed by the type name.
                             objWriter.Write("Element," & Elements(ElemCntr).ToString())
-                            objWriter.Write(",Centroid (X/Y/Z):," & .Centroid.X.ToString() & "," & .Centroid.Y.ToString() & "," & .Centroid.Z.ToString())
+                            objWriter.Write(",Centroid (X/Y/Z):," & .Centroid.X.ToString(CultureInfo.InvariantCulture) & "," & .Centroid.Y.ToString(CultureInfo.InvariantCulture) & "," & .Centroid.Z.ToString(CultureInfo.InvariantCulture))
                             objWriter.Write(",Type:," & modMeshClasses.Elements.GetTypeName(VolMesh.Element(Elements(ElemCntr))))
                             objWriter.WriteLine()
                         End With
@@ -385,10 +385,9 @@ Partial Public Class f
                         With CommandList.Commands(n)
                             ' Invalid commands are skipped and do not count as errors.
                             If .isValid Then
-                                ' Because OrElse short-circuits, once any command has returned
-                                ' False the remaining commands are still looped over but
-                                ' RunMacroCommand is no longer called for them.
-                                ErrFlag = ErrFlag OrElse (Not RunMacroCommand(.type, .file, .bool))
+                                ' RunMacroCommand is called for every valid command, even after
+                                ' an earlier command has returned False.
+                                ErrFlag = (Not RunMacroCommand(.type, .file, .bool)) OrElse ErrFlag
                             End If
                         End With
                     Next n
@@ -453,6 +452,7 @@ Partial Public Class f
                     Loop Until name = ""
 
                     ' GetParentPath already ends with "\" unless it returned its input unchanged.
+                    If parent = "" Then parent = CurDir()
                     If Not Mid(parent, Len(parent), 1) = "\" Then parent &= "\"
 
                     For n As Integer = 0 To fileNameList.Count - 1
@@ -484,6 +484,7 @@ Partial Public Class f
                         If name <> "" Then files.Add(name)
                     Loop Until name = ""
 
+                    If parent = "" Then parent = CurDir()
                     If Not Mid(parent, Len(parent), 1) = "\" Then parent &= "\"
                     For n As Integer = 0 To files.Count - 1
                         files(n) = parent & files(n)
@@ -601,7 +602,7 @@ Partial Public Class f
             ToWriteFile.Close()
 
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
