@@ -41,7 +41,7 @@ Partial Public Class f
         GmshOut.WriteLine(VolMesh.Vertex.Length.ToString)
         For i = 0 To VolMesh.Vertex.Length - 1
             With VolMesh.Vertex(i)
-                GmshOut.WriteLine((i + 1).ToString & " " & .Loc.X.ToString & " " & .Loc.Y.ToString & " " & .Loc.Z.ToString)
+                GmshOut.WriteLine((i + 1).ToString & " " & .Loc.X.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & .Loc.Y.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & .Loc.Z.ToString(System.Globalization.CultureInfo.InvariantCulture))
             End With
         Next
         GmshOut.WriteLine("$ENDNOD")
@@ -277,12 +277,12 @@ Partial Public Class f
         AddToMemoryStream(stm, "#InStep OBJ File" & vbCrLf)
 
         If SkipMTL = False Then
-            AddToMemoryStream(stm, "mtllib(" & Mid(FileName, 1, Len(FileName) - 4) & ".mtl" & ")" & vbCrLf)
+            AddToMemoryStream(stm, "mtllib " & Path.GetFileName(Mid(FileName, 1, Len(FileName) - 4) & ".mtl") & vbCrLf)
         End If
 
         ' vertices
         For i = 0 To Vertices.Length - 1
-            AddToMemoryStream(stm, "v " & CStr(CSng(Vertices(i).Location.X * UC)) & " " & CStr(CSng(Vertices(i).Location.Y * UC)) & " " & CStr(CSng(Vertices(i).Location.Z * UC)) & vbCrLf)
+            AddToMemoryStream(stm, "v " & CSng(Vertices(i).Location.X * UC).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & CSng(Vertices(i).Location.Y * UC).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & CSng(Vertices(i).Location.Z * UC).ToString(System.Globalization.CultureInfo.InvariantCulture) & vbCrLf)
         Next
 
         ' vertex normals (if needed)
@@ -290,14 +290,14 @@ Partial Public Class f
             For i = 0 To Vertices.Length - 1
                 ' One normal per vertex in the same order, so a face can use the same number for
                 ' its vertex and its normal.
-                AddToMemoryStream(stm, "vn " & CStr(CSng(Vertices(i).VertNormal.X * UC)) & " " & CStr(CSng(Vertices(i).VertNormal.Y * UC)) & " " & CStr(CSng(Vertices(i).VertNormal.Z * UC)) & vbCrLf)
+                AddToMemoryStream(stm, "vn " & CSng(Vertices(i).VertNormal.X * UC).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & CSng(Vertices(i).VertNormal.Y * UC).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & CSng(Vertices(i).VertNormal.Z * UC).ToString(System.Globalization.CultureInfo.InvariantCulture) & vbCrLf)
             Next
         End If
 
         'dump out a default material name
         AddToMemoryStream(stm, "usemtl (null)" & vbCrLf)
 
-        AddToMemoryStream(stm, "s(off)" & vbCrLf)
+        AddToMemoryStream(stm, "s off" & vbCrLf)
 
         'polygons
         Dim EIndex() As Integer
@@ -306,6 +306,7 @@ Partial Public Class f
             For j = 0 To Bodies(i).Feature.Length - 1
                 ' A closed loop of n edges has n distinct corners, so n slots are enough.
                 ReDim EIndex(Bodies(i).Feature(j).Edge.Length - 1)
+                For k = 0 To EIndex.Length - 1 : EIndex(k) = -1 : Next
                 eCount = 0
                 For k = 0 To Bodies(i).Feature(j).Edge.Length - 1
                     ' EdgeFlip picks which endpoint comes first, keeping the corners in loop
@@ -363,7 +364,7 @@ Partial Public Class f
 
             ' The buffer is sized to the whole output; it is never zero because the header line is
             ' always written.
-            Dim fs As New FileStream(FileName,
+            Using fs As New FileStream(FileName,
                 FileMode.Create,
                 FileAccess.Write,
                 FileShare.None,
@@ -375,6 +376,7 @@ Partial Public Class f
 
             fs.Close()
             fs.Dispose()
+            End Using
         Else
             OutputData = CType(stm.ToArray(), Object)
             StatusUpdate(LANG.Translate("Wrote", " ") & CType(OutputData, Byte()).Length.ToString & " " & LANG.Translate("bytes"), True)
@@ -428,9 +430,9 @@ Partial Public Class f
                     sw.WriteLine("newmtl body" & i)
                     sw.WriteLine("Ka 0.000000 0.000000 0.000000")
                     ' Channels scale from 0–255 to 0–1, e.g. R = 128 gives 0.501961.
-                    sw.WriteLine("Kd " & Format(Bodies(i).Color.R / 255, "0.000000") & " " &
-                                 Format(Bodies(i).Color.G / 255, "0.000000") & " " &
-                                 Format(Bodies(i).Color.B / 255, "0.000000"))
+                    sw.WriteLine("Kd " & (Bodies(i).Color.R / 255).ToString("0.000000", System.Globalization.CultureInfo.InvariantCulture) & " " &
+                                 (Bodies(i).Color.G / 255).ToString("0.000000", System.Globalization.CultureInfo.InvariantCulture) & " " &
+                                 (Bodies(i).Color.B / 255).ToString("0.000000", System.Globalization.CultureInfo.InvariantCulture))
                     sw.WriteLine("Ks 0.200000 0.200000 0.200000")
                     sw.WriteLine("Ns 5.000000")
                     sw.WriteLine("illum 2")
@@ -469,14 +471,14 @@ Partial Public Class f
                         ' first time mesh vertex 57 is seen it becomes OBJ index vI, and later
                         ' faces reuse that number.
                         If vDic.ContainsKey(vMIndex) = False Then
-                            AddToMemoryStream(stm, "v " & CStr(CSng(Vertices(vMIndex).Location.X * UC)) & " " & CStr(CSng(Vertices(vMIndex).Location.Y * UC)) & " " & CStr(CSng(Vertices(vMIndex).Location.Z * UC)) & vbCrLf)
+                            AddToMemoryStream(stm, "v " & CSng(Vertices(vMIndex).Location.X * UC).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & CSng(Vertices(vMIndex).Location.Y * UC).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & CSng(Vertices(vMIndex).Location.Z * UC).ToString(System.Globalization.CultureInfo.InvariantCulture) & vbCrLf)
                             vDic.Add(vMIndex, vI)
                             vI += 1
 
                             ' Each normal follows its vertex, so normal numbering stays equal to
                             ' vertex numbering.
                             If isRhino Then
-                                AddToMemoryStream(stm, "vn " & CStr(CSng(Vertices(vMIndex).VertNormal.X * UC)) & " " & CStr(CSng(Vertices(vMIndex).VertNormal.Y * UC)) & " " & CStr(CSng(Vertices(vMIndex).VertNormal.Z * UC)) & vbCrLf)
+                                AddToMemoryStream(stm, "vn " & CSng(Vertices(vMIndex).VertNormal.X * UC).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & CSng(Vertices(vMIndex).VertNormal.Y * UC).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & CSng(Vertices(vMIndex).VertNormal.Z * UC).ToString(System.Globalization.CultureInfo.InvariantCulture) & vbCrLf)
                             End If
                         End If
                     Next
@@ -515,7 +517,7 @@ Partial Public Class f
 
         If OutputData Is Nothing Then
 
-            Dim fs As New FileStream(FileName,
+            Using fs As New FileStream(FileName,
                 FileMode.Create,
                 FileAccess.Write,
                 FileShare.None,
@@ -527,6 +529,7 @@ Partial Public Class f
 
             fs.Close()
             fs.Dispose()
+            End Using
         Else
             OutputData = CType(stm.ToArray(), Object)
             StatusUpdate(LANG.Translate("Wrote", " ") & CType(OutputData, Byte()).Length.ToString & " " & LANG.Translate("bytes"), True)
