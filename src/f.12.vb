@@ -44,14 +44,18 @@ Partial Public Class f
         Next
         ' The configured unit name is used for every vertex position and for each solid's lunit.
         SizeX = CFG.WorkUnits
-        ' The default world box is 1.2 times the combined extent on each axis. For example, X from
-        ' -5 to 15 gives 20 * 1.2 = 24, written as "0024.0000".
-        Position = " x=" & Chr(34) & Format((overallMax.X - overallMin.X) * 1.2, "0000.0000") & Chr(34) & " y=" & Chr(34) & Format((overallMax.Y - overallMin.Y) * 1.2, "0000.0000") & Chr(34) & " z=" & Chr(34) & Format((overallMax.Z - overallMin.Z) * 1.2, "0000.0000") & Chr(34)
+        ' The default world box is centred on the origin and is 1.2 times twice the largest distance
+        ' of the bodies from the origin on each axis. For example, X from -5 to 15 gives
+        ' 2 * 15 * 1.2 = 36, written as "0036.0000".
+        Dim spanX As Double = 2 * Math.Max(Math.Abs(overallMax.X), Math.Abs(overallMin.X))
+        Dim spanY As Double = 2 * Math.Max(Math.Abs(overallMax.Y), Math.Abs(overallMin.Y))
+        Dim spanZ As Double = 2 * Math.Max(Math.Abs(overallMax.Z), Math.Abs(overallMin.Z))
+        Position = " x=" & Chr(34) & (spanX * 1.2).ToString("0000.0000", System.Globalization.CultureInfo.InvariantCulture) & Chr(34) & " y=" & Chr(34) & (spanY * 1.2).ToString("0000.0000", System.Globalization.CultureInfo.InvariantCulture) & Chr(34) & " z=" & Chr(34) & (spanZ * 1.2).ToString("0000.0000", System.Globalization.CultureInfo.InvariantCulture) & Chr(34)
         ' A user-set world size is used only when all three sizes are nonzero and each one is
-        ' strictly larger than the body extent. Otherwise the scaled default box stays.
+        ' strictly larger than the origin-centred span of the bodies. Otherwise the scaled default box stays.
         If GDMLBod.World.SizeX * GDMLBod.World.SizeY * GDMLBod.World.SizeZ <> 0 Then
-            If GDMLBod.World.SizeX > (overallMax.X - overallMin.X) AndAlso GDMLBod.World.SizeY > (overallMax.Y - overallMin.Y) AndAlso GDMLBod.World.SizeZ > (overallMax.Z - overallMin.Z) Then
-                Position = " x=" & Chr(34) & GDMLBod.World.SizeX.ToString & Chr(34) & " y=" & Chr(34) & GDMLBod.World.SizeY.ToString & Chr(34) & " z=" & Chr(34) & GDMLBod.World.SizeZ.ToString & Chr(34)
+            If GDMLBod.World.SizeX > spanX AndAlso GDMLBod.World.SizeY > spanY AndAlso GDMLBod.World.SizeZ > spanZ Then
+                Position = " x=" & Chr(34) & GDMLBod.World.SizeX.ToString(System.Globalization.CultureInfo.InvariantCulture) & Chr(34) & " y=" & Chr(34) & GDMLBod.World.SizeY.ToString(System.Globalization.CultureInfo.InvariantCulture) & Chr(34) & " z=" & Chr(34) & GDMLBod.World.SizeZ.ToString(System.Globalization.CultureInfo.InvariantCulture) & Chr(34)
             End If
         End If
 
@@ -69,9 +73,9 @@ Partial Public Class f
         For b = 0 To r
             i = "  <position name=" & Chr(34) & "v" & b.ToString & Chr(34)
             i &= " unit=" & Chr(34) & SizeX & Chr(34)
-            i &= " x=" & Chr(34) & Vertices(b).Location.X.ToString() & Chr(34)
-            i &= " y=" & Chr(34) & Vertices(b).Location.Y.ToString() & Chr(34)
-            i &= " z=" & Chr(34) & Vertices(b).Location.Z.ToString() & Chr(34)
+            i &= " x=" & Chr(34) & Vertices(b).Location.X.ToString(System.Globalization.CultureInfo.InvariantCulture) & Chr(34)
+            i &= " y=" & Chr(34) & Vertices(b).Location.Y.ToString(System.Globalization.CultureInfo.InvariantCulture) & Chr(34)
+            i &= " z=" & Chr(34) & Vertices(b).Location.Z.ToString(System.Globalization.CultureInfo.InvariantCulture) & Chr(34)
             i &= " />"
             AddToMemoryStream(strm, i & vbNewLine)
         Next
@@ -125,7 +129,7 @@ Partial Public Class f
                     If .atomVal <> "" Then AddToMemoryStream(strm, "   <atom value=" & Chr(34) & .atomVal.ToString & Chr(34) & " />" & vbNewLine)
                     If .fract IsNot Nothing Then
                         For d = 0 To .fract.Length - 1
-                            AddToMemoryStream(strm, "   <fraction n=" & Chr(34) & .fract(d).Fraction.ToString & Chr(34) & " ref=" & Chr(34) & .fract(d).Ref.ToString & Chr(34) & " />" & vbNewLine)
+                            AddToMemoryStream(strm, "   <fraction n=" & Chr(34) & .fract(d).Fraction.ToString(System.Globalization.CultureInfo.InvariantCulture) & Chr(34) & " ref=" & Chr(34) & .fract(d).Ref.ToString & Chr(34) & " />" & vbNewLine)
                         Next
                     End If
                     AddToMemoryStream(strm, "  </material>" & vbNewLine)
@@ -268,10 +272,11 @@ Partial Public Class f
         If Output Is Nothing Then
             ' FileMode.Create overwrites any existing file. The buffer size equals the document
             ' length, which is never zero because the header is always written.
-            Dim myFS As New FileStream(FileName, FileMode.Create, FileAccess.Write, FileShare.None, CInt(strm.Length), FileOptions.WriteThrough)
+            Using myFS As New FileStream(FileName, FileMode.Create, FileAccess.Write, FileShare.None, CInt(strm.Length), FileOptions.WriteThrough)
             strm.WriteTo(myFS)
             StatusUpdate(LANG.Translate("Wrote", " ") & Format(strm.Length, "###,###,###,###,###,###,###") & " " & LANG.Translate("bytes"), True)
             myFS.Close() : myFS.Dispose()
+            End Using
         Else
             ' The caller receives the complete document as a byte array. This status message shows
             ' the plain byte count without grouping.
