@@ -17,7 +17,8 @@ Partial Public Class f
         AddToMemoryStream(S, vbCrLf & "<COLLADA xmlns=""http://www.collada.org/2005/11/COLLADASchema"" version=""1.4.1"">")
         ' The timestamp is built field by field as yyyy-MM-ddTHH:mm:ss with zero padding. The same
         ' value goes into both created and modified.
-        Dim DN As String = Format(Now.Year, "0000") & "-" & Format(Now.Month, "00") & "-" & Format(Now.Day, "00") & "T" & Format(Now.Hour, "00") & ":" & Format(Now.Minute, "00") & ":" & Format(Now.Second, "00") & "Z"
+        Dim NowUtc As DateTime = DateTime.UtcNow
+        Dim DN As String = Format(NowUtc.Year, "0000") & "-" & Format(NowUtc.Month, "00") & "-" & Format(NowUtc.Day, "00") & "T" & Format(NowUtc.Hour, "00") & ":" & Format(NowUtc.Minute, "00") & ":" & Format(NowUtc.Second, "00") & "Z"
         AddToMemoryStream(S, vbCrLf & "    <asset>")
         AddToMemoryStream(S, vbCrLf & "        <contributor>")
         AddToMemoryStream(S, vbCrLf & "            <authoring_tool>" & AppInfo.AppName & " V" & AppInfo.AppVer & " " & AppInfo.AppBuild & "</authoring_tool>")
@@ -26,7 +27,7 @@ Partial Public Class f
         AddToMemoryStream(S, vbCrLf & "        <modified>" & DN & "</modified>")
         ' UnitScale is written as the size of one model unit in metres, and UnitName labels that
         ' unit.
-        AddToMemoryStream(S, vbCrLf & "        <unit meter=""" & UnitScale.ToString & """ name=""" & UnitName.ToString & """ />")
+        AddToMemoryStream(S, vbCrLf & "        <unit meter=""" & UnitScale.ToString(System.Globalization.CultureInfo.InvariantCulture) & """ name=""" & UnitName.ToString & """ />")
         AddToMemoryStream(S, vbCrLf & "        <up_axis>Z_UP</up_axis>")
         AddToMemoryStream(S, vbCrLf & "    </asset>")
 
@@ -83,9 +84,9 @@ Partial Public Class f
 
             For j = 0 To Vertices.Length - 1
                 If j > 0 Then AddToMemoryStream(S, " ")
-                AddToMemoryStream(S, (Math.Round(Vertices(j).Location.X, 6)).ToString & " ")
-                AddToMemoryStream(S, (Math.Round(Vertices(j).Location.Y, 6)).ToString & " ")
-                AddToMemoryStream(S, (Math.Round(Vertices(j).Location.Z, 6)).ToString())
+                AddToMemoryStream(S, (Math.Round(Vertices(j).Location.X, 6)).ToString(System.Globalization.CultureInfo.InvariantCulture) & " ")
+                AddToMemoryStream(S, (Math.Round(Vertices(j).Location.Y, 6)).ToString(System.Globalization.CultureInfo.InvariantCulture) & " ")
+                AddToMemoryStream(S, (Math.Round(Vertices(j).Location.Z, 6)).ToString(System.Globalization.CultureInfo.InvariantCulture))
             Next
             AddToMemoryStream(S, "</float_array>")
             AddToMemoryStream(S, vbCrLf & "                    <technique_common>")
@@ -103,9 +104,9 @@ Partial Public Class f
             For j = 0 To Bodies(i).Feature.Length - 1
                 If j > 0 Then AddToMemoryStream(S, " ")
                 With Bodies(i).Feature(j)
-                    AddToMemoryStream(S, (Math.Round(.Normal.X, 6)).ToString & " ")
-                    AddToMemoryStream(S, (Math.Round(.Normal.Y, 6)).ToString & " ")
-                    AddToMemoryStream(S, (Math.Round(.Normal.Z, 6)).ToString)
+                    AddToMemoryStream(S, (Math.Round(.Normal.X, 6)).ToString(System.Globalization.CultureInfo.InvariantCulture) & " ")
+                    AddToMemoryStream(S, (Math.Round(.Normal.Y, 6)).ToString(System.Globalization.CultureInfo.InvariantCulture) & " ")
+                    AddToMemoryStream(S, (Math.Round(.Normal.Z, 6)).ToString(System.Globalization.CultureInfo.InvariantCulture))
                 End With
             Next
             AddToMemoryStream(S, vbCrLf & "</float_array>")
@@ -119,17 +120,20 @@ Partial Public Class f
             AddToMemoryStream(S, vbCrLf & "                </source>")
             AddToMemoryStream(S, vbCrLf & "                <vertices id=""ID" & ID_Tag(i).ToString & """>")
             AddToMemoryStream(S, vbCrLf & "                    <input semantic=""POSITION"" source=""#ID" & ID_Source_Geom(i).ToString & """ />")
-            AddToMemoryStream(S, vbCrLf & "                    <input semantic=""NORMAL"" source=""#ID" & ID_Source_Norm(i).ToString & """ />")
             AddToMemoryStream(S, vbCrLf & "                </vertices>")
 
 
-            ' The triangle count equals Feature.Length, so every feature must have exactly three
-            ' edges. A face with more edges would put more indices in the p list than the count
-            ' allows.
-            AddToMemoryStream(S, vbCrLf & "                <triangles count=""" & Bodies(i).Feature.Length.ToString & """ material=""Material" & i.ToString & """>")
-            ' There is only one input, at offset 0, so the p list holds one index per corner with
-            ' no separate normal index.
-            AddToMemoryStream(S, vbCrLf & "                    <input offset=""0"" semantic=""VERTEX"" source=""#ID" & ID_Tag(i).ToString & """ />" & vbCrLf)
+            ' The triangle count is the total number of edges over all features divided by three,
+            ' since each group of three edges in a face's loop is one triangle.
+            Dim TriCount As Integer = 0
+            For j = 0 To Bodies(i).Feature.Length - 1
+                TriCount += Bodies(i).Feature(j).Edge.Length \ 3
+            Next
+            AddToMemoryStream(S, vbCrLf & "                <triangles count=""" & TriCount.ToString & """ material=""Material" & i.ToString & """>")
+            ' The vertex input is at offset 0 and the normal input at offset 1, so the p list holds
+            ' a vertex index followed by the face index for each corner.
+            AddToMemoryStream(S, vbCrLf & "                    <input offset=""0"" semantic=""VERTEX"" source=""#ID" & ID_Tag(i).ToString & """ />")
+            AddToMemoryStream(S, vbCrLf & "                    <input offset=""1"" semantic=""NORMAL"" source=""#ID" & ID_Source_Norm(i).ToString & """ />" & vbCrLf)
             AddToMemoryStream(S, "                    <p>")
             ' Each face writes the start vertex of every edge in its loop. EdgeFlip picks P(1)
             ' when the edge runs backwards, so the indices follow the face's own direction. The
@@ -144,6 +148,7 @@ Partial Public Class f
                         Else
                             AddToMemoryStream(S, Edges(.Edge(k)).P(0).ToString)
                         End If
+                        AddToMemoryStream(S, " " & j.ToString)
                         If k < .Edge.Length - 1 Then AddToMemoryStream(S, " ")
                     Next
                 End With
@@ -172,7 +177,7 @@ Partial Public Class f
             AddToMemoryStream(S, vbCrLf & "                        <diffuse>")
             ' Each byte channel is divided by 255 to give the 0 to 1 range that COLLADA uses, then
             ' rounded to four places. For example, 128 becomes 0.502.
-            AddToMemoryStream(S, vbCrLf & "                            <color>" & Math.Round(Bodies(i).Color.A / 255, 4) & " " & Math.Round(Bodies(i).Color.R / 255, 4) & " " & Math.Round(Bodies(i).Color.G / 255, 4) & " " & Math.Round(Bodies(i).Color.B / 255, 4) & "</color>")
+            AddToMemoryStream(S, vbCrLf & "                            <color>" & Math.Round(Bodies(i).Color.R / 255, 4).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Math.Round(Bodies(i).Color.G / 255, 4).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Math.Round(Bodies(i).Color.B / 255, 4).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Math.Round(Bodies(i).Color.A / 255, 4).ToString(System.Globalization.CultureInfo.InvariantCulture) & "</color>")
             AddToMemoryStream(S, vbCrLf & "                        </diffuse>")
             AddToMemoryStream(S, vbCrLf & "                    </lambert>")
             AddToMemoryStream(S, vbCrLf & "                </technique>")
@@ -199,12 +204,15 @@ Partial Public Class f
             ' never zero here because the header is always present. CInt fails once the document
             ' grows past Integer.MaxValue bytes.
             Dim fs As New IO.FileStream(FileName, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None, CInt(S.Length), IO.FileOptions.WriteThrough)
-            S.WriteTo(fs)
+            Try
+                S.WriteTo(fs)
 
-            ' The group pattern adds thousands separators, so 1234567 shows as 1,234,567.
-            StatusUpdate(LANG.Translate("Wrote", " ") & Format(S.Length, "###,###,###,###,###,###,###") & " " & LANG.Translate("bytes"), True)
-            fs.Close()
-            fs.Dispose()
+                ' The group pattern adds thousands separators, so 1234567 shows as 1,234,567.
+                StatusUpdate(LANG.Translate("Wrote", " ") & Format(S.Length, "###,###,###,###,###,###,###") & " " & LANG.Translate("bytes"), True)
+            Finally
+                fs.Close()
+                fs.Dispose()
+            End Try
         Else
             ' A closing line break is added only to the byte output, not to the file.
             AddToMemoryStream(S, vbCrLf)
@@ -237,16 +245,16 @@ Partial Public Class f
         AddToMemoryStreamLine(S, "# VRML file written by InStep V2.0")
         AddToMemoryStreamLine(S, "")
         AddToMemoryStreamLine(S, "    Background {")
-        AddToMemoryStreamLine(S, "    skyColor [" & Math.Round(BCol.R / 255, 6) & " " & Math.Round(BCol.G / 255, 6) & " " & Math.Round(BCol.B / 255, 6) & ", ]")
+        AddToMemoryStreamLine(S, "    skyColor [" & Math.Round(BCol.R / 255, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Math.Round(BCol.G / 255, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Math.Round(BCol.B / 255, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & ", ]")
         AddToMemoryStreamLine(S, "    }")
         AddToMemoryStreamLine(S, "     Viewpoint")
         AddToMemoryStreamLine(S, "      {")
         ' WPF gives the field of view in degrees, but VRML expects radians. For example, 45
         ' degrees becomes 0.785398.
-        AddToMemoryStreamLine(S, "      fieldOfView " & Math.Round(Camera3D.FieldOfView / 180 * Math.PI, 6))
-        AddToMemoryStreamLine(S, "      position " & Math.Round(Camera3D.Position.X, 6) & " " & Math.Round(Camera3D.Position.Y, 6) & " " & Math.Round(Camera3D.Position.Z, 6))
+        AddToMemoryStreamLine(S, "      fieldOfView " & Math.Round(Camera3D.FieldOfView / 180 * Math.PI, 6).ToString(System.Globalization.CultureInfo.InvariantCulture))
+        AddToMemoryStreamLine(S, "      position " & Math.Round(Camera3D.Position.X, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Math.Round(Camera3D.Position.Y, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Math.Round(Camera3D.Position.Z, 6).ToString(System.Globalization.CultureInfo.InvariantCulture))
         AddToMemoryStreamLine(S, "      description ""Default View""")
-        AddToMemoryStreamLine(S, "      orientation " & Math.Round(Camera3D.LookDirection.X, 6) & " " & Math.Round(Camera3D.LookDirection.Y, 6) & " " & Math.Round(Camera3D.LookDirection.Z, 6) & " 1.12125")
+        AddToMemoryStreamLine(S, "      orientation " & ViewOrientation(Camera3D.LookDirection))
         AddToMemoryStreamLine(S, "      }")
         AddToMemoryStreamLine(S, "    NavigationInfo {")
         AddToMemoryStreamLine(S, "      type [""EXAMINE"",""FLY""]")
@@ -378,7 +386,7 @@ Partial Public Class f
         ' Each point line ends with a comma. VRML treats commas as whitespace, so the trailing
         ' comma after the last point is allowed.
         For i = 0 To Vertices.Length - 1
-            AddToMemoryStreamLine(S, "              " & Vertices(i).Location.X & " " & Vertices(i).Location.Y & " " & Vertices(i).Location.Z & ",")
+            AddToMemoryStreamLine(S, "              " & Vertices(i).Location.X.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Vertices(i).Location.Y.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Vertices(i).Location.Z.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",")
         Next
         AddToMemoryStreamLine(S, "              ]")
         AddToMemoryStreamLine(S, "            }")
@@ -391,7 +399,7 @@ Partial Public Class f
             For j = 0 To Bodies(i).Feature.Length - 1
                 With Bodies(i).Feature(j)
                     ' Each group of three edges is one triangle, but only the first two edges are
-                    ' read. The first edge gives two corners and the start of the second edge
+                    ' read. The first edge gives two corners and the end of the second edge
                     ' gives the third. Edge.Length must reach at least k + 2 at each step, or the
                     ' k + 1 access goes out of range.
                     For k = 0 To .Edge.Length - 1 Step 3
@@ -403,9 +411,9 @@ Partial Public Class f
                             T(1) = Edges(.Edge(k)).P(1)
                         End If
                         If .EdgeFlip(k + 1) = True Then
-                            T(2) = Edges(.Edge(k + 1)).P(1)
-                        Else
                             T(2) = Edges(.Edge(k + 1)).P(0)
+                        Else
+                            T(2) = Edges(.Edge(k + 1)).P(1)
                         End If
                         ' The corners are written as T(0), T(2), T(1), and D = -1 ends each face.
                         ' The IndexedFaceSet sets solid FALSE, so both sides are drawn whatever
@@ -427,16 +435,30 @@ Partial Public Class f
         End If
         If Output Is Nothing Then
             Dim fs As New IO.FileStream(FileName, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None, CInt(S.Length), IO.FileOptions.WriteThrough)
-            S.WriteTo(fs)
-            StatusUpdate(LANG.Translate("Wrote", " ") & Format(S.Length, "###,###,###,###,###,###,###") & " " & LANG.Translate("bytes"), True)
-            fs.Close()
-            fs.Dispose()
+            Try
+                S.WriteTo(fs)
+                StatusUpdate(LANG.Translate("Wrote", " ") & Format(S.Length, "###,###,###,###,###,###,###") & " " & LANG.Translate("bytes"), True)
+            Finally
+                fs.Close()
+                fs.Dispose()
+            End Try
         Else
             Output = S.ToArray
             ' Unlike the file branch, this size is reported without thousands separators.
             StatusUpdate(LANG.Translate("Wrote", " ") & S.Length.ToString & " " & LANG.Translate("bytes"), True)
         End If
     End Sub
+
+    ''' <summary>
+    ''' Gives the VRML axis and angle that turn the default -Z view direction onto Look.
+    ''' </summary>
+    Private Shared Function ViewOrientation(ByVal Look As System.Windows.Media.Media3D.Vector3D) As String
+        Look.Normalize()
+        Dim Axis As New System.Windows.Media.Media3D.Vector3D(Look.Y, -Look.X, 0)
+        Dim Angle As Double = Math.Acos(Math.Max(-1.0, Math.Min(1.0, -Look.Z)))
+        If Axis.Length < 0.000001 Then Axis = New System.Windows.Media.Media3D.Vector3D(0, 1, 0) Else Axis.Normalize()
+        Return Math.Round(Axis.X, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Math.Round(Axis.Y, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Math.Round(Axis.Z, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Math.Round(Angle, 6).ToString(System.Globalization.CultureInfo.InvariantCulture)
+    End Function
 
 
 End Class
