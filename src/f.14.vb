@@ -36,9 +36,9 @@ Partial Public Class f
         B += "    <meta name=""numberofelements"" content=""5""/>" + vbCrLf
         B += "  </head>" + vbCrLf
         B += "  <Scene>" + vbCrLf
-        B += "    <Background skyColor=""" & Math.Round(Msc.R / 255, 6) & " " & Math.Round(Msc.G / 255, 6) & " " & Math.Round(Msc.B / 255, 6) & " " & Msc.G & """/>" + vbCrLf
+        B += "    <Background skyColor=""" & Math.Round(Msc.R / 255, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Math.Round(Msc.G / 255, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Math.Round(Msc.B / 255, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & """/>" + vbCrLf
         ' FieldOfView is in degrees and X3D expects radians. Example: 45 becomes 0.785398.
-        B += "    <Viewpoint fieldOfView=""" & Math.Round(Camera3D.FieldOfView / 180 * Math.PI, 6) & """ position=""" & Math.Round(Camera3D.Position.X, 6) & " " & Math.Round(Camera3D.Position.Y, 6) & " " & Math.Round(Camera3D.Position.Z, 6) & """ description=""Default View"" orientation=""" & Math.Round(Camera3D.LookDirection.X, 6) & " " & Math.Round(Camera3D.LookDirection.Y, 6) & " " & Math.Round(Camera3D.LookDirection.Z, 6) & " -1.12125"" centerOfRotation=""" & Math.Round(mCenter.X, 6) & " " & Math.Round(mCenter.Y, 6) & " " & Math.Round(mCenter.Z, 6) & """/>" + vbCrLf
+        B += "    <Viewpoint fieldOfView=""" & Math.Round(Camera3D.FieldOfView / 180 * Math.PI, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & """ position=""" & Math.Round(Camera3D.Position.X, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Math.Round(Camera3D.Position.Y, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Math.Round(Camera3D.Position.Z, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & """ description=""Default View"" orientation=""" & ViewOrientation(Camera3D.LookDirection) & """ centerOfRotation=""" & Math.Round(mCenter.X, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Math.Round(mCenter.Y, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Math.Round(mCenter.Z, 6).ToString(System.Globalization.CultureInfo.InvariantCulture) & """/>" + vbCrLf
         B += "    <NavigationInfo type='""EXAMINE"" ""FLY"" ""ANY""' speed=""4"" headlight=""true""/>" + vbCrLf
         B += "    <DirectionalLight ambientIntensity=""1"" intensity=""0"" color=""1 1 1""/>" + vbCrLf
         B += "    <Transform DEF=""ROOT"" translation=""0 0 0"">" + vbCrLf
@@ -97,7 +97,7 @@ Partial Public Class f
             For j = 0 To Bodies(i).Feature.Length - 1
                 ' Edges are read three at a time, so each group of three edge references forms one
                 ' triangle. Only the first two edges are used: the first gives two corners and the
-                ' second gives its start corner, with EdgeFlip swapping the ends.
+                ' second gives its end corner, with EdgeFlip swapping the ends.
                 For k = 0 To Bodies(i).Feature(j).Edge.Length - 1 Step +3
                     If Bodies(i).Feature(j).EdgeFlip(k) = True Then
                         iVerts(0) = Edges(Bodies(i).Feature(j).Edge(k)).P(1)
@@ -107,9 +107,9 @@ Partial Public Class f
                         iVerts(1) = Edges(Bodies(i).Feature(j).Edge(k)).P(1)
                     End If
                     If Bodies(i).Feature(j).EdgeFlip(k + 1) = True Then
-                        iVerts(2) = Edges(Bodies(i).Feature(j).Edge(k + 1)).P(1)
-                    Else
                         iVerts(2) = Edges(Bodies(i).Feature(j).Edge(k + 1)).P(0)
+                    Else
+                        iVerts(2) = Edges(Bodies(i).Feature(j).Edge(k + 1)).P(1)
                     End If
                     ' Corners go out in the order 0, 2, 1, and the -1 in iRes ends each face in
                     ' coordIndex.
@@ -123,11 +123,13 @@ Partial Public Class f
         '
         AddToMemoryStream(ms, "            ")
         Dim iFace As Int32 = 0
-        ' One normal index per feature, in the same body and feature order as the Normal list
-        ' written below, so index n points at the nth vector there.
+        ' One normal index per triangle written above, in the same body and feature order as the
+        ' Normal list written below, so each triangle points at its feature's vector there.
         For i = 0 To Bodies.Length - 1
             For j = 0 To Bodies(i).Feature.Length - 1
-                AddToMemoryStream(ms, iFace & " ")
+                For k = 0 To Bodies(i).Feature(j).Edge.Length - 1 Step +3
+                    AddToMemoryStream(ms, iFace & " ")
+                Next
                 iFace += 1
             Next
         Next
@@ -139,14 +141,14 @@ Partial Public Class f
         ' Vertices are written in array order, because coordIndex values above are positions in
         ' this array.
         For i = 0 To Vertices.Length - 1
-            AddToMemoryStream(ms, "              " & Vertices(i).Location.X & " " & Vertices(i).Location.Y & " " & Vertices(i).Location.Z & "," & vbCrLf)
+            AddToMemoryStream(ms, "              " & Vertices(i).Location.X.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Vertices(i).Location.Y.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Vertices(i).Location.Z.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & vbCrLf)
         Next
         AddToMemoryStream(ms, "              """ + "/>" & vbCrLf)
 
         AddToMemoryStream(ms, "            <Normal DEF=""VTKnormals0002"" vector=""" & vbCrLf)
         For i = 0 To Bodies.Length - 1
             For j = 0 To Bodies(i).Feature.Length - 1
-                AddToMemoryStream(ms, "              " & Bodies(i).Feature(j).Normal.X & " " & Bodies(i).Feature(j).Normal.Y & " " & Bodies(i).Feature(j).Normal.Z & ",")
+                AddToMemoryStream(ms, "              " & Bodies(i).Feature(j).Normal.X.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Bodies(i).Feature(j).Normal.Y.ToString(System.Globalization.CultureInfo.InvariantCulture) & " " & Bodies(i).Feature(j).Normal.Z.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",")
             Next
         Next
         AddToMemoryStream(ms, "              """ + "/>" & vbCrLf)
@@ -172,13 +174,16 @@ Partial Public Class f
             ' The buffer size is the full scene length, so the data goes out in one write.
             ' WriteThrough asks the OS to skip its write cache.
             Dim fs As New FileStream(FileName, FileMode.Create, FileAccess.Write, FileShare.None, CType(ms.Length, Integer), FileOptions.WriteThrough)
-            ms.WriteTo(fs)
+            Try
+                ms.WriteTo(fs)
 
-            ' The file branch reports the size with digit grouping, while the memory branch below
-            ' reports it as a plain number.
-            Call StatusUpdate(LANG.Translate("Wrote", " ") & VB.Format(ms.Length, "###,###,###,###,###,###,###") & " " & LANG.Translate("bytes"), True)
-            fs.Close()
-            fs.Dispose()
+                ' The file branch reports the size with digit grouping, while the memory branch below
+                ' reports it as a plain number.
+                Call StatusUpdate(LANG.Translate("Wrote", " ") & VB.Format(ms.Length, "###,###,###,###,###,###,###") & " " & LANG.Translate("bytes"), True)
+            Finally
+                fs.Close()
+                fs.Dispose()
+            End Try
 
         Else
 
@@ -253,9 +258,9 @@ Partial Public Class f
                     Try
                         ' Vertex indices in the mesh elements are 1-based, hence the -1.
                         With VolMesh.Vertex(VertInd(i) - 1).Loc
-                            X = .X.ToString         ' Get the node's coordinates
-                            Y = .Y.ToString
-                            Z = .Z.ToString
+                            X = .X.ToString(System.Globalization.CultureInfo.InvariantCulture)         ' Get the node's coordinates
+                            Y = .Y.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                            Z = .Z.ToString(System.Globalization.CultureInfo.InvariantCulture)
                         End With
                         ' Pad with spaces to prepare 10.3 format
                         If X.Length < 10 Then
@@ -280,9 +285,11 @@ Partial Public Class f
                 Next                                        ' All vertices
             Else                                              ' Has NumTri triangles
                 Call StatusUpdate(LANG.Translate("No surface elements available. No Element data written", "."), True)
+                StrmFile.Close()
                 Exit Sub
             End If                                              ' Has NumTri triangles
         End With
+        StrmFile.Flush()
         Call StatusUpdate(LANG.Translate("Wrote", " ") & StrmFile.BaseStream.Length.ToString() & " " & LANG.Translate("bytes"), True)
         StrmFile.Close()
     End Sub
