@@ -112,7 +112,7 @@ Partial Public Class f
             If dPointPair_to_ListEdges.ContainsKey(EdgeVertex2) Then
                 dPointPair_to_ListEdges(EdgeVertex2).Add(F)
             Else
-                dPointPair_to_ListEdges.Add(EdgeVertex2, TheListOfEdges)
+                dPointPair_to_ListEdges.Add(EdgeVertex2, New List(Of Integer) From {F})
             End If
 
         Next
@@ -212,7 +212,7 @@ Partial Public Class f
         StatusUpdate(LANG.Translate("Checking for multiple Bodies", "... "), False)
 
         'first record every vertex in every facet
-        Dim VF(OBJ.Body(0).Facet.Length * 3) As List(Of Integer)
+        Dim VF(OBJ.Body(0).Facet.Sum(Function(Fc) Fc.Vertices.Length)) As List(Of Integer)
 
         'then convert that to unique vertices and when doing so re-reference within facets the local vertex number
         Dim FG(OBJ.Body(0).Facet.Length - 1) As FacetGroup
@@ -291,7 +291,7 @@ Partial Public Class f
             End With
         Next
 
-        ' VF was allocated with Facet.Length * 3 + 1 slots. This trims it to the side numbers
+        ' VF was allocated with the total facet side count + 1 slots. This trims it to the side numbers
         ' actually assigned.
         ReDim Preserve VF(UniqueVNum - 1)
 
