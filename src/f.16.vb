@@ -152,7 +152,7 @@ Partial Public Class f
         Next
 
         'Look-up table : for each lower vertex index, pairs of (higher vertex index, edge index)
-        Dim arrLookUp(lngLines.Length - 1) As IntegerArrayList
+        Dim arrLookUp(OBJ.Vertex.Length - 1) As IntegerArrayList
         Dim rngLookUp(arrLookUp.Length - 1) As Object
         For k = 0 To arrLookUp.Length - 1
             arrLookUp(k).AL = New ArrayList
