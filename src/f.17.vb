@@ -486,10 +486,9 @@ Partial Public Class f
                                         If Single.TryParse(tmpColor(k), k1(k)) = False Then ParseError = True
                                     Next
                                     If ParseError = False Then
-                                        ' A repeated newmtl name makes Add throw. The outer Catch
-                                        ' then ends all remaining parsing, and vertices still
-                                        ' without colour fall back to LightGray below.
-                                        MTL_Colors.Add(tmpTag, k1)
+                                        ' A repeated newmtl name replaces the earlier colour, so
+                                        ' the last definition of a material is used.
+                                        MTL_Colors(tmpTag) = k1
                                         ' This advances by j - 1 rather than j because the loop's
                                         ' Next adds one more. Scanning then resumes on line i + j,
                                         ' so a newmtl line found there is still processed as a new
