@@ -255,9 +255,9 @@ Partial Public Class f
         'Read a floating point number from one byte
         '********************************************************************************************************
         If _Byte > 127 Then
-            FloatFromOneByte = (127 - _Byte) / 128
+            FloatFromOneByte = (128 - CInt(_Byte)) / 127
         Else
-            FloatFromOneByte = _Byte / 128
+            FloatFromOneByte = _Byte / 127
         End If
 
 
