@@ -58,25 +58,33 @@ Partial Public Class f
         Img.Render(r)
 
         Dim ImgViewPort As New System.Windows.Controls.Viewport3D
-        ' ImgViewPort now refers to V3D itself, so the Width, Height and layout set here also
-        ' apply to the viewport on screen after the call.
+        ' ImgViewPort now refers to V3D itself, so the Width and Height set here apply to the
+        ' viewport on screen until they are restored after rendering.
+        Dim OldW As Double = V3D.Width
+        Dim OldH As Double = V3D.Height
         ImgViewPort = V3D
         ImgViewPort.Width = w
         ImgViewPort.Height = h
         ImgViewPort.Measure(New System.Windows.Size(w, h))
         ImgViewPort.Arrange(New System.Windows.Rect(0, 0, w, h))
         Img.Render(ImgViewPort)
+        V3D.Width = OldW
+        V3D.Height = OldH
 
         ' The stereo viewport is rendered only in 3D mode and is drawn over the main view at the
         ' same size.
         If _3DEnabled = True Then
             ImgViewPort = New System.Windows.Controls.Viewport3D
+            OldW = V3D_Stereo.Width
+            OldH = V3D_Stereo.Height
             ImgViewPort = V3D_Stereo
             ImgViewPort.Width = w
             ImgViewPort.Height = h
             ImgViewPort.Measure(New System.Windows.Size(w, h))
             ImgViewPort.Arrange(New System.Windows.Rect(0, 0, w, h))
             Img.Render(ImgViewPort)
+            V3D_Stereo.Width = OldW
+            V3D_Stereo.Height = OldH
         End If
 
         ImgViewPort = New System.Windows.Controls.Viewport3D
@@ -369,7 +377,7 @@ Partial Public Class f
             i1 -= 1
             System.Array.Sort(SortEdgeLen)
             ' A zero longest edge is skipped so that the division cannot be by zero.
-            If SortEdgeLen(i1) < FindShortestSpacing AndAlso SortEdgeLen(i1) > 0 Then
+            If SortEdgeLen(i1) > 0 AndAlso b.Area / SortEdgeLen(i1) < FindShortestSpacing Then
                 FindShortestSpacing = b.Area / SortEdgeLen(i1)
             End If
             b = Nothing
