@@ -101,6 +101,7 @@ Partial Public Class f
                         scalecen = Point3D.Parse(inputc)
                     Catch ex As Exception
                         MsgBox(LANG.Translate("Input not understood"), MsgBoxStyle.Critical, LANG.Translate("Error Parsing Point Information"))
+                        Exit Sub
                     End Try
 
                     AppErrs.FnPt = 4
@@ -170,6 +171,7 @@ Partial Public Class f
                         rotcen = Point3D.Parse(inputc)
                     Catch ex As Exception
                         MsgBox(LANG.Translate("Input not understood"), MsgBoxStyle.Critical, LANG.Translate("Error Parsing Point Information"))
+                        Exit Sub
                     End Try
                     AppErrs.FnPt = 4
                     Dim inputa As String = InputBox(LANG.Translate("Please enter angles (around x,y,z axis) by which to rotate body [degrees]", ": "), LANG.Translate("Rotate", " ") & Bodies(_SelBody).Name.ToString, New Vector3D(1, 1, 1).ToString)
@@ -284,8 +286,8 @@ Partial Public Class f
                     ' The reader detects the input encoding from a byte order mark. The writer is
                     ' opened with append False, so an existing target file is overwritten after
                     ' the dialog's prompt.
-                    Dim srShortStep As New StreamReader(OpenStepFile.FileName, True)
-                    Dim swLongStep As New StreamWriter(SaveStepFile.FileName, False)
+                    Using srShortStep As New StreamReader(OpenStepFile.FileName, True)
+                    Using swLongStep As New StreamWriter(SaveStepFile.FileName, False)
                     Dim LineText As String
                     Dim newText As String
                     ' The name table is fetched once per file, not once per line.
@@ -337,6 +339,8 @@ Partial Public Class f
                     ' Growth is (output - input) / input * 100. For example, 1000 bytes growing to
                     ' 1250 shows "25.0". Format "00.0" pads small values, so 5% shows as "05.0".
                     MsgBox(LANG.Translate("Expanded", " ") & ExpandCount.ToString & " " & LANG.Translate("occurances. De-Compression of", " ") & Format((longlen - ShortLen) / ShortLen * 100, "00.0") & "%", MsgBoxStyle.Information, LANG.Translate("Conversion Complete"))
+                    End Using
+                    End Using
                 End If
             End If
         Catch ex As Exception
@@ -387,8 +391,8 @@ Partial Public Class f
 
                 If SaveStepFile.ShowDialog.GetValueOrDefault Then
                     AppErrs.FnPt = 4
-                    Dim srLongStep As New StreamReader(OpenStepFile.FileName, True)
-                    Dim swShortStep As New StreamWriter(SaveStepFile.FileName, False)
+                    Using srLongStep As New StreamReader(OpenStepFile.FileName, True)
+                    Using swShortStep As New StreamWriter(SaveStepFile.FileName, False)
                     Dim LineText As String
                     Dim newText As String
                     Dim entityList As List(Of Tuple(Of String, String)) = Entities()
@@ -425,6 +429,8 @@ Partial Public Class f
                     ' Shrinkage is (input - output) / input * 100. For example, 1000 bytes
                     ' shrinking to 800 shows "20.0".
                     MsgBox(LANG.Translate("Shrunk", " ") & CompCount.ToString & " " & LANG.Translate("occurances. Compression of", " ") & Format((ShortLen - longlen) / ShortLen * 100, "00.0") & "%", MsgBoxStyle.Information, LANG.Translate("Conversion Complete"))
+                    End Using
+                    End Using
                 End If
             End If
         Catch ex As Exception
