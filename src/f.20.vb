@@ -227,8 +227,9 @@ Partial Public Class f
         s += vbNewLine
 
         s += "FILE_NAME(" + vbNewLine
-        s += "/* name */ '" + FileName + "'," + vbNewLine
-        s += "/* time_stamp */ '" + Now.Year.ToString + "-" + Now.Month.ToString + "-" + Now.Day.ToString + "T" + Now.TimeOfDay.ToString + "'," + vbNewLine
+        s += "/* name */ '" + FileName.Replace("'", "''") + "'," + vbNewLine
+        Dim NowT As Date = Now
+        s += "/* time_stamp */ '" + NowT.Year.ToString + "-" + NowT.Month.ToString("00") + "-" + NowT.Day.ToString("00") + "T" + NowT.TimeOfDay.ToString + "'," + vbNewLine
         ' If the user name cannot be read, the author is left empty so the header stays complete.
         Try
             s += "/* author */ ('" + Environment.UserName.ToString + "')," + vbNewLine
@@ -356,6 +357,7 @@ Partial Public Class f
             ' Components are parsed back from the key text, so their precision is limited to the
             ' formatted digits.
             NewVec(0) = New Vector3D(Mid(SortArray(0), 1, 12), Mid(SortArray(0), 13, 12), Mid(SortArray(0), 25, 12))
+            NewVec(0).Normalize()
             EdgeMap(EdgeIndexVal) = 0
             If OrderVectors Then
                 For i = 1 To SortArray.Length - 1
