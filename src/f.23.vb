@@ -80,7 +80,9 @@ Partial Public Class f
         For Terminator = 0 To 1
 
             'search value
-            BeginSearch = Mid(StringArray(0), 8, 7)
+            FinalEdgeList.Clear()
+            FinalEdgeList.Add(CInt(Mid(UtilityEdgeList(0).ToString, 15, 7)).ToString + "," + CInt(Mid(UtilityEdgeList(0).ToString, 22, 7)).ToString)
+            BeginSearch = Mid(UtilityEdgeList(0).ToString, 8, 7)
 
             'search loop
             Do
@@ -302,7 +304,9 @@ Partial Public Class f
         Dim i As Int32
         Dim current As Int32
         Dim j As Int32
-        System.Array.Sort(SortedArray)
+        Dim KeyCopy() As Int32 = CType(SortedArray.Clone(), Int32())
+        System.Array.Sort(KeyCopy, SortedLinkedArray)
+        System.Array.Sort(SortedArray, SortedLinkedArray2)
 
 
         current = SortedArray(0)
@@ -485,7 +489,7 @@ Partial Public Class f
                     End If
 
                     'set output to screen
-                    If l > 0 Then
+                    If n > 0 Then
                         StatusUpdate(LANG.Translate("First degeneracy of Body", " ") + (i + 1).ToString + " " + LANG.Translate("near", " (") + CStr(Round((Verts(0).X + Verts(1).X + Verts(2).X) / 3, 3)) + "/" + CStr(Round((Verts(0).Y + Verts(1).Y + Verts(2).Y) / 3, 3)) + "/" + CStr(Round((Verts(0).Z + Verts(1).Z + Verts(2).Z) / 3, 3)) + ")", True)
                     End If
 
