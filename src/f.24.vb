@@ -438,7 +438,7 @@ Partial Public Class f
                                             k += 1
                                             If NeighborFeature = 0 Then SourceDone = True
                                         End If
-                                        .Tag(SourceFeaturePFIndex(SourceIndex - 1)) = 1
+                                        .Tag(TempIndex(NeighborFeature)) = 1
                                     End With
                                 End If
                             End If
@@ -504,9 +504,9 @@ Partial Public Class f
                         ConnectedFeature(i).Edge(Index) = .Edge(k)
                         ConnectedFeature(i).EdgeFlip(Index) = .EdgeFlip(k)
                         ConnectedFeature(i).EdgeUse(Index) = .EdgeUse(k)
-                        ConnectedFeature(i).Area += .Area
                         Index = Index + 1
                     Next k
+                    ConnectedFeature(i).Area += .Area
                     ' Color, Name, Normal, Tag and Type are overwritten for each member, so
                     ' the region keeps those of its last member.
                     ConnectedFeature(i).Color = .Color
