@@ -154,8 +154,8 @@ Partial Public Class f
     End Function
 
     ''' <summary>
-    ''' Tests two triangular faces of one body. Each face's three edges must span exactly three
-    ''' distinct vertices.
+    ''' Tests two triangular faces of one body. Each face's three edges should span three
+    ''' distinct vertices; only the first three distinct vertices found are used.
     ''' </summary>
     Private Function TrianglesIntersect(ByVal body As Integer, ByVal Facets() As Integer) As Boolean
         Dim eq(5), d2 As Double
@@ -177,7 +177,7 @@ Partial Public Class f
                 Verts(2 * i + 1) = Edges(.Edge(i)).P(1)
             Next i
             For i = 0 To 5
-                If Not Facet1.Contains(Verts(i)) Then
+                If k <= 2 AndAlso Not Facet1.Contains(Verts(i)) Then
                     Facet1(k) = Verts(i)
                     k += 1
                 End If
@@ -194,7 +194,7 @@ Partial Public Class f
             ' k must restart here, since the first loop relied on its default of 0.
             k = 0
             For i = 0 To 5
-                If Not Facet2.Contains(Verts(i)) Then
+                If k <= 2 AndAlso Not Facet2.Contains(Verts(i)) Then
                     Facet2(k) = Verts(i)
                     k += 1
                 End If
