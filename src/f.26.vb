@@ -14,7 +14,7 @@ Partial Public Class f
 
     Faces = MFS.GetFaces
     '
-    Dim ElapsedTime As Double = (Now - StartFaceTime).Days * 24 * 60 * 60 + (Now - StartFaceTime).Hours * 60 * 60 + (Now - StartFaceTime).Minutes * 60 + (Now - StartFaceTime).Seconds
+    Dim ElapsedTime As Double = Math.Floor((Now - StartFaceTime).TotalSeconds)
     ' ElapsedTime holds whole seconds only, so the shown value always ends in .0.
     StatusUpdate(LANG.Translate("Done", ", ") & LANG.Translate("found", " ").ToLower & Format(Faces.Item1.Item1.Length(), "###,###,###,###,###,###") & " in " & Format(ElapsedTime, "###,###,###,###.0") & "s", True)
     '
