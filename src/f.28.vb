@@ -454,18 +454,20 @@ Partial Class f
 
             With VolMesh.Element(ElementIndices(i))
                 For n1 = 1 To .VIndices.Length - 1
-                    ' The first mapping seen for a vertex wins, so a vertex shared by two
-                    ' collapsed elements follows the earlier element in the list. Each index is
-                    ' replaced once below; a target that is itself a key is not looked up again.
-                    If Not d.ContainsKey(.VIndices(n1)) Then
-                        d.Add(.VIndices(n1), .VIndices(0))
+                    ' Mappings are chained through their kept vertices, so a vertex shared by two
+                    ' collapsed elements joins both groups. Each index is followed below to the
+                    ' end of its chain.
+                    Dim r0 As Integer = FindKeptVertex(d, .VIndices(0))
+                    Dim r1 As Integer = FindKeptVertex(d, .VIndices(n1))
+                    If r1 <> r0 Then
+                        d.Add(r1, r0)
                     End If
                 Next
             End With
 
             ' The vertex is moved now, before the next element is averaged, so a later element
             ' that shares it averages with the moved position.
-            VolMesh.Vertex(VolMesh.Element(ElementIndices(i)).VIndices(0) - 1).Loc = New Point3Ds(midpt)
+            VolMesh.Vertex(FindKeptVertex(d, VolMesh.Element(ElementIndices(i)).VIndices(0)) - 1).Loc = New Point3Ds(midpt)
 
         Next
 
@@ -475,7 +477,7 @@ Partial Class f
                 If .VIndices IsNot Nothing Then
                     For n1 = 0 To .VIndices.Length - 1
                         If d.TryGetValue(.VIndices(n1), v1) Then
-                            .VIndices(n1) = v1
+                            .VIndices(n1) = FindKeptVertex(d, v1)
                         End If
                     Next
                 End If
@@ -490,6 +492,17 @@ Partial Class f
         StatusUpdate(LANG.Translate("Done", ""), True)
 
     End Sub
+
+    '*****************************************************************************************
+    'Follows replaced vertices to the vertex that is finally kept.
+    '*****************************************************************************************
+    Private Function FindKeptVertex(d As Dictionary(Of Integer, Integer), v As Integer) As Integer
+        Dim nextV As Integer
+        While d.TryGetValue(v, nextV)
+            v = nextV
+        End While
+        Return v
+    End Function
 
     '*****************************************************************************************
     'FixElementByPermutations tries different vertices ordering.
