@@ -122,10 +122,13 @@ Partial Public Class f
 
                 spheres(B1).Center(f0) = Bodies(B1).Feature(f0).Centroid
                 Dim Sp1 As Media.Media3D.Vector3D
-                ' The radius is the distance from the centroid to the first end of edge 0. It
-                ' stands for the facet's size in the sphere test.
+                ' The radius is the largest distance from the centroid to the ends of edges 0 and
+                ' 1. It stands for the facet's size in the sphere test.
                 Sp1 = Media.Media3D.Point3D.Subtract(Vertices(Edges(f0Vector.Edge(0)).P(0)).Location, spheres(B1).Center(f0))
                 mag = Sp1.Length
+                mag = Math.Max(mag, Media.Media3D.Point3D.Subtract(Vertices(Edges(f0Vector.Edge(0)).P(1)).Location, spheres(B1).Center(f0)).Length)
+                mag = Math.Max(mag, Media.Media3D.Point3D.Subtract(Vertices(Edges(f0Vector.Edge(1)).P(0)).Location, spheres(B1).Center(f0)).Length)
+                mag = Math.Max(mag, Media.Media3D.Point3D.Subtract(Vertices(Edges(f0Vector.Edge(1)).P(1)).Location, spheres(B1).Center(f0)).Length)
                 spheres(B1).Radius(f0) = mag
                 f0Vector = Nothing
                 With fVectors(B1)
@@ -291,10 +294,10 @@ Partial Public Class f
                                                 u = Media.Media3D.Point3D.Subtract(Vertices(Edges(Facet.Edge(I)).P(1)).Location, P0)
                                                 magS1 = u.Length
                                                 ' Directions are compared as unit vectors rounded to
-                                                ' 7 decimals. Only edges pointing the same way
-                                                ' match; a facet edge running opposite to the mesh
-                                                ' edge goes to the crossing test below.
-                                                If Math.Round(u.X / magS1, 7) = Math.Round(vectorEdge.X / LengthOfEdge, 7) AndAlso Math.Round(u.Y / magS1, 7) = Math.Round(vectorEdge.Y / LengthOfEdge, 7) AndAlso Math.Round(u.Z / magS1, 7) = Math.Round(vectorEdge.Z / LengthOfEdge, 7) Then
+                                                ' 7 decimals. Edges pointing the same or the opposite
+                                                ' way match; other directions go to the crossing
+                                                ' test below.
+                                                If (Math.Round(u.X / magS1, 7) = Math.Round(vectorEdge.X / LengthOfEdge, 7) AndAlso Math.Round(u.Y / magS1, 7) = Math.Round(vectorEdge.Y / LengthOfEdge, 7) AndAlso Math.Round(u.Z / magS1, 7) = Math.Round(vectorEdge.Z / LengthOfEdge, 7)) OrElse (Math.Round(-u.X / magS1, 7) = Math.Round(vectorEdge.X / LengthOfEdge, 7) AndAlso Math.Round(-u.Y / magS1, 7) = Math.Round(vectorEdge.Y / LengthOfEdge, 7) AndAlso Math.Round(-u.Z / magS1, 7) = Math.Round(vectorEdge.Z / LengthOfEdge, 7)) Then
 
                                                     pStop = Vertices(Edges(Facet.Edge(I)).P(1)).Location
                                                     ' Continue For and Exit For in this block act on the
@@ -351,7 +354,7 @@ VertOnEdge:
                                                     End If
                                                 End If
 
-                                                ' Every path in the same-direction block above ends
+                                                ' Every path in the matching block above ends
                                                 ' in GoTo, Continue For or Exit For. The code from
                                                 ' here runs only for facet edges whose direction did
                                                 ' not match.
