@@ -269,10 +269,9 @@ Partial Public Class windowFixer2
             newTrans.Children.Add(BaseTrans) 'use base orientation...
             Dim v3 As Vector3D = Point3D.Subtract(NewModelCenter, NewEye)
             newTrans.Children.Add(New TranslateTransform3D(v3))
-            ' This RotateTransform3D has no center, so it turns about the world origin. It is
-            ' applied after the translation, so the camera position swings about the origin as
-            ' well.
-            newTrans.Children.Add(New RotateTransform3D(RotToMoveLookVector))
+            ' This RotateTransform3D turns about the fitted center. It is applied after the
+            ' translation, so the camera keeps facing the center at the same distance.
+            If SetToClosestView Then newTrans.Children.Add(New RotateTransform3D(RotToMoveLookVector, Center))
             TrialCam.Transform = newTrans 'apply change
             FCam3D = FCam3D_Orth
         Else
@@ -285,7 +284,7 @@ Partial Public Class windowFixer2
             newTrans.Children.Add(BaseTrans) 'use base orientation..
             Dim v3 As Vector3D = Point3D.Subtract(NewModelCenter, NewEye)
             newTrans.Children.Add(New TranslateTransform3D(v3))
-            newTrans.Children.Add(New RotateTransform3D(RotToMoveLookVector))
+            If SetToClosestView Then newTrans.Children.Add(New RotateTransform3D(RotToMoveLookVector, Center))
             TrialCam.Transform = newTrans 'apply change
             FCam3D = FCam3D_Pers
         End If
@@ -425,7 +424,7 @@ Partial Public Class windowFixer2
 
         'get the rotation angle required to rotate the current up vector to the new up vector...
         Dim RotAxis As Vector3D = Vector3D.CrossProduct(NewUp, CurrentUpVector)
-        Dim RotAngle As Double = Math.Acos(Vector3D.DotProduct(NewUp, RotAxis)) / Math.PI * 180 'in degrees
+        Dim RotAngle As Double = Vector3D.AngleBetween(NewUp, CurrentUpVector) 'in degrees
 
         If (RotAxis.X = 0 And RotAxis.Y = 0 And RotAxis.Z = 0) Or RotAngle = 0 Then
             Return New QuaternionRotation3D()
