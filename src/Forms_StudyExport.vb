@@ -354,6 +354,7 @@ Partial Public Class f
                 Exit Sub
             End If
 
+            bstlfile.Flush()
             StatusUpdate(LANG.Translate("Wrote", " ") & bstlfile.BaseStream.Length.ToString & " " & LANG.Translate("bytes"), True)
 
             'close the file
