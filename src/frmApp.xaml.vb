@@ -819,6 +819,7 @@ Partial Public Class f
                 End If
             Else
 
+                SWStream.Flush()
                 If nBodies > 1 Then
                     Call StatusUpdate(Lang.Translate("Wrote", " ") & nBodies.ToString & " " & Lang.Translate("Bodies", " (") & Format((SWStream.BaseStream.Length) / 1000000.0F, "###,###,###,###,###,###,##0.0") & " MB )", True)
                 Else
