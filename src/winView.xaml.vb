@@ -256,6 +256,7 @@ Partial Public Class f
 
             End If
         Next
+        sw.Flush()
         StatusUpdate(LANG.Translate("Wrote", " ") & Format(sw.BaseStream.Length, "###,###,###,###,###,###,###") & " " & LANG.Translate("bytes"), True)
         sw.Close()
     End Sub
@@ -489,6 +490,7 @@ Partial Public Class f
 
             End If
         Next
+        sw.Flush()
         StatusUpdate(LANG.Translate("Wrote", " ") & Format(sw.BaseStream.Length, "###,###,###,###,###,###,###") & " " & LANG.Translate("bytes"), True)
         sw.Close()
     End Sub
