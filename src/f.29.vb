@@ -78,9 +78,9 @@ Partial Public Class f
         If DataFormat = MsgBoxResult.Yes Then
             'Random Dataset
             Dim MaxRangeMultiplier As Integer = CInt(InputBox("Max Multiplier:", "Maximum Range multiplier for random number", "10"))
+            Dim randomGen As New Random()
             For i = 0 To dataArray.Length - 1
-                Dim randomGen As New Random()
-                dataArray(i) = randomGen.[Next](0, SortSize * 10)
+                dataArray(i) = randomGen.[Next](0, SortSize * MaxRangeMultiplier)
             Next
         ElseIf DataFormat = MsgBoxResult.No Then
             'Ordered dataset
@@ -103,7 +103,7 @@ Partial Public Class f
         t4.Start()
 
         For j = 0 To NumLoopTimes - 1
-            t1.Start()
+            t1.Restart()
             ' Sorting is in place, so every pass after the first works on already sorted data.
             Array.Sort(Of Integer)(dataArray)
             t1.Stop()
@@ -116,7 +116,7 @@ Partial Public Class f
         t5.Start()
         For j = 0 To NumLoopTimes - 1
             dataSource = New IndexSort(standardArray)
-            t2.Start()
+            t2.Restart()
             ' The sorted result replaces standardArray, so later passes also sort sorted input.
             standardArray = dataSource.IndexedSort
             t2.Stop()
@@ -190,8 +190,8 @@ Partial Public Class f
             sngDb = Format(values(i), "0.0000000000000000E0000")
             ' Example: 1234.5678 formats to "1.2345678000000000E0003". The first 8 characters keep
             ' one digit, the point and six decimals, truncated rather than rounded. The exponent
-            ' is read from the 21st character on, giving 1234.567.
-            values2(i) = Double.Parse(Mid(sngDb, 1, 8) & "E" & Mid(sngDb, 21))
+            ' is read from the 20th character on, giving 1234.567.
+            values2(i) = Double.Parse(Mid(sngDb, 1, 8) & "E" & Mid(sngDb, 20))
         Next
         t2.Stop()
 
@@ -303,9 +303,9 @@ Partial Public Class f
                 objWriter.Write("dim b() as byte ={")
 
                 ' The first and last bytes are written outside the loop so commas fall only
-                ' between values. The file must have at least two bytes; an empty file has no
+                ' between values. A one-byte file writes only its last byte; an empty file has no
                 ' index 0.
-                objWriter.Write(cFileContents(0).ToString & ",")
+                If cFileContents.Length > 1 Then objWriter.Write(cFileContents(0).ToString & ",")
 
                 For J = 1 To cFileContents.Length - 2
                     ' Every 100th byte ends the output line with a VB line continuation, so the
@@ -473,9 +473,11 @@ Partial Public Class f
             fs2.Write("                          Normals= " & Chr(34) & " ")
             For Fct = 0 To Bodies(0).Feature.Length - 1
                 With Bodies(0).Feature(Fct)
-                    fs2.Write(Math.Round(.Normal.X, 3).ToString() & "," & _
-                              Math.Round(.Normal.Y, 3).ToString() & "," & _
-                              Math.Round(.Normal.Z, 3).ToString() & " ")
+                    For E = 0 To 2
+                        fs2.Write(Math.Round(.Normal.X, 3).ToString() & "," & _
+                                  Math.Round(.Normal.Y, 3).ToString() & "," & _
+                                  Math.Round(.Normal.Z, 3).ToString() & " ")
+                    Next
                 End With
             Next Fct
             fs2.WriteLine(Chr(34) & "/>")
@@ -498,9 +500,9 @@ Partial Public Class f
         Dim tempOBJ As ArrayList
         Dim PiercedFacetIssues() As IntegerArrayList
         Dim reachedLimit As Boolean = True
-        Me.Cursor = Cursors.Wait
 
         If Bodies Is Nothing OrElse (Bodies.Length = 0) Then Return            '---------------> EXIT CONDITION
+        Me.Cursor = Cursors.Wait
         ReDim BodyReadOnly(Bodies.Length - 1)
 
         ' BodiesDisplay must line up index for index with Bodies. A body shown as "FULL" is passed
@@ -648,7 +650,7 @@ Partial Public Class f
     Private Sub PI_LengthTest()
         'Testing for duplicity in my number stats
 
-        Dim PiStr As String = My.Computer.FileSystem.OpenTextFileReader("D:\Busi_DATA\PROJECTS\NUMBERED\0012x\00123\pi1000000.txt").ReadToEnd
+        Dim PiStr As String = My.Computer.FileSystem.ReadAllText("D:\Busi_DATA\PROJECTS\NUMBERED\0012x\00123\pi1000000.txt")
         Dim ampList As New List(Of Long)
         Dim BinCounter As Boolean()
         Dim n As Integer
@@ -720,8 +722,8 @@ Partial Public Class f
         Dim result() As Double
 
         'Fill Dataset
+        Dim randomGen As New Random()
         For i = 0 To dataSource.Length - 1
-            Dim randomGen As New Random()
             dataSource(i) = randomGen.NextDouble * 10000
         Next
 
