@@ -32,8 +32,11 @@ Partial Public Class f
     Private Sub ZipFile(ByVal FileName As String, ByVal ZipName As String)
         ' OpenOrCreate adds to an existing archive instead of replacing it.
         Dim Zip As System.IO.Packaging.Package = System.IO.Packaging.Package.Open(ZipName, IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite)
-        AddToArchive(Zip, FileName)
-        Zip.Close()
+        Try
+            AddToArchive(Zip, FileName)
+        Finally
+            Zip.Close()
+        End Try
     End Sub
 
     Private Sub AddToArchive(ByVal zip As System.IO.Packaging.Package, ByVal fileToAdd As String)
@@ -252,8 +255,8 @@ Partial Public Class f
             FnPt = 10
             StatusUpdate(LANG.Translate("Download Complete", ":") & vbCrLf &
                 DemoData.Length & " " & LANG.Translate("bytes in", " ") &
-                oTimer.Elapsed.Seconds.ToString & "." &
-                Format(CInt((oTimer.ElapsedMilliseconds Mod 1000) / 100.0F), "0") & " " &
+                (oTimer.ElapsedMilliseconds \ 1000).ToString & "." &
+                ((oTimer.ElapsedMilliseconds Mod 1000) \ 100).ToString & " " &
                 LANG.Translate("seconds"), True)
 
             'load GEO data:
@@ -381,6 +384,7 @@ Partial Public Class f
             Dim tempindx As Integer
 
             StatusUpdate(LANG.Translate("Reading Data", "..."), False)
+            Try
             Do
                 inStr = oRead.ReadLine
 
@@ -471,6 +475,12 @@ Partial Public Class f
                 End Select
             Loop Until oRead.EndOfStream
             oRead.Close()
+            Catch ex As Exception
+                ErrorHandling(ex.Message, "ExtractPressures", ex)
+                Exit Sub
+            Finally
+                oRead.Close()
+            End Try
 
             ' Trim both arrays to the highest slot actually written.
             ReDim Preserve iNodes(NodeCount)
@@ -538,7 +548,7 @@ Partial Public Class f
                 'show the dialog and get the selected option:
                 If oSV.ShowDialog Then
 
-                    Dim oWrite As New System.IO.StreamWriter(oSV.FileName)
+                    Using oWrite As New System.IO.StreamWriter(oSV.FileName)
                     ' This header block with its bracketed sections is written in a fixed order
                     ' ahead of the data rows.
                     oWrite.WriteLine("# Name of the Boundary that will be modified by the data :")
@@ -561,10 +571,13 @@ Partial Public Class f
                     Next
 
                     oWrite.Close()
+                    End Using
                 End If
             Catch ex As Exception
                 ErrEx = ex
                 AppErrs.SubmitCurrentErrAsync()
+                ErrorHandling(ex.Message, "ExtractPressures", ex)
+                Exit Sub
             End Try
 
             StatusUpdate(" " & LANG.Translate("Done"), True)
