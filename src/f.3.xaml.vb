@@ -109,7 +109,7 @@ Partial Public Class f
             Dim w_decimate As Decimate.windowDecimate
 
             Cursor = Cursors.Wait
-            w_decimate = New Decimate.windowDecimate(Bodies(b).Feature, Edges, Vertices, BodiesDisplay(0).Color)
+            w_decimate = New Decimate.windowDecimate(Bodies(b).Feature, Edges, Vertices, BodiesDisplay(b).Color)
 
             Cursor = Nothing
 
@@ -397,6 +397,8 @@ Partial Public Class f
                             ' degrees.
                             Dim axis As Vector3D = Vector3D.CrossProduct(New Vector3D(1, 0, 0), diffVec)
                             Dim angle As Double = Math.Acos(Vector3D.DotProduct(New Vector3D(1, 0, 0), diffVec) / diffVec.Length) * 180 / Math.PI
+                            If axis.LengthSquared = 0 Then axis = New Vector3D(0, 0, 1)
+                            If Double.IsNaN(angle) Then angle = 0
                             Dim QRot As New QuaternionRotation3D(New Quaternion(axis, angle))
                             transGroup.Children.Add(New RotateTransform3D(QRot, New Point3D(0, 0, 0)))
                             ' The arrow is placed with its origin at the tip point.
