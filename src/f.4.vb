@@ -320,7 +320,7 @@ Partial Class f
                                 Dn(0) = Edges(Bodies(i).Feature(n1).Edge(n2)).P(1)
                                 Dn(1) = Edges(Bodies(i).Feature(n1).Edge(n2)).P(0)
                             End If
-                            If Bodies(i).Feature(n1).EdgeFlip(1) Then
+                            If Bodies(i).Feature(n1).EdgeFlip(n2 + 1) Then
                                 Dn(2) = Edges(Bodies(i).Feature(n1).Edge(n2 + 1)).P(1)
                             Else
                                 Dn(2) = Edges(Bodies(i).Feature(n1).Edge(n2 + 1)).P(0)
@@ -361,9 +361,9 @@ Partial Class f
                 If Bodies(i).ExtentMax.X > myInitCameraLoc.MaxT.X Then myInitCameraLoc.MaxT.X = Bodies(i).ExtentMax.X
                 If Bodies(i).ExtentMax.Y > myInitCameraLoc.MaxT.X Then myInitCameraLoc.MaxT.X = Bodies(i).ExtentMax.Y
                 If Bodies(i).ExtentMax.Z > myInitCameraLoc.MaxT.X Then myInitCameraLoc.MaxT.X = Bodies(i).ExtentMax.Z
-                If Bodies(i).ExtentMin.X < myInitCameraLoc.MaxT.X Then myInitCameraLoc.MinT.X = Bodies(i).ExtentMin.X
-                If Bodies(i).ExtentMin.Y < myInitCameraLoc.MaxT.X Then myInitCameraLoc.MinT.X = Bodies(i).ExtentMin.Y
-                If Bodies(i).ExtentMin.Z < myInitCameraLoc.MaxT.X Then myInitCameraLoc.MinT.X = Bodies(i).ExtentMin.Z
+                If Bodies(i).ExtentMin.X < myInitCameraLoc.MinT.X Then myInitCameraLoc.MinT.X = Bodies(i).ExtentMin.X
+                If Bodies(i).ExtentMin.Y < myInitCameraLoc.MinT.X Then myInitCameraLoc.MinT.X = Bodies(i).ExtentMin.Y
+                If Bodies(i).ExtentMin.Z < myInitCameraLoc.MinT.X Then myInitCameraLoc.MinT.X = Bodies(i).ExtentMin.Z
             Next
             ' Only the X range is gathered, and both axes share it.
             myInitCameraLoc.MaxT.Y = myInitCameraLoc.MaxT.X
