@@ -65,6 +65,7 @@ Partial Public Class f
         objO = "" : objGrpMat = "" : objMtlLib = ""
         objO_exists = False : objGrp_exists = False : objMtlLib_exists = False
         grp_name = "" : new_objGrp = False
+        Try
         If Not UseDirectParse Then
             Do While Not inFile.EndOfStream
                 InLine = inFile.ReadLine()
@@ -112,8 +113,9 @@ Partial Public Class f
                         Dim InArray2() As String = InArray(i).Split(delf)
                         ' Only the position index before the first "/" is kept, so texture and
                         ' normal indices are dropped. OBJ indices start at 1, and relative indices
-                        ' go below -1 here until they are resolved further down.
-                        OBJ.Body(0).Facet(FCount).Vertices(i - 1) = CInt(InArray2(0)) - 1
+                        ' are resolved here against the vertices read so far.
+                        Dim vIdx As Integer = CInt(InArray2(0))
+                        OBJ.Body(0).Facet(FCount).Vertices(i - 1) = If(vIdx < 0, VCount + vIdx, vIdx - 1)
                     Next
 
                     ' objMat is keyed by a face's first vertex index: key 1 holds the object name
@@ -230,7 +232,8 @@ Partial Public Class f
                     InLine = Mid(InLine, 3)
                     For i = 1 To InArray.Length - 1
                         Dim InArray2() As String = InArray(i).Split(delf)
-                        OBJ.Body(0).Facet(FCount).Vertices(i - 1) = Integer.Parse(InArray2(0)) - 1
+                        Dim vIdx As Integer = Integer.Parse(InArray2(0))
+                        OBJ.Body(0).Facet(FCount).Vertices(i - 1) = If(vIdx < 0, VCount + vIdx, vIdx - 1)
                     Next
 
                     If objO_exists Then
@@ -303,7 +306,9 @@ Partial Public Class f
 
         End If
 
-        inFile.Close()
+        Finally
+            inFile.Close()
+        End Try
 
         ' Every vertex starts with the default colour. With zero vertices these ReDims give empty
         ' arrays rather than failing.
@@ -321,6 +326,7 @@ Partial Public Class f
             If Not UseDirectParse Then
                 LoadOBJ(FileName, True)
                 StatusUpdate(LANG.Translate("Loaded", " ") & OBJ.Vertex.Length.ToString & " " & LANG.Translate("Vertices and", " ") & OBJ.Body(0).Facet.Length.ToString & " " & LANG.Translate("Faces through alt. importer"), True)
+                If OBJ.Body(0).Facet.Length > 0 AndAlso OBJ.Vertex.Length > 0 Then Exit Sub
             Else
                 Exit Sub
             End If
@@ -355,10 +361,9 @@ Partial Public Class f
             Dim FG As FacetGroup = OBJ.Body(0).Facet(i)
             For e = 0 To FG.Vertices.Length - 1
                 If FG.Vertices(e) < 0 Then
-                    ' Relative indices are resolved against the total vertex count read, not the
-                    ' count when the face appeared. After the -1 shift a file value of -1 is
-                    ' stored as -2, so with 10 vertices it becomes 10 - 2 + 1 = 9, the last
-                    ' vertex.
+                    ' Relative indices are already resolved while reading, against the vertex
+                    ' count when the face appeared. Any value still below zero here is offset
+                    ' by the total vertex count read.
                     FG.Vertices(e) = lastvN + FG.Vertices(e) + 1
                 End If
             Next
