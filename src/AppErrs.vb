@@ -179,10 +179,10 @@ Public Class AppErrs
 
             'Open a stream to write the parameters on request_object.
             Dim request_stream As System.IO.Stream = request_object.GetRequestStream()
-            request_stream.Write(buffer, 0, buffer.Length)
 
             'Post the stream to the php location and check if successful.
             Try
+                request_stream.Write(buffer, 0, buffer.Length)
                 request_object.Timeout = phpTimeout
                 rs = request_object.GetResponse()
                 request_stream.Close()

@@ -338,9 +338,7 @@ Partial Public Class f
         Dim T As ArrayList = STLtoOBJ(True)
         FindOBJBodies(T)
 
-        ' This is the header count, not STL.Length, so a truncated file loaded with fewer facets
-        ' still returns the larger number.
-        Return FacetCount
+        Return STL.Length
     End Function
 
 

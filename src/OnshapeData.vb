@@ -1355,9 +1355,12 @@ Public Class OnshapeData
                 req.ContentType = "application/json"
                 req.ContentLength = mstrm.Length
                 Dim s1 = req.GetRequestStream()
-                mstrm.WriteTo(s1)
-                s1.Flush()
-                s1.Close()
+                Try
+                    mstrm.WriteTo(s1)
+                    s1.Flush()
+                Finally
+                    s1.Close()
+                End Try
                 Dim resp = req.GetResponse()
                 Dim sr = New IO.StreamReader(resp.GetResponseStream)
                 Dim sOut = sr.ReadToEnd()
@@ -1725,9 +1728,12 @@ Public Class OnshapeData
             req.ContentType = "multipart/form-data"
             req.ContentLength = BodyData.Length
             Dim s = req.GetRequestStream()
-            s.Write(BodyData, 0, BodyData.Length)
-            s.Flush()
-            s.Close()
+            Try
+                s.Write(BodyData, 0, BodyData.Length)
+                s.Flush()
+            Finally
+                s.Close()
+            End Try
 
             Dim r As Net.WebResponse = req.GetResponse()
             Dim sr = New IO.StreamReader(r.GetResponseStream)

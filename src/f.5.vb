@@ -78,6 +78,7 @@ Partial Public Class f
                     End Try
 
                     If LatestVersion > AppInfo.AppNum AndAlso MsgBox("There is a newer Version available online which may resolve the issue you are encountering. Would you like to try the newer Version before submitting a request?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
+                        Cursor = Nothing
                         GotoDownloadPage()
                         Exit Sub
                     End If
@@ -92,6 +93,7 @@ Partial Public Class f
 
                     Try
                         SendErrMessage()
+                        Cursor = Nothing
                     Catch ex As Exception
                         Cursor = Nothing
                         MsgBox(LANG.Translate("Error", ": ") & ex.Message, MsgBoxStyle.OkOnly)
@@ -147,9 +149,12 @@ Partial Public Class f
         Request.EnableSsl = True
 
         Dim RequestStream As Stream = Request.GetRequestStream()
-        RequestStream.Write(Data, 0, Data.Length)
-        RequestStream.Close()
-        RequestStream.Dispose()
+        Try
+            RequestStream.Write(Data, 0, Data.Length)
+        Finally
+            RequestStream.Close()
+            RequestStream.Dispose()
+        End Try
     End Sub
 
 #End Region
@@ -194,7 +199,7 @@ Partial Public Class f
                 Facet.P(PointCounter) = GroupedValues(line)
                 PointCounter += 1
                 If PointCounter > 2 Then
-                    Facet.Color = VertexColors
+                    Facet.Color = CType(VertexColors.Clone(), Color())
                     Facets.Add(Facet)
                     Facet = New STLData
                     PointCounter = 0
@@ -385,7 +390,7 @@ Partial Public Class f
                     ApplyTolerancing()
                     Groups = STLtoOBJ(True)
                     FindOBJBodies(Groups)
-                    Result = FacetTotal
+                    Result = STL.Length
                 End If
             End If
         End If
@@ -446,7 +451,8 @@ Partial Public Class f
                     OBJ.Body(0).Facet(FCounter) = New FacetGroup(tmp.Length - 2)
                     For i = 1 To tmp.Length - 1
                         tmp2 = tmp(i).Split(Sep2)
-                        OBJ.Body(0).Facet(FCounter).Vertices(i - 1) = CInt(tmp2(0)) - 1
+                        Dim vIdx As Integer = CInt(tmp2(0))
+                        OBJ.Body(0).Facet(FCounter).Vertices(i - 1) = If(vIdx < 0, VCounter + vIdx, vIdx - 1)
                     Next i
                     FCounter += 1
                     If tmp.Length > 5 Then FCounter = FCounter
@@ -491,7 +497,8 @@ Partial Public Class f
 
                     For i = 1 To tmp.Length - 1
                         tmp2 = tmp(i).Split(Sep2)
-                        OBJ.Body(0).Facet(FCounter).Vertices(i - 1) = Integer.Parse(tmp2(0)) - 1
+                        Dim vIdx As Integer = Integer.Parse(tmp2(0))
+                        OBJ.Body(0).Facet(FCounter).Vertices(i - 1) = If(vIdx < 0, VCounter + vIdx, vIdx - 1)
 
                     Next i
                     FCounter += 1
@@ -520,6 +527,7 @@ Partial Public Class f
                 LoadOBJ(Data, Name, True)
 
                 StatusUpdate(LANG.Translate("Loaded", " ") & OBJ.Vertex.Length.ToString & " " & LANG.Translate("Vertices and", " ") & OBJ.Body(0).Facet.Length.ToString & " " & LANG.Translate("Faces through alt. importer"), True)
+                If OBJ.Body(0).Facet.Length > 0 AndAlso OBJ.Vertex.Length > 0 Then Exit Sub
             Else
                 Exit Sub
             End If
