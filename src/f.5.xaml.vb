@@ -64,6 +64,7 @@ Partial Public Class f
         If Format(0.1F, "0.0") = "0.1" Then StatFix = False Else StatFix = True
         RoundInputDecimals = CFG.RoundInputDecimals
         StatusUpdate(LANG.Translate("Loading Collada File", "..."), False)
+        Try
         Do Until SR.EndOfStream
             Line = SR.ReadLine
             'Read Scene Geometry Instances
@@ -92,6 +93,11 @@ Partial Public Class f
                             ElseIf InStr(Line.ToLower, "<instance_node url=", CompareMethod.Text) > 0 Then
                                 t = Line.ToLower.Split(sp)
                                 t(1) = t(1).Replace("#id", "")
+                                If CurNode > Nodes.Length - 1 Then ReDim Preserve Nodes(CurNode + 1000)
+                                If Nodes(CurNode).AL Is Nothing Then
+                                    Nodes(CurNode).AL = New ArrayList
+                                    Nodes(CurNode).AL.Add(CType(IMatrix.Clone(), Double()))
+                                End If
                                 Nodes(CurNode).AL.Add(CInt(t(1)))
                             End If
                         Loop Until InStr(Line.ToLower, "/node", CompareMethod.Text) > 0 Or InStr(Line.ToLower, "<node id=", CompareMethod.Text) > 0
@@ -261,7 +267,9 @@ Partial Public Class f
                 End If
             End If
         Loop
-        SR.Close()
+        Finally
+            SR.Close()
+        End Try
         'Now Parse GeomInst vertices to Triangles
         'Step 1: Read Instance Node Geometry
         Dim NodesTriangles(1000) As modMeshClasses.IntegerArrayList ' Triangles indexed by NodeID#
@@ -307,16 +315,17 @@ Partial Public Class f
                     If .AL.Count > 1 Then
                         'Someone could screw up the file, so close check everything
                         If Not TypeOf .AL.Item(0) Is Double() Then .AL = Nothing
-                        For j = 1 To .AL.Count - 1
-                            If Not TypeOf .AL.Item(j) Is Integer() Then
-                                .AL.RemoveAt(j)
-                                j = 1
-                            End If
-                        Next
-                        'If there was more than one ID# in the URL and all are screwed up:
-                        If .AL.Count < 2 Then .AL = Nothing
+                        If .AL IsNot Nothing Then
+                            For j = .AL.Count - 1 To 1 Step -1
+                                If Not TypeOf .AL.Item(j) Is Integer() Then
+                                    .AL.RemoveAt(j)
+                                End If
+                            Next
+                            'If there was more than one ID# in the URL and all are screwed up:
+                            If .AL.Count < 2 Then .AL = Nothing
+                        End If
                         'IMPLODE ALLTHE BULLSHIT FOR NESTED MULTICOMPONENT TRIANGLES SUCH AS SIEMENS-NX
-                        If .AL.Count > 2 Then
+                        If .AL IsNot Nothing AndAlso .AL.Count > 2 Then
                             GeomParse.Clear()
                             For j = 1 To .AL.Count - 1
                                 B = TryCast(.AL.Item(j), Integer())
@@ -360,6 +369,7 @@ Partial Public Class f
                     PV3D(j) = New Point3D(CDbl(Offsets(k)), CDbl(Offsets(k + 1)), CDbl(Offsets(k + 2)))
                     j += 1
                 Next
+                If i > NodesTriangles.Length - 1 Then ReDim Preserve NodesTriangles(i + 1000)
                 If NodesTriangles(i).AL Is Nothing Then
                     NodesTriangles(i).AL = New ArrayList
                     NodesTriangles(i).AL.Add(IMatrix)
