@@ -106,7 +106,7 @@ Partial Public Class f
                             IntId += 1
 
                             Line = Reader.ReadLine()
-                        Loop Until Not Line.ToUpper.Contains("GRID")
+                        Loop Until Line Is Nothing OrElse Not Line.ToUpper.Contains("GRID")
                     ElseIf Line.Length > 70 Then
                         GridRow = 3
                         Do
@@ -152,7 +152,7 @@ Partial Public Class f
                             VolMesh.Vertex(GridInd).Tag = IntId
                             IntId += 1
                             Line = Reader.ReadLine()
-                        Loop Until Not Line.ToUpper.Contains("GRID")
+                        Loop Until Line Is Nothing OrElse Not Line.ToUpper.Contains("GRID")
                     Else
                         GridRow = 2
                         Do
@@ -197,10 +197,11 @@ Partial Public Class f
                             IntId += 1
 
                             Line = Reader.ReadLine()
-                        Loop Until Not Line.ToUpper.Contains("GRID")
+                        Loop Until Line Is Nothing OrElse Not Line.ToUpper.Contains("GRID")
 
                     End If
                 Catch ex As Exception       'End of try for reading in GRIDS
+                    Reader.Close()
                     Throw ex
                 End Try
             Else
@@ -348,9 +349,14 @@ Partial Public Class f
                                 If Data.Length > 9 Then
                                     VolMesh.Element(ElemInd) = New modMeshClasses.Elements
                                     VolMesh.Element(ElemInd).Type = modMeshClasses.Elements.eType.Wedge15
-                                    ReDim Data(17)
+                                    ReDim Preserve Data(17)
                                     Line2 = Reader.ReadLine()
                                     Letter = Line2.Split(Delimiter)
+                                    For Increment = 1 To 8
+                                        Data(Increment + 8) = Letter(Increment)
+                                    Next
+                                    Line3 = Reader.ReadLine()
+                                    Data(17) = Line3.Split(Delimiter)(1)
                                 Else
                                     VolMesh.Element(ElemInd) = New modMeshClasses.Elements
                                     VolMesh.Element(ElemInd).Type = modMeshClasses.Elements.eType.Wedge6
@@ -396,9 +402,12 @@ Partial Public Class f
                                 If Data.Length > 8 Then
                                     VolMesh.Element(ElemInd) = New modMeshClasses.Elements
                                     VolMesh.Element(ElemInd).Type = modMeshClasses.Elements.eType.Pyramid13
-                                    ReDim Data(15)
+                                    ReDim Preserve Data(15)
                                     Line2 = Reader.ReadLine()
                                     Letter = Line2.Split(Delimiter)
+                                    For Increment = 1 To 7
+                                        Data(Increment + 8) = Letter(Increment)
+                                    Next
                                 Else
                                     VolMesh.Element(ElemInd) = New modMeshClasses.Elements
                                     VolMesh.Element(ElemInd).Type = modMeshClasses.Elements.eType.Pyramid5
@@ -420,8 +429,12 @@ Partial Public Class f
                                 If Data.Length = 16 Then
                                     Data(8) = Mid(Line, 65, 8)
                                     Data(9) = Mid(Line2, 9, 8)
-                                    Data(10) = Mid(Line, 17, 8)
-                                    Data(11) = Mid(Line, 25, 8)
+                                    Data(10) = Mid(Line2, 17, 8)
+                                    Data(11) = Mid(Line2, 25, 8)
+                                    Data(12) = Mid(Line2, 33, 8)
+                                    Data(13) = Mid(Line2, 41, 8)
+                                    Data(14) = Mid(Line2, 49, 8)
+                                    Data(15) = Mid(Line2, 57, 8)
                                 End If
                             End If
                         End If
@@ -479,7 +492,6 @@ Partial Public Class f
                                     Data(14) = Mid(Line2, 49, 8)
                                     Data(15) = Mid(Line2, 57, 8)
                                     Data(16) = Mid(Line2, 65, 8)
-                                    Line3 = Reader.ReadLine()
                                     Data(17) = Mid(Line3, 9, 8)
                                     Data(18) = Mid(Line3, 17, 8)
                                     Data(19) = Mid(Line3, 25, 8)
@@ -519,6 +531,7 @@ Partial Public Class f
 
 
                 Catch ex As Exception
+                    Reader.Close()
                     Throw ex
                 End Try
             End If

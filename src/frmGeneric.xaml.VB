@@ -401,13 +401,21 @@ Partial Public Class f
                                     If valuesStr.Length > 9 Then
                                         VolMesh.Element(iEleCount) = New Elements
                                         VolMesh.Element(iEleCount).Type = 315
-                                        ReDim valuesStr(17)
+                                        ReDim Preserve valuesStr(17)
                                         nIndex = nIndex + 1
                                         If nIndex >= Data.Length Then
                                             Exit For
                                         End If
                                         strData_Cont = Data(nIndex)
                                         valuesCont = strData_Cont.Split(delimiters)
+                                        For i = 1 To 8
+                                            valuesStr(i + 8) = valuesCont(i)
+                                        Next
+                                        nIndex = nIndex + 1
+                                        If nIndex >= Data.Length Then
+                                            Exit For
+                                        End If
+                                        valuesStr(17) = Data(nIndex).Split(delimiters)(1)
                                     Else
                                         VolMesh.Element(iEleCount) = New Elements
                                         VolMesh.Element(iEleCount).Type = 36
@@ -465,13 +473,16 @@ Partial Public Class f
                                     If valuesStr.Length > 8 Then
                                         VolMesh.Element(iEleCount) = New Elements
                                         VolMesh.Element(iEleCount).Type = 313
-                                        ReDim valuesStr(15)
+                                        ReDim Preserve valuesStr(15)
                                         nIndex = nIndex + 1
                                         If nIndex >= Data.Length Then
                                             Exit For
                                         End If
                                         strData_Cont = Data(nIndex)
                                         valuesCont = strData_Cont.Split(delimiters)
+                                        For i = 1 To 7
+                                            valuesStr(i + 8) = valuesCont(i)
+                                        Next
                                     Else
                                         VolMesh.Element(iEleCount) = New Elements
                                         VolMesh.Element(iEleCount).Type = 35
@@ -481,7 +492,7 @@ Partial Public Class f
                                     If nIndex >= Data.Length Then
                                         Exit For
                                     End If
-                                    strData = Data(nIndex)
+                                    strData_Cont = Data(nIndex)
                                     VolMesh.Element(iEleCount) = New Elements
                                     VolMesh.Element(iEleCount).Type = 313
                                     ReDim valuesStr(15)
@@ -497,8 +508,12 @@ Partial Public Class f
                                 If valuesStr.Length = 16 Then
                                     valuesStr(8) = Mid(strData, 65, 8)
                                     valuesStr(9) = Mid(strData_Cont, 9, 8)
-                                    valuesStr(10) = Mid(strData, 17, 8)
-                                    valuesStr(11) = Mid(strData, 25, 8)
+                                    valuesStr(10) = Mid(strData_Cont, 17, 8)
+                                    valuesStr(11) = Mid(strData_Cont, 25, 8)
+                                    valuesStr(12) = Mid(strData_Cont, 33, 8)
+                                    valuesStr(13) = Mid(strData_Cont, 41, 8)
+                                    valuesStr(14) = Mid(strData_Cont, 49, 8)
+                                    valuesStr(15) = Mid(strData_Cont, 57, 8)
                                 End If
                             End If
                         End If
@@ -571,12 +586,6 @@ Partial Public Class f
                                     valuesStr(14) = Mid(strData_Cont, 49, 8)
                                     valuesStr(15) = Mid(strData_Cont, 57, 8)
                                     valuesStr(16) = Mid(strData_Cont, 65, 8)
-                                    nIndex = nIndex + 1
-                                    If nIndex >= Data.Length Then
-                                        Exit For
-                                    End If
-                                    strData_Cont2 = Data(nIndex)
-
                                     valuesStr(17) = Mid(strData_Cont2, 9, 8)
                                     valuesStr(18) = Mid(strData_Cont2, 17, 8)
                                     valuesStr(19) = Mid(strData_Cont2, 25, 8)
