@@ -201,7 +201,7 @@ Partial Public Class f
                             nrStr(ii) = Format(nr(ii), "0.00E+00").Replace(",", ".")
                         ElseIf nr(ii) >= 0 Then
                             nrStr(ii) = Format(nr(ii), "0.000000").Replace(",", ".")
-                        ElseIf nr(ii) <= -10 Then
+                        ElseIf Math.Round(nr(ii), 5) <= -10 Then
                             nrStr(ii) = Format(nr(ii), "0.00E+0").Replace(",", ".")
                         Else
                             nrStr(ii) = Format(nr(ii), "0.00000").Replace(",", ".")
@@ -336,18 +336,19 @@ Partial Public Class f
                     For ii = 0 To 2
                         nr(ii) = Math.Round(nr(ii), 10)
                         ' Leading spaces right-align the number in a 16-character field. For
-                        ' example, 12.25 has CInt 12, giving 4 spaces plus "12.250000000", 16
-                        ' characters. An integer part longer than 6 characters makes the space
+                        ' example, 12.25 gives "12.250000000", 12 characters, plus 4 spaces, 16
+                        ' characters. A number longer than 16 characters makes the space
                         ' count negative and raises an error.
-                        If nr(ii) >= 0 Then nrStr(ii) = Space(6 - Len(CInt(nr(ii)).ToString)) & Format(nr(ii), "0.000000000").Replace(",", ".") Else nrStr(ii) = Space(6 - Len(CInt(nr(ii)).ToString)) & Format(nr(ii), "0.00000000").Replace(",", ".")
+                        If nr(ii) >= 0 Then nrStr(ii) = Format(nr(ii), "0.000000000").Replace(",", ".") Else nrStr(ii) = Format(nr(ii), "0.00000000").Replace(",", ".")
+                        nrStr(ii) = Space(16 - Len(nrStr(ii))) & nrStr(ii)
                     Next
                     ' The large-field grid card spans two lines. The first holds the id
                     ' right-aligned in 16 columns after "GRID*", a blank coordinate-system field,
                     ' then x and y, and ends with "*" to mark the continuation.
                     AddToMemoryStreamLine(ms, "GRID*" & Space(19 - Len((i + 1).ToString)) & (i + 1) & "                " & nrStr(0) & nrStr(1) & "      *")
                     ' The continuation starts with "*" and the grid id in the first 8 columns,
-                    ' then z. An id longer than 7 digits raises an error from Space.
-                    AddToMemoryStreamLine(ms, "*" & Space(7 - Len((i + 1).ToString)) & (i + 1).ToString & nrStr(2) & " ")
+                    ' then z. An id longer than 7 digits is written there as its low 7 digits.
+                    AddToMemoryStreamLine(ms, "*" & Space(7 - Len(((i + 1) Mod 10000000).ToString)) & ((i + 1) Mod 10000000).ToString & nrStr(2) & " ")
                 Next
                 ' Element cards here use the same 8-column fields as short field; only the grid
                 ' cards use the large layout.
