@@ -28,9 +28,10 @@ Partial Public Class f
 
         TempStr = ""
         TempStr2 = ""
+        Try
         Do
             TempStr = rfile.ReadLine
-        Loop Until Mid(TempStr, 1, 2) = "26"
+        Loop Until Mid(TempStr, 1, 2) = "26" OrElse rfile.EndOfStream
 
         ' Header record "26" supplies the two counts in 8-column fields at columns 35 and 27, each
         ' passed one less.
@@ -93,6 +94,9 @@ Partial Public Class f
             End If
 
         Loop
+        Finally
+            rfile.Close()
+        End Try
 
         ReDim VolMeshNames(0)
         VolMeshNames(0) = "Body0"
@@ -127,7 +131,7 @@ Partial Public Class f
             TempStr = ""
             Do
                 TempStr = rfile.ReadLine
-            Loop Until Mid(TempStr, 1, 2) = "26"
+            Loop Until Mid(TempStr, 1, 2) = "26" OrElse rfile.EndOfStream
 
             ' Header record "26" holds the two counts in 8-column fields at columns 35 and 27;
             ' here they are passed unchanged, while LoadPOLY passes each one less.
@@ -250,6 +254,8 @@ Partial Public Class f
             Surface2DRepresentation()
         Catch ex As Exception
             ErrorHandling(ex.Message, "ToolLoadOUT", ex)
+        Finally
+            If rfile IsNot Nothing Then rfile.Close()
         End Try
     End Sub
 
@@ -270,10 +276,10 @@ Partial Public Class f
         ' size each binary element record.
         Dim NumVertJungle() As Integer = {0, 2, 3, 4, 4, 8, 6, 5, 3, 6, 9, 10, 27, 18, 14, 1, 8, 20, 15, 13, 9, 10, 12, 15, 15, 21, 4, 5, 6, 20, 35, 56, 64, 125}
         ' Internal Type code per Gmsh type; 0 marks types with no mapping.
-        Dim NumToInCFP() As Integer = {0, 0, 23, 24, 34, 38, 36, 35, 0, 26, 24, 310, 310, 315, 35, 0, 28, 320, 315, 313, 26, 26, 26, 26, 26, 26, 0, 0, 0, 310, 310, 310, 320, 320}
+        Dim NumToInCFP() As Integer = {0, 0, 23, 24, 34, 38, 36, 35, 0, 26, 24, 310, 320, 315, 35, 0, 28, 320, 315, 313, 26, 26, 26, 26, 26, 26, 0, 0, 0, 310, 310, 310, 320, 320}
         ' Number of node indices kept per type, which can be smaller than NumVertJungle. Type 10
         ' stores 9 nodes, but only the first 4 are kept, as code 24.
-        Dim NumToV As Integer() = {0, 0, 3, 4, 4, 8, 6, 5, 0, 6, 4, 10, 10, 15, 5, 0, 8, 20, 15, 13, 6, 6, 6, 6, 6, 6, 0, 0, 0, 10, 10, 10, 20, 20}
+        Dim NumToV As Integer() = {0, 0, 3, 4, 4, 8, 6, 5, 0, 6, 4, 10, 20, 15, 5, 0, 8, 20, 15, 13, 6, 6, 6, 6, 6, 6, 0, 0, 0, 10, 10, 10, 20, 20}
         VolMesh = New modMeshClasses.Mesh
         Dim inchar(3) As Char
         Dim incoord(7) As Char
@@ -300,8 +306,8 @@ Partial Public Class f
                             inbyte(i) = Asc(Mid(TempStr, i + 1, 1))
                         Next
                         ' A binary header line holds the integer 1 in the writer's byte order. If
-                        ' it does not read back as 1, node IDs, coordinates and element header
-                        ' integers are byte-reversed before decoding.
+                        ' it does not read back as 1, node IDs, coordinates, element header
+                        ' integers, element IDs and node indices are byte-reversed before decoding.
                         SwapHeader = Not (IntFromChars(inbyte) = 1)
                     End If
                 Else
@@ -355,9 +361,9 @@ Partial Public Class f
                                 inbyte(j) = Asc(inchar(j))
                             Next
                             If SwapHeader Then Array.Reverse(inbyte)
-                            ' The second header integer is read only to advance the stream; its
-                            ' value is not used.
-                            IntFromChars(inbyte)
+                            ' The second header integer gives the number of element records that
+                            ' follow this header.
+                            Dim numfollow As Integer = IntFromChars(inbyte)
                             If rfile.ReadBlock(inchar, 0, 4) < 4 Then Exit Do
                             For j = 0 To 3
                                 inbyte(j) = Asc(inchar(j))
@@ -365,6 +371,7 @@ Partial Public Class f
                             If SwapHeader Then Array.Reverse(inbyte)
                             Dim numtags As Integer = IntFromChars(inbyte)
                             Dim BCount As Integer
+                            For ef As Integer = 1 To numfollow
                             ' The record after the three header integers holds the element ID, the
                             ' tags, then the node IDs, 4 bytes each. Example: type 4 with 2 tags
                             ' gives 4 * (1 + 2 + 4) = 28 bytes.
@@ -374,6 +381,7 @@ Partial Public Class f
                             For j = 0 To 3
                                 inbyte(j) = Asc(ingeom(j))
                             Next
+                            If SwapHeader Then Array.Reverse(inbyte)
                             Dim indices(NumToV(geomtype) - 1) As Integer
                             Dim vnum As Integer = IntFromChars(inbyte)
                             Try
@@ -386,6 +394,7 @@ Partial Public Class f
                                         For m = 0 To 3
                                             inbyte(m) = Asc(ingeom(j + m))
                                         Next
+                                        If SwapHeader Then Array.Reverse(inbyte)
                                         indices(k) = IntFromChars(inbyte)
                                         k += 1
                                     Next
@@ -400,6 +409,7 @@ Partial Public Class f
                             Catch ex As Exception
                                 j = j
                             End Try
+                            Next
                         Loop While i < nume
                         ' Scanning stops after the element block, so a $Nodes block that follows
                         ' it is never read.
@@ -430,7 +440,7 @@ Partial Public Class f
                                 ElseIf Single.TryParse(SepText(1).Replace(".", ","), xsp) Then
                                     .Loc = New modMeshClasses.Point3Ds(xsp, Single.Parse(SepText(2).Replace(".", ",")), Single.Parse(SepText(3).Replace(".", ",")))
                                 Else
-                                    .Loc = New modMeshClasses.Point3Ds(Single.Parse(SepText(2).Replace(",", ".")), Single.Parse(SepText(2).Replace(",", ".")), Single.Parse(SepText(3).Replace(",", ".")))
+                                    .Loc = New modMeshClasses.Point3Ds(Single.Parse(SepText(1).Replace(",", ".")), Single.Parse(SepText(2).Replace(",", ".")), Single.Parse(SepText(3).Replace(",", ".")))
                                 End If
                             End With
                         Loop Until InStr(TempStr.ToUpper, "$END") > 0
@@ -455,7 +465,7 @@ Partial Public Class f
                             With VolMesh.Element(k)
                                 .ID = CInt(SepText(0))
                                 .Type = NumToInCFP(ElementVertices)
-                                For i = j To SepText.Length - 1
+                                For i = j To j + indices.Length - 1
                                     indices(i - j) = CInt(SepText(i))
                                 Next
                                 .VIndices = indices
@@ -475,6 +485,8 @@ Partial Public Class f
             Surface2DRepresentation()
         Catch ex As Exception
             ErrorHandling(ex.Message, "ToolLoadGMSH", ex)
+        Finally
+            rfile.Close()
         End Try
     End Sub
 
