@@ -116,7 +116,7 @@ Partial Public Class f
 
         ' Only categories 1 to 23 are read, and their labels sit at 101 to 123.
         For I = 1 To 23
-            If Issues(I).AL.Count = 0 Then Continue For
+            If Issues(I) Is Nothing OrElse Issues(I).AL.Count = 0 Then Continue For
 
             If ErrorPointer Is Nothing Then
                 ReDim ErrorPointer(Issues(I).AL.Count - 1)
@@ -339,16 +339,16 @@ Partial Public Class f
                     Dim Mtrx As New Matrix3D
 
                     Mtrx.M11 = FACET(I).U.X
-                    Mtrx.M12 = FACET(I).V.X
-                    Mtrx.M13 = EDGE(X).Segment.X
+                    Mtrx.M12 = FACET(I).U.Y
+                    Mtrx.M13 = FACET(I).U.Z
 
-                    Mtrx.M21 = FACET(I).U.Y
+                    Mtrx.M21 = FACET(I).V.X
                     Mtrx.M22 = FACET(I).V.Y
-                    Mtrx.M23 = EDGE(X).Segment.Y
+                    Mtrx.M23 = FACET(I).V.Z
 
-                    Mtrx.M31 = FACET(I).U.Z
-                    Mtrx.M32 = FACET(I).V.Z
-                    Mtrx.M33 = EDGE(X).Segment.Z
+                    Mtrx.M31 = -EDGE(X).Segment.X
+                    Mtrx.M32 = -EDGE(X).Segment.Y
+                    Mtrx.M33 = -EDGE(X).Segment.Z
 
                     Mtrx.M44 = 1
 
@@ -428,9 +428,9 @@ Partial Public Class f
 
         'put the logic for only applying PF checks to lines whose facets are FULLbody-surfaced.
         For X = 0 To Edges.Length - 1
-            BodyNum = Edges(J).AssocBody
+            BodyNum = Edges(X).AssocBody
             If BodyNum >= Bodies.Length OrElse Not BodiesDisplay(BodyNum).Representation = "FULL" Then
-                Edges(J).UseEdge = False
+                Edges(X).UseEdge = False
             End If
         Next
 
@@ -485,7 +485,7 @@ Partial Public Class f
         For I = 0 To 99
 
             If I > 0 Then lowerredim += Edges.Length \ 100
-            upperredim = lowerredim + Edges.Length \ 100
+            upperredim = lowerredim + Edges.Length \ 100 - 1
             ' The last of the 100 chunks always ends at the final edge, so the remainder of the
             ' integer division is covered. With 1050 edges the chunk size is 10 and chunk 99 runs
             ' from 990 to 1049.
