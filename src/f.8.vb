@@ -11,6 +11,7 @@ Imports System.Windows.Media.Media3D
 Imports System.Windows.Media
 Imports System.Windows.Controls
 Imports System.IO
+Imports System.Globalization
 Imports System.Web.UI
 Imports inStepMath
 
@@ -70,6 +71,7 @@ Partial Public Class f
         ' StreamReader does not care
         If Format(0.1F, "0.0") = "0,1" Then ParseLang = True
 
+        Try
         Ln = R.ReadLine
         Do Until R.EndOfStream
             If InStr(Ln.ToLower, "<position", CompareMethod.Text) > 0 Then
@@ -92,7 +94,7 @@ Partial Public Class f
                         ' The first vertex decides the decimal separator for all later ones. If
                         ' neither form parses, MeasureParse stays True so the next vertex tries
                         ' again, and the Double.Parse below still runs.
-                        If Double.TryParse(L(5), D(0)) Then
+                        If Double.TryParse(L(5), NumberStyles.Float, CultureInfo.CurrentCulture, D(0)) Then
                             MeasureParse = False
                             ParseLang = False
                         ElseIf Double.TryParse(L(5).Replace(".", ","), D(0)) Then
@@ -123,7 +125,7 @@ Partial Public Class f
                         ReDim Preserve OBJ.Color(OBJ.Color.Length + 100000)
                     End If
                     If MeasureParse Then
-                        If Double.TryParse(L(5), D(0)) Then
+                        If Double.TryParse(L(5), NumberStyles.Float, CultureInfo.CurrentCulture, D(0)) Then
                             MeasureParse = False
                             ParseLang = False
                         ElseIf Double.TryParse(L(5).Replace(".", ","), D(0)) Then
@@ -136,7 +138,7 @@ Partial Public Class f
                     If ParseLang Then
                         L(5) = Replace(L(5), ".", ",")
                         L(7) = Replace(L(7), ".", ",")
-                        L(9) = Replace(L(9), ".", ",")
+                        L(3) = Replace(L(3), ".", ",")
                     End If
                     D(0) = Double.Parse(L(3))
                     D(1) = Double.Parse(L(5))
@@ -251,9 +253,9 @@ Partial Public Class f
                         If InStr(Ln.ToLower, "<position", CompareMethod.Text) > 0 Then
                             L = Ln.Split(Delimit)
                             ' Only the position is taken from a physvol, so bodies are shifted,
-                            ' never rotated. CDbl follows the current culture; no separator swap
-                            ' happens here.
-                            VolLocation = New Vector3D(CDbl(L(3)), CDbl(L(5)), CDbl(L(7)))
+                            ' never rotated. CDbl follows the current culture; the separator swap
+                            ' of the vertices is applied first.
+                            VolLocation = New Vector3D(CDbl(If(ParseLang, Replace(L(3), ".", ","), L(3))), CDbl(If(ParseLang, Replace(L(5), ".", ","), L(5))), CDbl(If(ParseLang, Replace(L(7), ".", ","), L(7))))
                         ElseIf InStr(Ln.ToLower, "<volumeref", CompareMethod.Text) > 0 Then
                             L = Ln.Split(New Char() {Chr(34)}, StringSplitOptions.RemoveEmptyEntries)
                             VolRef = L(1)
@@ -269,7 +271,9 @@ Partial Public Class f
             ' the last line of the file is not examined.
             Ln = R.ReadLine
         Loop
-        R.Close()
+        Finally
+            R.Close()
+        End Try
 
         m = OBJ.Vertex.Length
         For i = 0 To OBJ.Vertex.Length - 1
