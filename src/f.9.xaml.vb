@@ -563,16 +563,6 @@ Partial Public Class f
                         End With
                     Next
                 ElseIf Bodies(IsBodyWithMostFeatsIndex).Feature.Length > ChkLimit - 1 Then
-                    ' Edges of the first ChkLimit faces are set in use again, since an earlier
-                    ' body in the loop may have cleared an edge they share.
-                    For FIdx = 0 To ChkLimit - 1
-                        With Bodies(X).Feature(FIdx)
-                            For E = 0 To .Edge.Length - 1
-                                Edges(.Edge(E)).UseEdge = True
-                            Next
-                        End With
-                    Next
-
                     For FIdx = ChkLimit To Bodies(X).Feature.Length - 1
                         With Bodies(X).Feature(FIdx)
                             For E = 0 To .Edge.Length - 1
@@ -586,6 +576,20 @@ Partial Public Class f
                     ReDim Preserve Bodies(X).Feature(ChkLimit - 1)
                 End If
             Next
+
+            ' Edges and vertices of the first ChkLimit faces are set in use again, since a
+            ' dropped face of this or any other body may have cleared one they share.
+            If Bodies(IsBodyWithMostFeatsIndex).Feature.Length > ChkLimit - 1 Then
+                For FIdx = 0 To ChkLimit - 1
+                    With Bodies(IsBodyWithMostFeatsIndex).Feature(FIdx)
+                        For E = 0 To .Edge.Length - 1
+                            Edges(.Edge(E)).UseEdge = True
+                            Vertices(Edges(.Edge(E)).P(0)).VertUsed = True
+                            Vertices(Edges(.Edge(E)).P(1)).VertUsed = True
+                        Next
+                    End With
+                Next
+            End If
 
             ' The kept body becomes Bodies(0), so earlier body indices no longer apply.
             Dim TBodies(0) As BodyGeom
