@@ -431,7 +431,7 @@ Partial Public Class f
                     CFG.SaveToFile()
                     ' Single.Parse throws on text that is not a number. The outer Catch handles
                     ' that case, and only a menu click shows the failure.
-                    If Not newVersion Is Nothing AndAlso Single.Parse(newVersion) > AppInfo.AppNum Then
+                    If Not newVersion Is Nothing AndAlso Single.Parse(newVersion, Globalization.CultureInfo.InvariantCulture) > AppInfo.AppNum Then
                         If init IsNot Nothing Then
                             init.Abort()
                             init = Nothing

@@ -172,7 +172,7 @@ Partial Public Class f
         AppErrs.FnName = "mainWindowPreviewMouseDown"
 
         Try
-            If _statWindow Is Nothing Then Exit Sub
+            If _statWindow Is Nothing Then Exit Try
 
             ' Get the current mouse position
             Dim mousePos As System.Windows.Point = e.GetPosition(V3D)
@@ -570,7 +570,7 @@ Partial Public Class f
         Dim A As Integer
         Dim Bts() As Byte = New Byte(Str.Length - 1) {}
         For A = 1 To Str.Length
-            Bts(A - 1) = Asc(Mid(Str, A, 1)) Mod 255
+            Bts(A - 1) = CByte(Asc(Mid(Str, A, 1)) And &HFF)
         Next A
         Return Bts
     End Function
@@ -620,9 +620,9 @@ Partial Public Class f
 
                     AppErrs.FnPt = 50
                     If Not returnData Is Nothing Then
-                        ' Parsed with the current thread culture's number format. Text that does
+                        ' Parsed with the invariant culture's number format. Text that does
                         ' not parse leaves -1 as the result.
-                        If Single.TryParse(returnData, returnVal) = False Then
+                        If Single.TryParse(returnData, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, returnVal) = False Then
 
                         Else
                             AppErrs.FnPt = 100

@@ -1030,7 +1030,7 @@ Public Class windowConfigs
         Dim i As Integer
 
         For i = 1 To Str.Length
-            ret(i - 1) = CByte(Asc(Mid(Str, i, 1)) Mod 255)
+            ret(i - 1) = CByte(Asc(Mid(Str, i, 1)) And &HFF)
         Next
         BytesFromText = ret
     End Function
