@@ -39,6 +39,7 @@ Partial Public Class f
         End If
 
         Dim BodiesOrigDisplay(0) As String
+        Dim RestoreDisplay As Boolean = False
         If Bodies IsNot Nothing Then
             ReDim BodiesOrigDisplay(Bodies.Length - 1)
         End If
@@ -166,14 +167,14 @@ Partial Public Class f
                 ReDim NName(MC.Item1.Count - 1)
                 MC.Item1.CopyTo(NName)
 
-                NName = CheckFileNameExtension(False, _FELicenseOK, NName, True)
+                If NName.Length > 0 Then NName = CheckFileNameExtension(False, _FELicenseOK, NName, True)
                 FnPt = 2011
-                _fileExportName = NName(0)
                 If NName.Length > 0 Then
+                    _fileExportName = NName(0)
 
                     If MC.Item2 Then
                         'need to append the number if multiple writes.... 
-                        Dim nam As String = Mid(NName(0), 1, Len(NName(0)) - 4)
+                        Dim nam As String = ChangeExtension(NName(0), Nothing)
                         Dim ext() As String = NName(0).Split("."c)
                         ' Multi-file mode needs Bodies to be loaded, because the name count is
                         ' taken from it. NName.Length equal to Bodies.Length is what the write
@@ -205,10 +206,12 @@ Partial Public Class f
                     Next
                 Else
                     'for a single file, set all the bodies to full
-                    ReDim BodiesOrigDisplay(Bodies.Length - 1)
-                    For i = 0 To Bodies.Length - 1
-                        BodiesOrigDisplay(i) = "FULL"
-                    Next
+                    If Bodies IsNot Nothing Then
+                        ReDim BodiesOrigDisplay(Bodies.Length - 1)
+                        For i = 0 To Bodies.Length - 1
+                            BodiesOrigDisplay(i) = "FULL"
+                        Next
+                    End If
                     ReDim Preserve NName(0)
                 End If
                 FnPt = 2013
@@ -338,6 +341,7 @@ Partial Public Class f
             End If
 
             FnPt = 2030
+            RestoreDisplay = True
 
             ' In dialog mode NName holds one name and the body representations are left as they
             ' are. Multi-file macro mode suppresses every body, then shows only body i, so file i
@@ -359,9 +363,11 @@ Partial Public Class f
                         FnPt = 2033
                     Else
                         FnPt = 2041
-                        For j = 0 To Bodies.Length - 1 'ENTRY FOR SINGLE WRITE - do all the other bodies first
-                            BodiesDisplay(j).Representation = "FULL"
-                        Next
+                        If Bodies IsNot Nothing Then
+                            For j = 0 To Bodies.Length - 1 'ENTRY FOR SINGLE WRITE - do all the other bodies first
+                                BodiesDisplay(j).Representation = "FULL"
+                            Next
+                        End If
                         ReDim Preserve NName(0)
                         ' Forces the loop to end after this single pass, since all bodies go into
                         ' one file.
@@ -496,15 +502,6 @@ Partial Public Class f
             Next
 
             FnPt = 2200
-            ' Undoes the suppression of faulty bodies and the per-body isolation from the write
-            ' loop, using the representations recorded before export.
-            If BodiesDisplay IsNot Nothing Then
-                If CFG.ExportGoodDataOnly <> "all" Then
-                    For i = 0 To BodiesDisplay.Length - 1
-                        BodiesDisplay(i).Representation = BodiesOrigDisplay(i)
-                    Next
-                End If
-            End If
 
             FnPt = 2201
 
@@ -517,6 +514,16 @@ Partial Public Class f
             Catch
                 ErrorHandling(ex.Message, "MenuExport_UnknExt".ToLower, ex)
             End Try
+        Finally
+            ' Undoes the suppression of faulty bodies and the per-body isolation from the write
+            ' loop, using the representations recorded before export.
+            If RestoreDisplay AndAlso Bodies IsNot Nothing AndAlso BodiesDisplay IsNot Nothing Then
+                If CFG.ExportGoodDataOnly <> "all" OrElse MacroCommands IsNot Nothing Then
+                    For i = 0 To BodiesDisplay.Length - 1
+                        BodiesDisplay(i).Representation = BodiesOrigDisplay(i)
+                    Next
+                End If
+            End If
         End Try
 
         isInProcess = False
