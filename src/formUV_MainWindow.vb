@@ -206,15 +206,17 @@ Partial Public Class f
                     If Not bdyDictRevIndexed.ContainsKey(bVar) Then
                         nBodies.Add(Bodies(bVar))
                     Else
-                        ' The merged body takes its colour, name and Volume from the first
-                        ' member's position. Surface area and edge and vertex counts are summed,
-                        ' and the extents are combined.
+                        ' The merged body takes its colour and name from the first member's
+                        ' position. Surface area, volume and edge and vertex counts are summed,
+                        ' and the extents are combined. A member whose volume is not calculated
+                        ' (negative) leaves the merged volume at -2, not calculated.
                         Dim bGrp As New BodyGeom()
                         bGrp.Color = Bodies(bVar).Color
                         Dim nFtrs As New List(Of FeatureGeom)
                         Dim nEdges As Integer = 0
                         Dim nVert As Integer = 0
                         Dim nSA As Double = 0
+                        Dim nVol As Double = 0
                         ' Starting from the extreme values lets the first member's extents replace
                         ' them.
                         Dim extMin As New Point3D(Double.MaxValue, Double.MaxValue, Double.MaxValue)
@@ -225,6 +227,7 @@ Partial Public Class f
                             nEdges += Bodies(iPB).NumEdges
                             nVert += Bodies(iPB).NumVertices
                             nSA += Bodies(iPB).SurfaceArea
+                            nVol = If(nVol < 0 OrElse Bodies(iPB).Volume < 0, -2, nVol + Bodies(iPB).Volume)
                             Dim vMin As Point3D = Bodies(iPB).ExtentMin
                             Dim vMax As Point3D = Bodies(iPB).ExtentMax
                             ' ----------------------------------------------------------
@@ -258,7 +261,7 @@ Partial Public Class f
                         bGrp.NumEdges = nEdges
                         bGrp.NumVertices = nVert
                         bGrp.SurfaceArea = nSA
-                        bGrp.Volume = Bodies(bVar).Volume
+                        bGrp.Volume = nVol
                         nBodies.Add(bGrp)
                     End If
                     ' One display entry is kept per output body: the one at the lowest-index
@@ -347,12 +350,11 @@ Partial Public Class f
                                 If Not FtrDict.ContainsKey(fAng) Then
                                     FtrDict.Add(fAng, New Integer() {fTMP, [iF]})
                                 Else
-                                    ' Equal angles are made distinct by adding 1e-6, for up to
-                                    ' 1001 tries. At 32 degrees or more, adding 1e-6 to a Single
-                                    ' leaves its value unchanged, so a repeated angle there never
-                                    ' finds a free key and the pair is not stored.
+                                    ' Equal angles are made distinct by adding at least 1e-6,
+                                    ' scaled with the angle so that the Single always changes,
+                                    ' for up to 1001 tries.
                                     For i = 0 To 1000
-                                        fAng += 0.000001F
+                                        fAng += Math.Max(0.000001F, Math.Abs(fAng) * 0.000001F)
                                         If Not FtrDict.ContainsKey(fAng) Then
                                             FtrDict.Add(fAng, New Integer() {fTMP, [iF]})
                                             Exit For
