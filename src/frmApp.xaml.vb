@@ -133,7 +133,7 @@ Partial Public Class f
             For n As Integer = 0 To PartsBodyIdList.Length - 1
                 ' Each MANIFOLD_SOLID_BREP is left open after "#"; its CLOSED_SHELL id is appended
                 ' once the shells have been written.
-                RData(ln) = "#" & PartsBodyIdList(n).ToString & "=MANIFOLD_SOLID_BREP('" & Me.Bodies(n).Name & "',#"
+                RData(ln) = "#" & PartsBodyIdList(n).ToString & "=MANIFOLD_SOLID_BREP('" & Replace(Me.Bodies(n).Name, "'", "''") & "',#"
                 ln += 1
                 i += 1
             Next
@@ -245,6 +245,8 @@ Partial Public Class f
                             i += 1
                             j += 1
                         Catch ex As Exception
+                            Edges(n).UseEdge = False
+                            nEdgesUsed -= 1
                             ' Only the first failed edge is reported; later failures skip their
                             ' edge silently and the loop continues.
                             If Not LineErrsShown Then
@@ -329,8 +331,8 @@ Partial Public Class f
 
             ES = "18"
 
-            ' Reserves about five entities per feature.
-            If RData.Length < ln + 5 * eTotCount Then ReDim Preserve RData(RData.Length + 5 * eTotCount + 10000)
+            ' Reserves about five entities per feature and two per hole.
+            If RData.Length < ln + 5 * eTotCount + 2 * nHoles Then ReDim Preserve RData(RData.Length + 5 * eTotCount + 2 * nHoles + 10000)
 
             '== Write loops for each feature
 
@@ -492,6 +494,7 @@ Partial Public Class f
             For n As Integer = 0 To Bodies.Length - 1
                 If BodiesDisplay(n).Representation <> "SUPPRESSED" Then
                     For fn As Integer = 0 To Bodies(n).Feature.Length - 1
+                        If ec(n, fn) = 0 Then Continue For
                         RData(ln) = "#" & i.ToString & "=FACE_OUTER_BOUND('',#" & ec(n, fn).ToString & ",.T.);"
                         ' efb keeps each face's outer bound id for the face step; efbh keeps hole
                         ' bound ids by their global hole index.
@@ -505,7 +508,7 @@ Partial Public Class f
                             '== Add inner voids
                             For hole As Integer = 0 To f.Holes.Length - 1
 
-                                RData(ln) = "#" & i.ToString & "=FACE_OUTER_BOUND('',#" & ecHoles(n, f.Holes(hole).FeatureAssoc).ToString & ",.T.);"
+                                RData(ln) = "#" & i.ToString & "=FACE_BOUND('',#" & ecHoles(n, f.Holes(hole).FeatureAssoc).ToString & ",.T.);"
 
                                 efbh(n, f.Holes(hole).FeatureAssoc) = i
 
@@ -661,6 +664,7 @@ Partial Public Class f
                 If BodiesDisplay(n).Representation <> "SUPPRESSED" Then
                     For fn As Integer = 0 To Bodies(n).Feature.Length - 1
                         Dim f As FeatureGeom = Bodies(n).Feature(fn)
+                        If efb(n, fn) = 0 Then aecn += 1 : Continue For
                         If Not f.FeatureHasVoids Then
                             ' sbiel + aecn is this face's PLANE, because aecn advances in the same
                             ' body and feature order as the placement loop.
@@ -849,6 +853,12 @@ Partial Public Class f
             AppErrs.FnName = "STPExport_Err" & ES
             Call StatusUpdate("#ERR@" & ES, True)
             Throw (ex)
+        Finally
+            If Me.updateTimer IsNot Nothing Then
+                Me.updateTimer.Stop()
+                RemoveHandler Me.updateTimer.Tick, AddressOf Me.updateTimer_Tick
+                Me.updateTimer = Nothing
+            End If
         End Try
 
         Try
