@@ -170,7 +170,7 @@ Partial Public Class f
     ''' </summary>
     Private Function FileImportCMD(ByVal CommandLine As String) As Boolean
 
-        CommandLine = CommandLine.Replace("""", "")
+        CommandLine = MaskQuotedSpaces(CommandLine).Replace("""", "")
         ' Everything is lowercased, file paths included. The exe name becomes the split point, so
         ' its path is dropped. If the name is absent, the whole line is parsed.
         CommandLine = CommandLine.ToLower.Replace("instep.exe", "|")
@@ -191,6 +191,7 @@ Partial Public Class f
 
         ' Obtain the Commands from the Command Line
         For m = 0 To xArr.Length - 1
+            xArr(m) = xArr(m).Replace(ChrW(1), " "c)
             If Mid(xArr(m), 1, 1) = "-" Then
                 Select Case xArr(m).ToLower
                     Case "-l", "-lic" ' place license file
@@ -311,7 +312,7 @@ Partial Public Class f
                 Try
                     CFG = New ExternalSettings(CfgFile, LANG)
                 Catch ex As Exception
-
+                    StatusUpdate(ex.Message, True)
                 End Try
             End If
         End If
@@ -452,22 +453,25 @@ Partial Public Class f
                     ' Read the first lines of the file to check if it is text or binary
                     Dim FileTextStrings As New List(Of String)
                     Dim i As Integer = 0
-                    ' Reads at most 21 lines as text, even from a binary file, only to tell ASCII
-                    ' from binary.
-                    Do
-                        FileTextStrings.Add(FS.ReadLine)
-                        If FS.EndOfStream Then Exit Do
-                        i += 1
-                    Loop Until i > 20
                     Dim n As Integer
                     Dim FileBinaryStrings As New List(Of String)
-                    ' True here means ASCII STL, which n > 2 sends to LoadAsciiSTL.
-                    If IsBinarySTL(FileTextStrings.ToArray, FileBinaryStrings) Then
-                        n = 5
-                    Else
-                        n = 0
-                    End If
-                    FS.Close()
+                    Try
+                        ' Reads at most 21 lines as text, even from a binary file, only to tell ASCII
+                        ' from binary.
+                        Do
+                            FileTextStrings.Add(FS.ReadLine)
+                            If FS.EndOfStream Then Exit Do
+                            i += 1
+                        Loop Until i > 20
+                        ' True here means ASCII STL, which n > 2 sends to LoadAsciiSTL.
+                        If IsBinarySTL(FileTextStrings.ToArray, FileBinaryStrings) Then
+                            n = 5
+                        Else
+                            n = 0
+                        End If
+                    Finally
+                        FS.Close()
+                    End Try
 
                     If n > 2 Then
                         AppErrs.FnName = "fileImportSelectionSubASTL"
@@ -761,6 +765,19 @@ Partial Public Class f
 
         Return Mid(My.Computer.FileSystem.GetFileInfo(FileName).Extension, 2).ToUpper
 
+    End Function
+
+    ''' <summary>
+    ''' Replaces spaces inside double-quoted segments with ChrW(1) so they survive splitting on spaces.
+    ''' </summary>
+    Private Function MaskQuotedSpaces(ByVal s As String) As String
+        Dim sb As New System.Text.StringBuilder(s.Length)
+        Dim inQuote As Boolean = False
+        For Each ch As Char In s
+            If ch = """"c Then inQuote = Not inQuote
+            sb.Append(If(inQuote AndAlso ch = " "c, ChrW(1), ch))
+        Next
+        Return sb.ToString
     End Function
 
     ''' <summary>
