@@ -157,6 +157,7 @@ Partial Public Class f
             If ErrCounter = 0 AndAlso e Is Nothing Then
                 _errWindow = Nothing
                 StatusUpdate(LANG.Translate("No issues detected", "."), True)
+                _errWindowLoading = False
                 Return
             Else
                 If ErrCounter = 0 Then
