@@ -380,8 +380,9 @@ Partial Public Class f
 
                         ' After stripping, the first eight characters are read as hex pairs in A,
                         ' R, G, B order, so "FF6496C8" gives A 255, R 100, G 150, B 200.
-                        ' Characters beyond eight are ignored. Fewer than eight leaves an empty
-                        ' "&h" that CByte rejects, which drops to the decimal form below.
+                        ' Characters beyond eight are ignored. Fewer than eight is rejected,
+                        ' which drops to the decimal form below.
+                        If Len(ColorText) < 8 Then Throw New FormatException()
                         .Color = Color.FromArgb(CByte("&h" & Mid(ColorText, 1, 2)), _
                                                 CByte("&h" & Mid(ColorText, 3, 2)), _
                                                 CByte("&h" & Mid(ColorText, 5, 2)), _
@@ -601,10 +602,11 @@ Partial Public Class f
         Dim SelColor As Color
         Dim newColor As String
         Try
-            Dim cdObj As New System.Windows.Forms.ColorDialog
-            If cdObj.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-                SelColor = Color.FromArgb(cdObj.Color.A, cdObj.Color.R, cdObj.Color.G, cdObj.Color.B)
-            End If
+            Using cdObj As New System.Windows.Forms.ColorDialog
+                If cdObj.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
+                    SelColor = Color.FromArgb(cdObj.Color.A, cdObj.Color.R, cdObj.Color.G, cdObj.Color.B)
+                End If
+            End Using
         Catch ex As Exception
             MsgBox("Unable to load color palette")
             Exit Sub

@@ -47,26 +47,28 @@ Public Class windowBG
 
     Private Sub SelTopCol() Handles btnTopCol.Click
         Try
-            Dim windowsColor As New System.Windows.Forms.ColorDialog
-            ' The Windows Forms picker works in System.Drawing.Color, so channels are copied
-            ' across one by one.
-            windowsColor.Color = System.Drawing.Color.FromArgb(_bgTop.A, _bgTop.R, _bgTop.G, _bgTop.B)
-            If windowsColor.ShowDialog = System.Windows.Forms.DialogResult.OK Then
-                Dim c = windowsColor.Color
-                SetBackground(Color.FromArgb(c.A, c.R, c.G, c.B), _bgBottom)
-            End If
+            Using windowsColor As New System.Windows.Forms.ColorDialog
+                ' The Windows Forms picker works in System.Drawing.Color, so channels are copied
+                ' across one by one.
+                windowsColor.Color = System.Drawing.Color.FromArgb(_bgTop.A, _bgTop.R, _bgTop.G, _bgTop.B)
+                If windowsColor.ShowDialog = System.Windows.Forms.DialogResult.OK Then
+                    Dim c = windowsColor.Color
+                    SetBackground(Color.FromArgb(c.A, c.R, c.G, c.B), _bgBottom)
+                End If
+            End Using
         Catch ex As Exception
             MsgBox("Unable to load color palette")
         End Try
     End Sub
     Private Sub SelBottomCol() Handles btnBttomCol.Click
         Try
-            Dim windowsColor As New System.Windows.Forms.ColorDialog
-            windowsColor.Color = System.Drawing.Color.FromArgb(_bgBottom.A, _bgBottom.R, _bgBottom.G, _bgBottom.B)
-            If windowsColor.ShowDialog = System.Windows.Forms.DialogResult.OK Then
-                Dim c = windowsColor.Color
-                SetBackground(_bgTop, Color.FromArgb(c.A, c.R, c.G, c.B))
-            End If
+            Using windowsColor As New System.Windows.Forms.ColorDialog
+                windowsColor.Color = System.Drawing.Color.FromArgb(_bgBottom.A, _bgBottom.R, _bgBottom.G, _bgBottom.B)
+                If windowsColor.ShowDialog = System.Windows.Forms.DialogResult.OK Then
+                    Dim c = windowsColor.Color
+                    SetBackground(_bgTop, Color.FromArgb(c.A, c.R, c.G, c.B))
+                End If
+            End Using
         Catch ex As Exception
             MsgBox("Unable to load color palette")
         End Try
