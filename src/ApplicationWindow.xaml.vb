@@ -374,9 +374,8 @@ Partial Public Class f
 
             c = 0
             ' Each facet is three big-endian indices of r bytes each. For example, r = 2 with
-            ' bytes 01 2C gives 1 * 256 + 44 = 300. Only width 1 swallows read errors; with the
-            ' other widths an IndexOutOfRangeException leaves this method when the block is cut
-            ' short.
+            ' bytes 01 2C gives 1 * 256 + 44 = 300. When the block is cut short, every width stops
+            ' at the last whole facet and the facets not read keep indices 0, 0, 0.
             Select Case r
                 '********** CONNECTIVITY **********
                 Case 1
@@ -391,21 +390,21 @@ Partial Public Class f
                         j = j
                     End Try
                 Case 2
-                    For j = i To chrVal.Length - 1 Step 6
+                    For j = i To chrVal.Length - 6 Step 6
                         If c >= nPointsInFace Then Exit For
                         OBJ.Body(f_boix).Facet(c).Vertices = {CInt(chrVal(j)) * 256 + CInt(chrVal(j + 1)), CInt(chrVal(j + 2)) * 256 + CInt(chrVal(j + 3)), CInt(chrVal(j + 4)) * 256 + CInt(chrVal(j + 5))}
                         OBJ.Body(f_boix).Facet(c).Color = {FColor, FColor, FColor}
                         c += 1
                     Next j
                 Case 3
-                    For j = i To chrVal.Length - 1 Step 9
+                    For j = i To chrVal.Length - 9 Step 9
                         If c >= nPointsInFace Then Exit For
                         OBJ.Body(f_boix).Facet(c).Vertices = {CInt(chrVal(j)) * 65536 + CInt(chrVal(j + 1)) * 256 + CInt(chrVal(j + 2)), CInt(chrVal(j + 3)) * 65536 + CInt(chrVal(j + 4)) * 256 + CInt(chrVal(j + 5)), CInt(chrVal(j + 6)) * 65536 + CInt(chrVal(j + 7)) * 256 + CInt(chrVal(j + 8))}
                         OBJ.Body(f_boix).Facet(c).Color = {FColor, FColor, FColor}
                         c += 1
                     Next j
                 Case 4
-                    For j = i To chrVal.Length - 1 Step 12
+                    For j = i To chrVal.Length - 12 Step 12
                         If c >= nPointsInFace Then Exit For
                         OBJ.Body(f_boix).Facet(c).Vertices = {CInt(chrVal(j)) * &H1000000 + CInt(chrVal(j + 1)) * 65536 + CInt(chrVal(j + 2)) * 256 + CInt(chrVal(j + 3)), CInt(chrVal(j + 4)) * &H1000000 + CInt(chrVal(j + 5)) * 65536 + CInt(chrVal(j + 6)) * 256 + CInt(chrVal(j + 7)), CInt(chrVal(j + 8)) * &H1000000 + CInt(chrVal(j + 9)) * 65536 + CInt(chrVal(j + 10)) * 256 + CInt(chrVal(j + 11))}
                         OBJ.Body(f_boix).Facet(c).Color = {FColor, FColor, FColor}

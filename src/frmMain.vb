@@ -48,17 +48,17 @@ Partial Public Class f
                         GetMoreNames = True
                         ' Splitting on quotes and '=' makes the name the second piece, so a name
                         ' ends at its first quote or '='. The index is parsed from the sixth
-                        ' character of the first piece onward.
+                        ' character of the first piece, without its closing parenthesis.
                         Dim NameList() As String = ReadBuffer.Split(New Char() {""""c, "="c}, StringSplitOptions.RemoveEmptyEntries)
                         'Add First Name from Header
-                        BodyNameList.Add(New Tuple(Of Integer, String)(CInt(Mid(NameList(0), 6)), NameList(1)))
-                        ' The line after a Name entry is read here and then falls through to the
-                        ' key=value parsing below.
+                        BodyNameList.Add(New Tuple(Of Integer, String)(CInt(Mid(NameList(0), 6).TrimEnd(")"c)), NameList(1)))
+                        ' The line after a Name entry is read here and, unless it is another Name
+                        ' entry, falls through to the key=value parsing below.
                         ReadBuffer = Data(LineNum) : LineNum += 1
                         If LineNum >= Data.Length Then Exit Do
                         Param = ReadBuffer.Split("#"c)
-                        GetMoreNames = False
-                        If Param(0) = "" Then Continue Do
+                        GetMoreNames = (Mid(ReadBuffer.ToUpper, 1, 4) = "NAME")
+                        If GetMoreNames OrElse Param(0) = "" Then Continue Do
                     End If
                     Exit Do
                 Loop While GetMoreNames
@@ -77,7 +77,7 @@ Partial Public Class f
                             Case Is = "T" : Version = CInt(s(1)) 'CWF Version
                             Case Is = "H" : HeaderLen = CInt(s(1)) 'Header Length
                             Case Is = "P" : Precision = CInt(s(1)) '1 byte/ 2bytes / 3bytes / 4bytes
-                            Case Is = "S" : ScaleFactor = CDbl(s(1)) 'Scale
+                            Case Is = "S" : ScaleFactor = Double.Parse(s(1), System.Globalization.CultureInfo.InvariantCulture) 'Scale
                         End Select
                     Next
                 End If
@@ -209,50 +209,50 @@ Partial Public Class f
                 If MS8(j) = 16 OrElse MS8(j) = 19 OrElse MS8(j) = 59 Then Exit For
                 TS &= Chr(MS8(j))
             Next
-            ' Double.Parse follows the number format of the current thread culture.
-            Dim q0 As Double = Double.Parse(TS)
+            ' Double.Parse reads these fields with the invariant number format.
+            Dim q0 As Double = Double.Parse(TS, System.Globalization.CultureInfo.InvariantCulture)
             i = j + 7
             TS = "" : For j = i To MS8.Length - 1
                 If MS8(j) = 16 OrElse MS8(j) = 19 OrElse MS8(j) = 59 Then Exit For
                 TS &= Chr(MS8(j))
             Next
-            Dim q1 As Double = Double.Parse(TS)
+            Dim q1 As Double = Double.Parse(TS, System.Globalization.CultureInfo.InvariantCulture)
             i = j + 7
             TS = "" : For j = i To MS8.Length - 1
                 If MS8(j) = 16 OrElse MS8(j) = 19 OrElse MS8(j) = 59 Then Exit For
                 TS &= Chr(MS8(j))
             Next
-            Dim q2 As Double = Double.Parse(TS)
+            Dim q2 As Double = Double.Parse(TS, System.Globalization.CultureInfo.InvariantCulture)
             i = j + 7
             TS = "" : For j = i To MS8.Length - 1
                 If MS8(j) = 16 OrElse MS8(j) = 19 OrElse MS8(j) = 59 Then Exit For
                 TS &= Chr(MS8(j))
             Next
-            Dim q3 As Double = Double.Parse(TS)
+            Dim q3 As Double = Double.Parse(TS, System.Globalization.CultureInfo.InvariantCulture)
             i = j + 7
             TS = "" : For j = i To MS8.Length - 1
                 If MS8(j) = 16 OrElse MS8(j) = 19 OrElse MS8(j) = 59 Then Exit For
                 TS &= Chr(MS8(j))
             Next
-            Dim Ox As Double = Double.Parse(TS)
+            Dim Ox As Double = Double.Parse(TS, System.Globalization.CultureInfo.InvariantCulture)
             i = j + 7
             TS = "" : For j = i To MS8.Length - 1
                 If MS8(j) = 16 OrElse MS8(j) = 19 OrElse MS8(j) = 59 Then Exit For
                 TS &= Chr(MS8(j))
             Next
-            Dim Oy As Double = Double.Parse(TS)
+            Dim Oy As Double = Double.Parse(TS, System.Globalization.CultureInfo.InvariantCulture)
             i = j + 7
             TS = "" : For j = i To MS8.Length - 1
                 If MS8(j) = 16 OrElse MS8(j) = 19 OrElse MS8(j) = 59 Then Exit For
                 TS &= Chr(MS8(j))
             Next
-            Dim Oz As Double = Double.Parse(TS)
+            Dim Oz As Double = Double.Parse(TS, System.Globalization.CultureInfo.InvariantCulture)
             i = j + 7
             TS = "" : For j = i To MS8.Length - 1
                 If MS8(j) = 16 OrElse MS8(j) = 19 OrElse MS8(j) = 59 Then Exit For
                 TS &= Chr(MS8(j))
             Next
-            Dim BodyScale As Double = Double.Parse(TS)
+            Dim BodyScale As Double = Double.Parse(TS, System.Globalization.CultureInfo.InvariantCulture)
             i = j + 7
             ' This field starts one byte later, may also end at '>' (62), and its text is
             ' discarded. The count field begins 8 bytes past its end.
@@ -302,7 +302,7 @@ Partial Public Class f
                     Catch ex As Exception
                     End Try
                 Case Is = 2
-                    For j = i To MS8.Length - 1 Step 6
+                    For j = i To MS8.Length - 6 Step 6
                         If FacetNum >= TotalVerts Then Exit For
                         ' Indices are big-endian, so bytes 1, 2 give 1 * 256 + 2 = 258.
                         OBJ.Body(BodyPtr).Facet(FacetNum).Vertices = New Integer() {
@@ -313,7 +313,7 @@ Partial Public Class f
                         FacetNum += 1
                     Next
                 Case Is = 3
-                    For j = i To MS8.Length - 1 Step 9
+                    For j = i To MS8.Length - 9 Step 9
                         If FacetNum >= TotalVerts Then Exit For
                         ' Three big-endian bytes 1, 0, 5 give 65541.
                         OBJ.Body(BodyPtr).Facet(FacetNum).Vertices = New Integer() {
@@ -324,7 +324,7 @@ Partial Public Class f
                         FacetNum += 1
                     Next
                 Case Is = 4
-                    For j = i To MS8.Length - 1 Step 12
+                    For j = i To MS8.Length - 12 Step 12
                         If FacetNum >= TotalVerts Then Exit For
                         OBJ.Body(BodyPtr).Facet(FacetNum).Vertices = New Integer() {
                              MS8(j) * 16777216 + MS8(j + 1) * 65536 + MS8(j + 2) * 256 + MS8(j + 3),
@@ -338,10 +338,11 @@ Partial Public Class f
             ' The next body record begins 2 bytes past where the facet loop stopped.
             i = j + 2
         Loop
+        ReDim Preserve OBJ.Body(BodyPtr)
 
         'Facet vertex references must point into the vertex list
         For BodyNum = 0 To OBJ.Body.Length - 1
-            ' Bodies the record loop never reached stay Nothing and are skipped by this check.
+            ' Bodies the record loop never reached are dropped above; a body without facets is skipped by this check.
             If OBJ.Body(BodyNum) Is Nothing OrElse OBJ.Body(BodyNum).Facet Is Nothing Then Continue For
             For Each VFacet As FacetGroup In OBJ.Body(BodyNum).Facet
                 If VFacet.Vertices Is Nothing Then Continue For
@@ -359,20 +360,21 @@ Partial Public Class f
         If OBJ.Body.Length > 1 Then
             ' Vertices are renumbered in order of first use, body by body, and vertices no facet
             ' uses are dropped. For example, if body 0's first facet is {5, 2, 7}, those vertices
-            ' become 0, 1 and 2. Each old index may be used by one body only, because a second
-            ' body reaching it makes Dictionary.Add throw.
+            ' become 0, 1 and 2. A vertex used by more than one body is copied once for each
+            ' body that uses it.
             Dim BodyNewVertices As New List(Of Point3D)
-            Dim BodyNewVertexMaps As New Dictionary(Of Integer, Integer)
+            Dim BodyNewVertexMaps(OBJ.Body.Length - 1) As Dictionary(Of Integer, Integer)
             Dim VertexBodyCount As Integer = 0
             For BodyNum = 0 To OBJ.Body.Length - 1
                 Dim VertexMapPtr(0 To OBJ.Vertex.Length - 1) As Boolean
+                BodyNewVertexMaps(BodyNum) = New Dictionary(Of Integer, Integer)
                 For FacetNum = 0 To OBJ.Body(BodyNum).Facet.Length - 1
                     Dim CFacet As FacetGroup = OBJ.Body(BodyNum).Facet(FacetNum)
                     For VertexNum = 0 To 2
                         If Not VertexMapPtr(CFacet.Vertices(VertexNum)) Then
                             VertexMapPtr(CFacet.Vertices(VertexNum)) = True
                             BodyNewVertices.Add(OBJ.Vertex(CFacet.Vertices(VertexNum)))
-                            BodyNewVertexMaps.Add(CFacet.Vertices(VertexNum), VertexBodyCount)
+                            BodyNewVertexMaps(BodyNum).Add(CFacet.Vertices(VertexNum), VertexBodyCount)
                             VertexBodyCount += 1
                         End If
                     Next
@@ -387,7 +389,7 @@ Partial Public Class f
                 For FacetNum = 0 To OBJ.Body(BodyNum).Facet.Length - 1
                     Dim CFacet As FacetGroup = OBJ.Body(BodyNum).Facet(FacetNum)
                     For VertexNum = 0 To 2
-                        CFacet.Vertices(VertexNum) = BodyNewVertexMaps(CFacet.Vertices(VertexNum))
+                        CFacet.Vertices(VertexNum) = BodyNewVertexMaps(BodyNum)(CFacet.Vertices(VertexNum))
                     Next
                     CFacet = Nothing
                 Next
@@ -444,8 +446,8 @@ Partial Public Class f
         Dim ColoredBodyArray As New List(Of Tuple(Of Point3D, Point3D, Color))
 
         For BodyNum = 0 To BodyNameList.Count - 1
-            ' Names whose index falls outside the body array are dropped.
-            If BodyNameList(BodyNum).Item1 < 0 OrElse BodyNameList(BodyNum).Item1 >= OBJ.Body.Length Then Continue For
+            ' Names whose index falls outside the body array, or whose body has no facets, are dropped.
+            If BodyNameList(BodyNum).Item1 < 0 OrElse BodyNameList(BodyNum).Item1 >= OBJ.Body.Length OrElse OBJ.Body(BodyNameList(BodyNum).Item1).Facet.Length = 0 Then Continue For
             Dim CFacet As OBJFacet = OBJ.Body(BodyNameList(BodyNum).Item1)
             Dim CVert1 As Point3D = OBJ.Vertex(CFacet.Facet(0).Vertices(0))
             Dim CVert2 As Point3D = OBJ.Vertex(CFacet.Facet(0).Vertices(1))
@@ -457,6 +459,7 @@ Partial Public Class f
         ' first facet stands for the whole body.
         For BodyNum = 0 To OBJ.Body.Length - 1
             Dim CFacet As OBJFacet = OBJ.Body(BodyNum)
+            If CFacet.Facet.Length = 0 Then Continue For
             Dim CVert1 As Point3D = OBJ.Vertex(CFacet.Facet(0).Vertices(0))
             Dim CVert2 As Point3D = OBJ.Vertex(CFacet.Facet(0).Vertices(1))
             'Just extract BodyNum, Vertexes, Color of the First Facet of each body
