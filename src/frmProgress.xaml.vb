@@ -15,7 +15,7 @@ Partial Public Class f
         Dim DAEGeom(1000) As IntegerArrayList
         Dim DblDel As Boolean
         Dim iData() As Integer
-        Dim c As Integer, d As Integer, ip As Integer
+        Dim c As Integer, d As Integer, ip As Integer, tmpNum As Integer
         Dim AL As New ArrayList
         Dim VList As ArrayList
         Dim MaxPtr As Integer, SourcePtr As Integer
@@ -67,8 +67,10 @@ Partial Public Class f
                                                                                         CDbl(p(10)), CDbl(p(14)), CDbl(p(3)), CDbl(p(7)),
                                                                                         CDbl(p(11)), CDbl(p(15)))
                         ' Add a reference to the parent node
-                        If Nodes(NodePosition).RefBy Is Nothing Then Nodes(NodePosition).RefBy = New ArrayList
-                        Nodes(NodePosition).RefBy.Add(DaeNode(sel - 1))
+                        If sel > 0 Then
+                            If Nodes(NodePosition).RefBy Is Nothing Then Nodes(NodePosition).RefBy = New ArrayList
+                            Nodes(NodePosition).RefBy.Add(DaeNode(sel - 1))
+                        End If
 
                     ElseIf InStr(n, "<instance_node", CompareMethod.Text) > 0 Then
                         p = n.Split(iString, StringSplitOptions.RemoveEmptyEntries)
@@ -90,6 +92,7 @@ Partial Public Class f
                         p = n.Split(iString)
                         If InStr(n, "id=""", CompareMethod.Text) > 0 Then
                             NodePosition = CInt(p(1).Replace("id", ""))
+                            If sel > DaeNode.Length - 1 Then ReDim Preserve DaeNode(sel + 4)
                             DaeNode(sel) = NodePosition
                         End If
 
@@ -117,7 +120,7 @@ Partial Public Class f
                             rNum = -1
                             p(1).Replace("id", "")
                             For d = 1 To p(1).Length - 2
-                                If Integer.TryParse(Mid(p(1), d), rNum) = True Then Exit For
+                                If Integer.TryParse(Mid(p(1), d), tmpNum) = True Then rNum = tmpNum : Exit For
                             Next d
                             If rNum = -1 Then
                                 ' Nothing found, use the overall count
@@ -137,7 +140,7 @@ Partial Public Class f
                                     SourceID = -1
                                     p(1).Replace("id", "")
                                     For d = 1 To p(1).Length - 2
-                                        If Integer.TryParse(Mid(p(1), d), SourceID) = True Then Exit For
+                                        If Integer.TryParse(Mid(p(1), d), tmpNum) = True Then SourceID = tmpNum : Exit For
                                     Next d
                                     If SourceID = -1 Then
                                         ' Nothing found, use the overall count
@@ -153,8 +156,9 @@ Partial Public Class f
                             If InStr(n.ToLower, "<float_array", CompareMethod.Text) > 0 Then
                                 p = n.ToLower.Split({">", "<"}, StringSplitOptions.RemoveEmptyEntries)
                                 ' Find the longest line
+                                SearchLen = 0
                                 For d = 0 To p.Length - 1
-                                    If Len(p(d).Replace(" ", "")) > 1 And p(d).Length > SearchLen Then
+                                    If Len(p(d).Replace(" ", "")) > 1 And p(d).Length > SearchLen AndAlso InStr(p(d), "float_array", CompareMethod.Text) = 0 Then
                                         SearchLen = CInt(p(d).Length)
                                         iv = d
                                     End If
@@ -192,7 +196,7 @@ Partial Public Class f
                                             ' Not a valid number, just convert the linear numbers found
                                             foundID = -1
                                             For d = 1 To p(3).Length - 2
-                                                If Integer.TryParse(Mid(p(3), d), foundID) = True Then Exit For
+                                                If Integer.TryParse(Mid(p(3), d), tmpNum) = True Then foundID = tmpNum : Exit For
                                             Next d
                                             If foundID = -1 Then
                                                 ' Still nothing found
@@ -293,6 +297,7 @@ Partial Public Class f
                 End If
             End If
         Next
+        If Nodes(0) Is Nothing Then Nodes(0) = New DAENodes
 
         ' Sort out the node links
         For A = 0 To Nodes.Length - 1
@@ -325,13 +330,15 @@ Partial Public Class f
         Dim GeometryArray(1000) As IntegerArrayList
 
         ' Say this is unreserenced, pop it in as an absolute
-        For A = 0 To Nodes(0).instanceGeom.Count - 1
-            i = CInt(Nodes(0).instanceGeom(A))
-            If i > GeometryArray.Length - 1 Then ReDim Preserve GeometryArray(i + 1000)
-            If GeometryArray(i) Is Nothing Then GeometryArray(i) = New IntegerArrayList
-            If GeometryArray(i).AL Is Nothing Then GeometryArray(i).AL = New ArrayList
-            GeometryArray(i).AL.Add(Nodes(0).Matrix)
-        Next
+        If Nodes(0) IsNot Nothing AndAlso Nodes(0).instanceGeom IsNot Nothing Then
+            For A = 0 To Nodes(0).instanceGeom.Count - 1
+                i = CInt(Nodes(0).instanceGeom(A))
+                If i > GeometryArray.Length - 1 Then ReDim Preserve GeometryArray(i + 1000)
+                If GeometryArray(i) Is Nothing Then GeometryArray(i) = New IntegerArrayList
+                If GeometryArray(i).AL Is Nothing Then GeometryArray(i).AL = New ArrayList
+                GeometryArray(i).AL.Add(Nodes(0).Matrix)
+            Next
+        End If
 
         For A = 1 To Nodes.Length - 1
             ' Check for uninstanced nodes that are referenced to the head node
@@ -345,6 +352,7 @@ Partial Public Class f
                         If Nodes(A).instanceGeom IsNot Nothing Then
                             For b = 0 To Nodes(A).instanceGeom.Count - 1
                                 i = CInt(Nodes(A).instanceGeom(b))
+                                If i > GeometryArray.Length - 1 Then ReDim Preserve GeometryArray(i + 1000)
                                 If GeometryArray(i) Is Nothing Then GeometryArray(i) = New IntegerArrayList
                                 GeometryArray(i).AL.Add(TP1(0))
                             Next
@@ -359,6 +367,7 @@ Partial Public Class f
                                     If Nodes(MatrixArray(1)).instanceGeom IsNot Nothing Then
                                         For i = 0 To Nodes(MatrixArray(1)).instanceGeom.Count - 1
                                             j = CInt(Nodes(MatrixArray(1)).instanceGeom(i))
+                                            If j > GeometryArray.Length - 1 Then ReDim Preserve GeometryArray(j + 1000)
                                             If GeometryArray(j) Is Nothing Then GeometryArray(j) = New IntegerArrayList
                                             GeometryArray(j).AL.Add(TP1(1))
                                         Next
@@ -373,6 +382,7 @@ Partial Public Class f
                                                 If Nodes(MatrixArray(2)).instanceGeom IsNot Nothing Then
                                                     For i = 0 To Nodes(MatrixArray(2)).instanceGeom.Count - 1
                                                         j = CInt(Nodes(MatrixArray(2)).instanceGeom(i))
+                                                        If j > GeometryArray.Length - 1 Then ReDim Preserve GeometryArray(j + 1000)
                                                         If GeometryArray(j) Is Nothing Then GeometryArray(j) = New IntegerArrayList
                                                         GeometryArray(j).AL.Add(TP1(2))
                                                     Next
@@ -387,6 +397,7 @@ Partial Public Class f
                                                             If Nodes(MatrixArray(3)).instanceGeom IsNot Nothing Then
                                                                 For i = 0 To Nodes(MatrixArray(3)).instanceGeom.Count - 1
                                                                     j = CInt(Nodes(MatrixArray(3)).instanceGeom(i))
+                                                                    If j > GeometryArray.Length - 1 Then ReDim Preserve GeometryArray(j + 1000)
                                                                     If GeometryArray(j) Is Nothing Then GeometryArray(j) = New IntegerArrayList
                                                                     GeometryArray(j).AL.Add(TP1(3))
                                                                 Next
