@@ -34,6 +34,7 @@ Partial Public Class f
 		' in the file are turned into commas before parsing.
 		If Format(0.1F, "0.0") = "0,1" Then CommaDecimal = True
 
+		Try
 		Do
 			buffer = reader.ReadLine
 			' A keyword counts only when the line has no "#" or the "#" comes after it, so
@@ -59,13 +60,13 @@ Partial Public Class f
 								If InStr(buffer.ToLower, "ambientintensity") > 0 AndAlso (InStr(buffer, "#") = 0 Or (InStr(buffer, "#") > InStr(buffer.ToLower, "ambientintensity"))) Then     'schatten
 								ElseIf InStr(buffer.ToLower, "diffusecolor") > 0 AndAlso (InStr(buffer, "#") = 0 Or (InStr(buffer, "#") > InStr(buffer.ToLower, "diffusecolor"))) Then
 								ElseIf InStr(buffer.ToLower, "specularcolor") > 0 AndAlso (InStr(buffer, "#") = 0 Or (InStr(buffer, "#") > InStr(buffer.ToLower, "specularcolor"))) Then
-									words = buffer.Split(seperator)
+									words = buffer.Split(seperator, StringSplitOptions.RemoveEmptyEntries)
 									Try
 										If words(1) <> "" AndAlso words(2) <> "" AndAlso words(3) <> "" Then
 											' Components run from 0 to 1 and are scaled to bytes
 											' and capped at 255. Example: 0.8 gives 204. Empty or
 											' unreadable values fall back to LightCoral.
-											colorList.Add(Color.FromArgb(Byte.MaxValue, Math.Min(CSng(words(1)) * 255, 255S), Math.Min(CSng(words(2)) * 255, 255S), Math.Min(CSng(words(3)) * 255, 255S)))
+											colorList.Add(Color.FromArgb(Byte.MaxValue, Math.Min(Single.Parse(words(1), System.Globalization.CultureInfo.InvariantCulture) * 255, 255S), Math.Min(Single.Parse(words(2), System.Globalization.CultureInfo.InvariantCulture) * 255, 255S), Math.Min(Single.Parse(words(3), System.Globalization.CultureInfo.InvariantCulture) * 255, 255S)))
 										Else
 											colorList.Add(Colors.LightCoral)
 										End If
@@ -80,7 +81,7 @@ Partial Public Class f
 										' Lines that do not give three numbers, such as "point [",
 										' add no vertex.
 										words = buffer.Split(seperator, StringSplitOptions.RemoveEmptyEntries)
-										If CommaDecimal Then
+										If CommaDecimal AndAlso words.Length >= 3 Then
 											words(0) = words(0).Replace(".", ",")
 											words(1) = words(1).Replace(".", ",")
 											words(2) = words(2).Replace(".", ",")
@@ -141,7 +142,9 @@ Partial Public Class f
 				Loop Until reader.EndOfStream
 			End If
 		Loop Until reader.EndOfStream
-		reader.Close()
+		Finally
+			reader.Close()
+		End Try
 
 		ReDim OBJ.Vertex(points.Count - 1)
 		For vertice = 0 To points.Count - 1
@@ -197,6 +200,7 @@ Partial Public Class f
 
 		Dim CommaDecimal As Boolean = False
 		If Format(0.1F, "0.0") = "0,1" Then CommaDecimal = True
+		Try
 
 		Do
 			buffer = reader.ReadLine
@@ -232,11 +236,12 @@ Partial Public Class f
 							If IsUnCommented(buffer, "}", False, "#") Then child -= 1                              'if parenthesis is closed reduce child
 							If Not eof Then
 								' Trailing commas are removed so that "x y z" is left for
-								' Point3D.Parse.
+								' parsing in the current culture.
 								buffer = buffer.Replace(",", "")
 								If CommaDecimal Then buffer = buffer.Replace(".", ",")
 
-								vertexes.Add(Point3D.Parse(buffer))                                 'add a vertex for use with this shape
+								splitbuffer = buffer.Split({" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
+								vertexes.Add(New Point3D(Double.Parse(splitbuffer(0)), Double.Parse(splitbuffer(1)), Double.Parse(splitbuffer(2))))                                 'add a vertex for use with this shape
 							End If
 						Loop Until eof   'Loop until coordinates are obtained 
 					End If
@@ -270,11 +275,12 @@ Partial Public Class f
 						meshgroup.Facet = facetArray
 						shapes.Add(meshgroup)
 					End If
-				Loop Until child <= 0
+				Loop Until child <= 0 OrElse reader.EndOfStream
 			End If
 		Loop Until reader.EndOfStream
-
-		reader.Close()
+		Finally
+			reader.Close()
+		End Try
 
 		OBJ = New OBJBody
 		ReDim OBJ.Body(0)
