@@ -58,9 +58,15 @@ Public Class ftp
 
 
         Dim UpStream As IO.Stream = C.GetRequestStream
-        UpStream.Write(Data, 0, Data.Length)
-        UpStream.Close()
-        UpStream.Dispose()
+        Try
+            UpStream.Write(Data, 0, Data.Length)
+            UpStream.Close()
+            UpStream.Dispose()
+            C.GetResponse().Close()
+        Catch
+            C.Abort()
+            Throw
+        End Try
 
     End Sub
     Public Sub Upload(ByVal Str As String, Optional ByVal BinaryMode As Boolean = True)
@@ -69,9 +75,8 @@ Public Class ftp
         If Str = "" Then
             Exit Sub
         End If
-        ' ASCII encoding turns every non-ASCII character into '?', so "café" is uploaded as
-        ' "caf?".
-        Dim Bytes() As Byte = System.Text.Encoding.ASCII.GetBytes(Str)
+        ' The string is encoded as UTF-8 without a byte order mark.
+        Dim Bytes() As Byte = System.Text.Encoding.UTF8.GetBytes(Str)
         Call Upload(Bytes, BinaryMode)
     End Sub
     ''' <summary>
@@ -84,7 +89,7 @@ Public Class ftp
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function TryUpload(ByVal DataString As String, ByVal FileName As String, ByVal FolderName As String, ByRef ServerResponse As FtpStatusCode) As Boolean
-        Dim DataBytes() As Byte = System.Text.Encoding.ASCII.GetBytes(DataString)
+        Dim DataBytes() As Byte = System.Text.Encoding.UTF8.GetBytes(DataString)
         Return TryUpload(DataBytes, FileName, FolderName, ServerResponse)
     End Function
 
@@ -145,13 +150,14 @@ Public Class ftp
                 Stream.Write(DataBytes, 0, DataBytes.Length)
                 Stream.Close()
 
-                ' A failure while fetching the response is swallowed. The method then still
-                ' returns True, and ServerResponse keeps whatever value the caller passed in.
+                ' A failure while fetching the response makes the result False, and
+                ' ServerResponse keeps whatever value the caller passed in.
                 Try
                     Dim Response As System.Net.WebResponse = FTP.GetResponse()
                     ServerResponse = CType(Response, System.Net.FtpWebResponse).StatusCode
                     Response.Close()
                 Catch ex As Exception
+                    HasFailed = True
                 End Try
 
                 Try
@@ -162,7 +168,7 @@ Public Class ftp
                     ' nothing
                 End Try
             Catch ex As Exception
-                ' Only errors while creating the request or writing the data make the result
+                ' Errors while creating the request or writing the data also make the result
                 ' False.
                 HasFailed = True
             End Try
@@ -217,13 +223,14 @@ Public Class ftp
             FTP.UsePassive = True
 
 
-            ' A server refusal, such as a missing file, is swallowed here. The method then returns
-            ' True and ServerResponse is not assigned.
+            ' A server refusal, such as a missing file, makes the method return False, and
+            ' ServerResponse is not assigned.
             Try
                 Dim Response As System.Net.WebResponse = FTP.GetResponse()
                 ServerResponse = CType(Response, System.Net.FtpWebResponse).StatusCode
                 Response.Close()
             Catch ex As Exception
+                Return False
             End Try
 
             If FTP IsNot Nothing Then
@@ -393,7 +400,13 @@ Public Class ftp
 
 
         StreamReader = New StreamReader(ResponseStream)
-        Str = StreamReader.ReadToEnd()
+        Try
+            Str = StreamReader.ReadToEnd()
+        Catch
+            StreamReader.Close()
+            Response.Close()
+            Throw
+        End Try
 
         StrParts = Response.StatusDescription
 
@@ -416,11 +429,10 @@ Public Class ftp
             ' name containing spaces keeps only its last word.
             Dim Parts() As String = Line.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
 
-            ' Names of four characters or fewer are skipped. Mid is 1-based, so for "a.txt"
-            ' (length 5) Mid(s, 3, 3) gives "txt". The last three characters are compared
-            ' case-insensitively, so only a three-character QualifyingExtension can match.
-            If Parts(Parts.Length - 1).Length > 4 Then
-                If Mid(Parts(Parts.Length - 1), Parts(Parts.Length - 1).Length - 2, 3).ToLower = QualifyingExtension.ToLower Then
+            ' Names no longer than QualifyingExtension plus one character are skipped. The end of
+            ' the name is compared case-insensitively with QualifyingExtension, whatever its length.
+            If Parts(Parts.Length - 1).Length > QualifyingExtension.Length + 1 Then
+                If Parts(Parts.Length - 1).EndsWith(QualifyingExtension, StringComparison.OrdinalIgnoreCase) Then
                     L.Add(Parts(Parts.Length - 1))
                 End If
             End If
@@ -453,11 +465,15 @@ Public Class ftp
             ft.Proxy = Nothing
 
             ' StreamReader decodes the content as UTF-8 unless a byte order mark says otherwise.
-            Dim sr As New StreamReader(ft.GetResponse.GetResponseStream)
+            Dim resp As Net.WebResponse = ft.GetResponse
+            Dim sr As New StreamReader(resp.GetResponseStream)
 
-            ReturnString = sr.ReadToEnd()
-
-            sr.Close()
+            Try
+                ReturnString = sr.ReadToEnd()
+            Finally
+                sr.Close()
+                resp.Close()
+            End Try
 
         Catch ex As Exception
             Throw ex
