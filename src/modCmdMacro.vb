@@ -22,25 +22,26 @@ Public Module modCmdMacro
         Public Sub New(ByVal FileName As String)
             Dim rawInstructions As New List(Of String)
             Try
-                Dim objReader As New StreamReader(FileName)
+                Using objReader As New StreamReader(FileName)
                 Dim currentLine As String
                 ' The body runs before EndOfStream is checked. An empty file makes ReadLine return
                 ' Nothing, the Split throws, and the catch marks the macro as failed.
                 Do
                     currentLine = objReader.ReadLine
-                    Dim aCL As String() = currentLine.Split(New Char() {"'", "#"}, StringSplitOptions.RemoveEmptyEntries)
+                    Dim aCL As String() = currentLine.TrimStart.Split(New Char() {"'", "#"}, StringSplitOptions.RemoveEmptyEntries)
                     ' AndAlso binds tighter than OrElse, so a line is kept when splitting on ' and
-                    ' # leaves more than one piece, or when it holds none of ', / and #. A line
-                    ' that is only a comment gives one piece and is dropped. A line like load
-                    ' "a.stl" 'note gives two pieces and is kept whole, note included. A line with
-                    ' a / but no ' or # also gives one piece and is dropped.
-                    If aCL.Length > 1 OrElse InStr(currentLine, "'") <= 0 AndAlso InStr(currentLine, "/") <= 0 AndAlso InStr(currentLine, "#") <= 0 Then
+                    ' # leaves more than one piece, or when it holds neither ' nor # and does not
+                    ' start with /. A line that is only a comment gives one piece and is dropped. A
+                    ' line like load "a.stl" 'note gives two pieces and is kept whole, note
+                    ' included. A line starting with / is also dropped.
+                    If aCL.Length > 1 OrElse InStr(currentLine, "'") <= 0 AndAlso Not currentLine.TrimStart.StartsWith("/") AndAlso InStr(currentLine, "#") <= 0 Then
                         ' Lines holding only spaces are skipped. Other whitespace, such as tabs,
                         ' is not removed by this check.
                         If Len(currentLine.Replace(" ", "")) <> 0 Then rawInstructions.Add(currentLine)
                     End If
                 Loop Until objReader.EndOfStream
                 objReader.Close()
+                End Using
 
                 Commands = ConvertToCommands(rawInstructions)
 

@@ -47,6 +47,12 @@ Public Class MacroTests
     End Sub
 
     <Fact>
+    Public Sub ForwardSlashPath_IsKept_IndentedComment_IsDropped()
+        Dim m = LoadMacro("load ""C:/in/part.stl""", "   ' indented note")
+        Assert.Equal(New String() {"load|C:/in/part.stl"}, m.Commands.Select(Function(c) c.type & "|" & c.file).ToArray)
+    End Sub
+
+    <Fact>
     Public Sub MissingOrEmptyFile_FailsToLoad()
         Assert.True(New modCmdMacro.Macro(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString & ".imc")).FailedToLoad)
         Assert.True(LoadMacro().FailedToLoad)
