@@ -27,7 +27,11 @@ Module modCompare
         End Function
 
         Public Function GetHashCode1(ByVal bx() As System.Windows.Media.Media3D.Point3D) As Integer Implements System.Collections.Generic.IEqualityComparer(Of System.Windows.Media.Media3D.Point3D()).GetHashCode
-            Return bx.GetHashCode()
+            Dim h As Integer = bx.Length
+            For Each p As Point3D In bx
+                h = (h << 5) Xor p.GetHashCode()
+            Next
+            Return h
         End Function
     End Class
 #End Region
@@ -50,7 +54,7 @@ Module modCompare
         End Function
 
         Public Function GetHashCode1(ByVal bx() As Char) As Integer Implements System.Collections.Generic.IEqualityComparer(Of Char()).GetHashCode
-            Return bx.GetHashCode()
+            Return bx.Length
         End Function
     End Class
 #End Region
@@ -308,7 +312,7 @@ Module modCompare
                     ' Steps through the string in GroupSize chunks from position 1, so with length
                     ' 8 and GroupSize 4 it compares characters 1-4 and then 5-8. GroupSize must be
                     ' positive, because at 0 the loop never advances.
-                    For i = 0 To x.ToString.Length - 2 Step _GroupSize
+                    For i = 0 To x.ToString.Length - 1 Step _GroupSize
                         If CDbl(Mid(x.ToString, i + 1, _GroupSize)) > CDbl(Mid(y.ToString, i + 1, _GroupSize)) Then
                             Return 1
                         ElseIf CDbl(Mid(x.ToString, i + 1, _GroupSize)) < CDbl(Mid(y.ToString, i + 1, _GroupSize)) Then
