@@ -485,7 +485,7 @@ Public Module modExtSettings
         End Property
         Public Property maxAngleTetra() As String
             Get
-                If _maxAngleTet Is Nothing Then _maxAngleTet = "10"
+                If _maxAngleTet Is Nothing Then _maxAngleTet = "170"
                 Return _maxAngleTet
             End Get
             Set(ByVal value As String)
@@ -1423,6 +1423,8 @@ Public Module modExtSettings
                 Case "Item_Positions" : _sv = Me.ItemPositions
                 Case "Startups_Before_Check_For_Update" : _sv = Me.StartupsBeforeCheckForUpdate
 
+                Case "Show_Tools" : _sv = Me.showTools
+
                 Case "Show_Startup_Error_Wizard" : _sv = Me.StartupErrorWiz
                 Case "Show_Import_Units" : _sv = Me.ImportUnitInfo
                 Case "Minimum_Face_Angle_Tetrahedron" : _sv = Me.minAngleTetra
@@ -1614,11 +1616,10 @@ Public Module modExtSettings
             Dim sr As New System.IO.StreamReader(ExternalFile)
             Dim str As String
 
-            ' Lines are split on '=', space and '/', so a stored value ends at the first of those
-            ' characters. "Icon_Size = small" yields "small", and a value written as "a b" or
-            ' "a/b" reads back as "a". A value must avoid these characters to survive a save and
-            ' load.
-            Dim delim() As Char = {"="c, " "c, "/"c}
+            ' Lines are split on '=' and each part is trimmed, so "Icon_Size = small" yields
+            ' "small", and a value may contain spaces and '/'. A value must avoid '=' to survive a
+            ' save and load.
+            Dim delim() As Char = {"="c}
             Dim value As String = ""
             While Not sr.EndOfStream
                 str = sr.ReadLine
@@ -1628,10 +1629,10 @@ Public Module modExtSettings
                 If InStr(str.ToUpper, ParameterName.ToUpper, CompareMethod.Text) > 0 Then
                     Dim sarr() As String = str.Split(delim, StringSplitOptions.RemoveEmptyEntries)
                     For i As Integer = 0 To sarr.Length - 1
-                        If sarr(i).ToUpper = ParameterName.ToUpper Then
+                        If sarr(i).Trim.ToUpper = ParameterName.ToUpper Then
                             For j As Integer = i + 1 To sarr.Length - 1
-                                If sarr(j) <> "" Then
-                                    value = sarr(j)
+                                If sarr(j).Trim <> "" Then
+                                    value = sarr(j).Trim
                                     ' The first line in the file that carries the key wins, and
                                     ' later duplicates are ignored. Exit While still falls through
                                     ' to sr.Close.
@@ -1747,20 +1748,16 @@ Public Module modExtSettings
             Dim _array As ArrayList = Me.ParamNames
             ' Keys are applied in the sorted order of ParamNames. A conversion failure for one key
             ' (CDbl, CInt, CBool, or an 8-digit colour with bad hex) escapes from here and leaves
-            ' earlier keys applied and later ones untouched. The constructor then replaces
+            ' earlier keys applied and later ones at their defaults. The constructor then replaces
             ' everything with defaults.
+            SetDefaultValues()
             For i As Integer = 0 To _array.Count - 1
 
                 Dim _v As String = FileValue(CStr(_array(i)))
                 If _v <> "" Then
                     SetValues(CStr(_array(i)), _v)
                 Else
-                    ' A key absent from the file is applied as Integer 0, not skipped. String
-                    ' settings then become "0" instead of their getter fallback, Boolean ones
-                    ' become False, integers become 0, and Lights becomes a single entry "L0".
-                    ' Only settings whose getters treat zero as unset (sensitivities, field of
-                    ' view) get their defaults back.
-                    SetValues(CStr(_array(i)), 0)
+                    ' A key absent from the file is skipped and keeps its default value.
                 End If
 
             Next
