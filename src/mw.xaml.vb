@@ -31,7 +31,7 @@ Partial Public Class f
         Dim I As Integer
         Dim J As Integer
         Dim K As Integer
-        Dim MaxLen As Integer
+        Dim MaxLen As Integer, tmpNum As Integer
         Dim M As Matrix3D
 
         'ArrayLists to store the DAE file contents
@@ -90,6 +90,7 @@ Partial Public Class f
         VTX = 0
 
         'build node list
+        Try
         Do While SR.EndOfStream = False
             s = SR.ReadLine.ToLower
             If InStr(s, "<library_visual_scenes>", CompareMethod.Text) > 0 _
@@ -114,10 +115,10 @@ Partial Public Class f
                                                          CDbl(a(1)), CDbl(a(5)), CDbl(a(9)), CDbl(a(13)),
                                                          CDbl(a(2)), CDbl(a(6)), CDbl(a(10)), CDbl(a(14)),
                                                          CDbl(a(3)), CDbl(a(7)), CDbl(a(11)), CDbl(a(15)))
-                        If Nodes(VTX).RefBy Is Nothing Then
+                        If Nodes(VTX).RefBy Is Nothing AndAlso MaxNode > 0 Then
                             Nodes(VTX).RefBy = New ArrayList
                         End If
-                        Nodes(VTX).RefBy.Add(MaxParent(MaxNode - 1))
+                        If MaxNode > 0 Then Nodes(VTX).RefBy.Add(MaxParent(MaxNode - 1))
                     ElseIf InStr(s, "<instance_node", CompareMethod.Text) > 0 Then
                         a = s.Split({ControlChars.Quote}, StringSplitOptions.RemoveEmptyEntries)
                         If VTX > Nodes.Length - 1 Then
@@ -155,6 +156,7 @@ Partial Public Class f
                         If InStr(s, "id=" & ControlChars.Quote, CompareMethod.Text) > 0 Then
                             VTX = CInt(a(1).Replace("id", ""))
                             'extract the parent matrix from the matrix data
+                            If MaxNode > MaxParent.Length - 1 Then ReDim Preserve MaxParent(MaxNode + 4)
                             MaxParent(MaxNode) = VTX
                         End If
                     ElseIf InStr(s, "</node", CompareMethod.Text) > 0 Then
@@ -172,7 +174,8 @@ Partial Public Class f
                             ObjID = -1
                             a(1).Replace("id", "")
                             For T = 1 To a(1).Length - 2
-                                If Integer.TryParse(Mid(a(1), T), ObjID) Then
+                                If Integer.TryParse(Mid(a(1), T), tmpNum) Then
+                                    ObjID = tmpNum
                                     Exit For
                                 End If
                             Next
@@ -192,7 +195,8 @@ Partial Public Class f
                                     VertexID = -1
                                     a(1).Replace("id", "")
                                     For T = 1 To a(1).Length - 2
-                                        If Integer.TryParse(Mid(a(1), T), VertexID) Then
+                                        If Integer.TryParse(Mid(a(1), T), tmpNum) Then
+                                            VertexID = tmpNum
                                             Exit For
                                         End If
                                     Next
@@ -205,8 +209,9 @@ Partial Public Class f
                             End If
                             If InStr(s.ToLower, "<float_array", CompareMethod.Text) > 0 Then
                                 a = s.ToLower.Split({">"c, "<"c}, StringSplitOptions.RemoveEmptyEntries)
+                                MaxLen = 0
                                 For VertexID = 0 To a.Length - 1
-                                    If Len(a(VertexID).Replace(" ", "")) > 1 And a(VertexID).Length > MaxLen Then
+                                    If Len(a(VertexID).Replace(" ", "")) > 1 And a(VertexID).Length > MaxLen AndAlso InStr(a(VertexID), "float_array", CompareMethod.Text) = 0 Then
                                         MaxLen = a(VertexID).Length
                                         K = VertexID
                                     End If
@@ -235,7 +240,8 @@ Partial Public Class f
                                         Else
                                             FaceID = -1
                                             For T = 1 To a(3).Length - 2
-                                                If Integer.TryParse(Mid(a(3), T), FaceID) Then
+                                                If Integer.TryParse(Mid(a(3), T), tmpNum) Then
+                                                    FaceID = tmpNum
                                                     Exit For
                                                 End If
                                             Next
@@ -328,7 +334,10 @@ Partial Public Class f
         Loop
 
 
-        SR.Close()
+        Finally
+            SR.Close()
+        End Try
+        If Nodes(0) Is Nothing Then Nodes(0) = New DAENodes
         Dim N2 As Integer
         Dim N3 As Integer
         Dim N4 As Integer
@@ -375,6 +384,7 @@ Partial Public Class f
         matrices(0) = Matrix3D.Identity
         ReDim GeomID(1000)
         'First pass, all geometries referenced by root
+        If Nodes(0).instanceGeom IsNot Nothing Then
         For N2 = 0 To Nodes(0).instanceGeom.Count - 1
             VTX = CInt(Nodes(0).instanceGeom.Item(N2))
             If VTX > GeomID.Length - 1 Then ReDim Preserve GeomID(VTX + 1000)
@@ -382,6 +392,7 @@ Partial Public Class f
             If GeomID(VTX).AL Is Nothing Then GeomID(VTX).AL = New ArrayList
             GeomID(VTX).AL.Add(Nodes(0).Matrix)
         Next
+        End If
         'second pass, assign each node and it's children, geometries
         For N2 = 1 To Nodes.Length - 1
             If Nodes(N2) IsNot Nothing AndAlso Nodes(N2).RefBy IsNot Nothing _
