@@ -126,7 +126,8 @@ Public Class onshapeConfig
                 btnOk.IsEnabled = False
             Else
                 tb.Background = Nothing
-                btnOk.IsEnabled = True
+                btnOk.IsEnabled = Double.TryParse(txtAngleTol.Text, dTmp) AndAlso Double.TryParse(txtChordTol.Text, dTmp) AndAlso _
+                    Double.TryParse(txtMaxWidth.Text, dTmp) AndAlso Double.TryParse(txtMinWidth.Text, dTmp)
             End If
         End If
     End Sub
