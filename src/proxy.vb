@@ -23,13 +23,13 @@ Public Class proxy
                 Dim user As String = ""
                 Dim pass As String = ""
                 For Each l As String In txt
-                    Dim s() As String = l.Split({"#"c}, StringSplitOptions.RemoveEmptyEntries)
+                    Dim s() As String = l.Split({"#"c}, StringSplitOptions.None)
                     If s.Length >= 1 Then
                         If s(0).ToLower.Contains("user=") Then
                             ' Takes everything after "user=", so "user=bob" yields "bob". A later
                             ' line overrides an earlier one.
                             user = Mid(s(0), InStr(s(0).ToLower, "user=", CompareMethod.Text) + 5)
-                        ElseIf l.ToLower.Contains("pass=") Then
+                        ElseIf s(0).ToLower.Contains("pass=") Then
                             pass = Mid(s(0), InStr(s(0).ToLower, "pass=", CompareMethod.Text) + 5)
                         End If
                     End If
