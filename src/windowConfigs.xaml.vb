@@ -298,14 +298,18 @@ Public Class windowConfigs
 
 
         'NUMERICS
-        _CFG.roundVals = CInt(Me.num_IRound.Text)
+        If Integer.TryParse(Me.num_IRound.Text, n) Then
+            _CFG.roundVals = n
+        End If
         If Me.num_LrgFE.SelectedIndex = 1 Then
             _CFG.LargeFELoad = True
         Else
             _CFG.LargeFELoad = False
         End If
 
-        _CFG.XAMLRound = CInt(Me.num_XRound.Text)
+        If Integer.TryParse(Me.num_XRound.Text, n) Then
+            _CFG.XAMLRound = n
+        End If
 
         Try
             Dim scb As SolidColorBrush
@@ -703,7 +707,7 @@ Public Class windowConfigs
 
         frm.btnCol11.Background = New SolidColorBrush(col)
         frm.colDisplay.Fill = New SolidColorBrush(col)
-        frm.txtHTML.Text = Hex(col.A) & Hex(col.R) & Hex(col.G) & Hex(col.B)
+        frm.txtHTML.Text = col.A.ToString("X2") & col.R.ToString("X2") & col.G.ToString("X2") & col.B.ToString("X2")
 
         frm.ShowDialog()
         If frm.OkPressed = True Then
