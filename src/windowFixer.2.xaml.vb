@@ -478,6 +478,7 @@ Partial Public Class windowFixer2
             vals = _cfg.ItemPositions.Split(New Char() {"{"c, "}"c}, StringSplitOptions.RemoveEmptyEntries)
             If vals.Length = 0 Then
                 newstr = newstr & "{" & Identifier & ":" & Item1.ToString & "|" & Item2.ToString & "|" & Item3.ToString & "|" & Item4.ToString & "}"
+                found = True
             End If
             For i = 0 To vals.Length - 1
                 Dim subdivs() As String = vals(i).Split(New Char() {":"c}, StringSplitOptions.RemoveEmptyEntries)
