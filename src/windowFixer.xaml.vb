@@ -614,6 +614,7 @@ Partial Public Class windowFixer2
 
                     Try
                         'send the message
+                        _errMessage = ErrMessage
                         SendErrMessage()
                     Catch ex As Exception
                         MsgBox(_lang.Translate("Error", ": ") + ex.Message)
@@ -627,12 +628,17 @@ Partial Public Class windowFixer2
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Error text composed by ErrorHandling for the next report
+    ''' </summary>
+    Private _errMessage As String = ""
+
     Private Sub SendErrMessage()
         ' Owner ties the report window to this window.
         Dim randEr As New windowBugReport(_lang) With {.Owner = Me}
         randEr._sourceFile = ""
         randEr._status = ""
-        Dim tmpStr As String = ""
+        Dim tmpStr As String = _errMessage
         Try
             ' If the config file cannot be read, a marker line is sent instead of its text.
             tmpStr += vbNewLine & "### CFG" & Format(0.10000000149011612, ".#") & " ###" & vbNewLine & My.Computer.FileSystem.ReadAllText(_cfg.ExternalFile)
