@@ -29,6 +29,8 @@ Partial Class windowFixer2
                 edges(eSelections(0)).P1 = edges(eSelections(1)).P0 Then
                 vSelections.Add(edges(eSelections(0)).P0)
                 vSelections.Add(edges(eSelections(0)).P1)
+            Else
+                Exit Sub
             End If
 
             If edges(eSelections(2)).P0 = vSelections(0) Then
@@ -77,7 +79,6 @@ Partial Class windowFixer2
     Private Sub FlipFacetEdge()
         ' Requires exactly one selected edge and no selected facets or points.
         If eSelections.Count <> 1 OrElse fSelections.Count > 0 OrElse vSelections.Count > 0 Then Exit Sub
-        RemoveUpperChanges()
         Dim newChange = New Change
         ' Copied so the stored delete list does not follow later changes to the edge's own list.
         Dim belongTo As New List(Of Integer)(edges(eSelections(0)).usedBy)
@@ -166,6 +167,7 @@ Partial Class windowFixer2
         ' The old facets are deleted in the same change, so the flip is stored as a single step.
         newChange.deleteFacet = New List(Of Integer)(belongTo)
         newChange.RequireUpdate = True
+        RemoveUpperChanges()
         _changes.Add(newChange)
         _lastChange += 1
         ClearSelections(True, True, True, False)
@@ -208,8 +210,8 @@ Partial Class windowFixer2
                 Exit For
             End If
         Next
-        ' A reversed edge is run P1 to P0 by its facet, since UpdateFaceVertices takes P0 as the
-        ' end of a reversed edge. The boundary list starts in that same direction.
+        ' A reversed edge is run P0 to P1 by its facet, as GenerateFaceVertList and DefineFacet
+        ' read it. The boundary list starts in the opposite direction.
         If faces(newFacetIndex).Reverse(c) Then
             bndrVerts.Add(edges(eSelections(0)).P1)
             bndrVerts.Add(edges(eSelections(0)).P0)
@@ -321,7 +323,6 @@ Partial Class windowFixer2
         Dim verts As New List(Of Integer)
         Dim points As New List(Of Point3D)
         If fSelections.Count < 2 Then Exit Sub
-        RemoveUpperChanges()
         Dim Inputstring As String
 
         Dim norm As Vector3D
@@ -417,6 +418,7 @@ Partial Class windowFixer2
         Dim selection As Integer = eSelections(0)
         RemoveUpperChanges()
         Dim newChange As Change = SplitEdgeOperation(InputPosition, selection)
+        newChange.RequireUpdate = True
         _changes.Add(newChange)
         _lastChange += 1
 
@@ -483,8 +485,8 @@ Partial Class windowFixer2
         For i1 = 0 To faces.Count - 1
             With faces(i1)
                 .VertList.Clear()
-                ' VertList(i) is the end of Edge(i) in traversal order: P0 if reversed, P1
-                ' otherwise. An unreversed edge from a to b contributes b.
+                ' VertList(i) is the start of Edge(i) in traversal order: P0 if reversed, P1
+                ' otherwise. An unreversed edge runs from P1 to P0.
                 For i2 = 0 To .Edge.Length - 1
                     If .Reverse(i2) Then
                         .VertList.Add(edges(.Edge(i2)).P0)
