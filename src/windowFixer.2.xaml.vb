@@ -516,6 +516,7 @@ Partial Public Class windowFixer2
         Catch ex As Exception
             ' The error text is the translated "Operation Failed" plus its ":" suffix, followed by
             ' the exception message.
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -534,6 +535,7 @@ Partial Public Class windowFixer2
             End If
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -551,6 +553,7 @@ Partial Public Class windowFixer2
             End If
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -562,6 +565,7 @@ Partial Public Class windowFixer2
             GrowVisibility()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -573,6 +577,7 @@ Partial Public Class windowFixer2
             SelectionsToReducedDisplay()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub

@@ -23,6 +23,7 @@ Partial Public Class windowFixer2
             ClearSelections(True, True, True, True)
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -33,6 +34,7 @@ Partial Public Class windowFixer2
             ShowAllData()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -59,9 +61,11 @@ Partial Public Class windowFixer2
                 _showVertices = True
                 _showEdges = True
                 _showFaces = True
+                UpdateDisplay()
             End If
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -85,6 +89,7 @@ Partial Public Class windowFixer2
             If _showSelectables Then UpdateDisplay(True)
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -104,6 +109,7 @@ Partial Public Class windowFixer2
             If _showSelectables Then UpdateDisplay()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -123,6 +129,7 @@ Partial Public Class windowFixer2
             If _showSelectables Then UpdateDisplay()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -133,6 +140,7 @@ Partial Public Class windowFixer2
             ModifyVertexDisplaySize(2, True)
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -145,6 +153,7 @@ Partial Public Class windowFixer2
             ModifyVertexDisplaySize(1 / 2, True)
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -155,6 +164,7 @@ Partial Public Class windowFixer2
             ModifyEdgeDisplaySize(2, True)
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -167,6 +177,7 @@ Partial Public Class windowFixer2
             ModifyEdgeDisplaySize(1 / 2, True)
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -197,6 +208,7 @@ Partial Public Class windowFixer2
             End If
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -239,6 +251,7 @@ Partial Public Class windowFixer2
 
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -261,6 +274,7 @@ Partial Public Class windowFixer2
             End If
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -292,6 +306,7 @@ Partial Public Class windowFixer2
             End If
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -306,6 +321,7 @@ Partial Public Class windowFixer2
             MoveVertex()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -316,6 +332,7 @@ Partial Public Class windowFixer2
             CollapsePointsCtr()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -326,6 +343,7 @@ Partial Public Class windowFixer2
             CollapsePoints1st()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -336,6 +354,7 @@ Partial Public Class windowFixer2
             SplitEdge()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -346,6 +365,7 @@ Partial Public Class windowFixer2
             SplitEdgeByParam()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -356,6 +376,7 @@ Partial Public Class windowFixer2
             CreateFacet()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -366,6 +387,7 @@ Partial Public Class windowFixer2
             FlipFacetEdge()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -376,6 +398,7 @@ Partial Public Class windowFixer2
             FillHole()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
 
@@ -387,6 +410,7 @@ Partial Public Class windowFixer2
             FlipNormal()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -397,6 +421,7 @@ Partial Public Class windowFixer2
             DeleteFacet()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -407,6 +432,7 @@ Partial Public Class windowFixer2
             FlattenFacets1st()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -417,6 +443,7 @@ Partial Public Class windowFixer2
             FlattenFacetsVal()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -431,6 +458,7 @@ Partial Public Class windowFixer2
             UndoChange()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -441,6 +469,7 @@ Partial Public Class windowFixer2
             RedoChange()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -453,6 +482,7 @@ Partial Public Class windowFixer2
             UpdateIssueIndicators()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -464,6 +494,7 @@ Partial Public Class windowFixer2
             UpdateIssueIndicators()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -485,6 +516,7 @@ Partial Public Class windowFixer2
             End If
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -506,6 +538,7 @@ Partial Public Class windowFixer2
             EndToolBehavior()
             Me.Close()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -516,6 +549,7 @@ Partial Public Class windowFixer2
             SelectAllIssues()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
@@ -526,6 +560,7 @@ Partial Public Class windowFixer2
             ClearAllIssues()
             EndToolBehavior()
         Catch ex As Exception
+            EndToolBehavior()
             MsgBox(_lang.Translate("Operation Failed", ":") & ex.Message, MsgBoxStyle.Critical, _lang.Translate("Error"))
         End Try
     End Sub
