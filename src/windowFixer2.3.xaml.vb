@@ -62,15 +62,15 @@ Partial Public Class windowFixer2
         ' The default range spans all items, e.g. 120 faces give the single range (0, 119).
         If _visibleFaces Is Nothing Then
             _visibleFaces = New List(Of Tuple(Of Integer, Integer))
-            _visibleFaces.Add(New Tuple(Of Integer, Integer)(0, Faces.Count - 1))
+            If Faces.Count > 0 Then _visibleFaces.Add(New Tuple(Of Integer, Integer)(0, Faces.Count - 1))
         End If
         If _visibleEdges Is Nothing Then
             _visibleEdges = New List(Of Tuple(Of Integer, Integer))
-            _visibleEdges.Add(New Tuple(Of Integer, Integer)(0, Edges.Count - 1))
+            If Edges.Count > 0 Then _visibleEdges.Add(New Tuple(Of Integer, Integer)(0, Edges.Count - 1))
         End If
         If _visibleVertices Is Nothing Then
             _visibleVertices = New List(Of Tuple(Of Integer, Integer))
-            _visibleVertices.Add(New Tuple(Of Integer, Integer)(0, Vertices.Count - 1))
+            If Vertices.Count > 0 Then _visibleVertices.Add(New Tuple(Of Integer, Integer)(0, Vertices.Count - 1))
         End If
         ' Clearing also removes the lights, which is why _lights is added back at the end.
         Fixer_Group3D.Children.Clear()
@@ -239,6 +239,7 @@ Partial Public Class windowFixer2
                     If range.Item2 > -1 Then
                         For f = range.Item1 To range.Item2
                             With Faces(f)
+                                If .isVisible Then
                                 If .isSelected Then
                                     ' A selected face gets its own copy of its three corner points
                                     ' in EditGEOM. That mesh then holds only selected geometry and
@@ -267,6 +268,7 @@ Partial Public Class windowFixer2
                                     PointGEOM.TriangleIndices.Add(.VertList(0))
                                     PointGEOM.TriangleIndices.Add(.VertList(1))
                                     PointGEOM.TriangleIndices.Add(.VertList(2))
+                                End If
                                 End If
                             End With
 
@@ -422,15 +424,15 @@ Partial Public Class windowFixer2
         If Faces Is Nothing OrElse Edges Is Nothing OrElse Vertices Is Nothing Then Exit Sub
         If _visibleFaces Is Nothing Then
             _visibleFaces = New List(Of Tuple(Of Integer, Integer))
-            _visibleFaces.Add(New Tuple(Of Integer, Integer)(0, Faces.Count - 1))
+            If Faces.Count > 0 Then _visibleFaces.Add(New Tuple(Of Integer, Integer)(0, Faces.Count - 1))
         End If
         If _visibleEdges Is Nothing Then
             _visibleEdges = New List(Of Tuple(Of Integer, Integer))
-            _visibleEdges.Add(New Tuple(Of Integer, Integer)(0, Edges.Count - 1))
+            If Edges.Count > 0 Then _visibleEdges.Add(New Tuple(Of Integer, Integer)(0, Edges.Count - 1))
         End If
         If _visibleVertices Is Nothing Then
             _visibleVertices = New List(Of Tuple(Of Integer, Integer))
-            _visibleVertices.Add(New Tuple(Of Integer, Integer)(0, Vertices.Count - 1))
+            If Vertices.Count > 0 Then _visibleVertices.Add(New Tuple(Of Integer, Integer)(0, Vertices.Count - 1))
         End If
         Fixer_Group3D.Children.Clear()
 
@@ -583,6 +585,7 @@ Partial Public Class windowFixer2
                 'Setup the point space all at once
                 For v = 0 To Vertices.Count - 1
                     PointGEOM.Positions.Add(Vertices(v).RefPoint)
+                    PointGEOM.Normals.Add(New Vector3D(0, 0, 0))
                 Next
 
                 'load faces
@@ -592,6 +595,7 @@ Partial Public Class windowFixer2
                     If range.Item2 > -1 Then
                         For f = range.Item1 To range.Item2
                             With Faces(f)
+                                If .isVisible Then
                                 If .isSelected Then
                                     EditGEOM.Positions.Add(Vertices(.VertList(0)).RefPoint)
                                     EditGEOM.Positions.Add(Vertices(.VertList(1)).RefPoint)
@@ -608,13 +612,14 @@ Partial Public Class windowFixer2
                                     EditGEOM.TriangleIndices.Add(SelPtr)
                                     SelPtr += 1
                                 Else
-                                    PointGEOM.Normals.Add(.Normal)
-                                    PointGEOM.Normals.Add(.Normal)
-                                    PointGEOM.Normals.Add(.Normal)
+                                    PointGEOM.Normals(.VertList(0)) = PointGEOM.Normals(.VertList(0)) + .Normal
+                                    PointGEOM.Normals(.VertList(1)) = PointGEOM.Normals(.VertList(1)) + .Normal
+                                    PointGEOM.Normals(.VertList(2)) = PointGEOM.Normals(.VertList(2)) + .Normal
 
                                     PointGEOM.TriangleIndices.Add(.VertList(0))
                                     PointGEOM.TriangleIndices.Add(.VertList(1))
                                     PointGEOM.TriangleIndices.Add(.VertList(2))
+                                End If
                                 End If
                             End With
 
@@ -638,9 +643,9 @@ Partial Public Class windowFixer2
                                     EditGEOM.TriangleIndices.Add(SelPtr)
                                     SelPtr += 1
                                 Else
-                                    PointGEOM.Normals.Add(.Normal)
-                                    PointGEOM.Normals.Add(.Normal)
-                                    PointGEOM.Normals.Add(.Normal)
+                                    PointGEOM.Normals(.VertList(0)) = PointGEOM.Normals(.VertList(0)) + .Normal
+                                    PointGEOM.Normals(.VertList(1)) = PointGEOM.Normals(.VertList(1)) + .Normal
+                                    PointGEOM.Normals(.VertList(2)) = PointGEOM.Normals(.VertList(2)) + .Normal
 
                                     PointGEOM.TriangleIndices.Add(.VertList(0))
                                     PointGEOM.TriangleIndices.Add(.VertList(1))
