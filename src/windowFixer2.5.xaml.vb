@@ -38,6 +38,8 @@ Partial Public Class windowFixer2
 
     Private Sub ExpandSelection()
 
+        If fSelections.Count = 0 Then Exit Sub
+
         ' The reference normal is taken from the most recently added selected face.
         ExpandSelectedFacets(faces(fSelections(fSelections.Count - 1)).Normal, 1, 360.0)
 
@@ -276,9 +278,11 @@ Partial Public Class windowFixer2
 
         _visibleFaces = New List(Of Tuple(Of Integer, Integer))
         ' With every face visible, a single run from 0 to the last face describes them all.
-        _visibleFaces.Add(New Tuple(Of Integer, Integer)(0, faces.Count - 1))
+        If faces.Count > 0 Then _visibleFaces.Add(New Tuple(Of Integer, Integer)(0, faces.Count - 1))
 
         UpdateEdgeVertexDisplayData()
+
+        ClearSelections(False)
 
         UpdateDisplay()
 
@@ -482,7 +486,7 @@ Partial Public Class windowFixer2
             visIndices = New List(Of Integer)(GetVisibleIndices())
         End If
 
-        For i = 0 To NumberOfSteps
+        For i = 0 To NumberOfSteps - 1
 
             ' After the first round the runs are rebuilt so the next round starts from the faces
             ' shown in the round before.
