@@ -153,7 +153,7 @@ Partial Public Class windowFixer2
             TargetEdge.P = .P.Clone
             ' UseBody starts empty; ReduceToUsedData fills it with renumbered pairs.
             TargetEdge.UseBody = New List(Of Tuple(Of Integer, Integer))
-            .UseEdge = .UseEdge
+            TargetEdge.UseEdge = .UseEdge
         End With
         Return TargetEdge
     End Function
