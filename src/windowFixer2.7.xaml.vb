@@ -100,7 +100,7 @@ Partial Public Class windowFixer2
     End Sub
     Private Sub ShowPreviousIssue()
         _currentIssue -= 1
-        ShowIssue()
+        ShowIssue(-1)
         UpdateIssueIndicators()
     End Sub
 
@@ -152,7 +152,7 @@ Partial Public Class windowFixer2
         End If
     End Function
 
-    Private Sub ShowIssue()
+    Private Sub ShowIssue(Optional ByVal Direction As Integer = 1)
         'finds the next issue facet (or centroid location for patches w/o facets)
         'clears selections
         'selects facet, sets visibility
@@ -163,15 +163,16 @@ Partial Public Class windowFixer2
 
         d = Nothing
         i = _currentIssue
-        ' Starts at _currentIssue and walks forward until an issue location resolves to a facet.
+        ' Starts at _currentIssue and walks in Direction until an issue location resolves to a facet.
         ' The lookup dictionary is reset each time so it is rebuilt for the new location.
         Do
             fIndex = GetFacetIndexFromIssueLoc(_issueCentroids(i), d)
             If fIndex > -1 Then Exit Do
-            i += 1
+            i += Direction
             d = Nothing
-        Loop While i <= _issueCentroids.Count - 1
+        Loop While i >= 0 AndAlso i <= _issueCentroids.Count - 1
         If fIndex <> -1 Then
+            _currentIssue = i
             ClearSelections(True, True, True, False)
             fSelections.Clear()
             fSelections.Add(fIndex)
