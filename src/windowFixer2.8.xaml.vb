@@ -99,9 +99,9 @@ Partial Public Class windowFixer2
             CChn.createEdge.Add(cED)
         End If
 
-        tvx = AvgPoint(RefPoint, vertices(usedByFaces(0)).RefPoint)
+        tvx = AvgPoint(RefPoint, vertices(usedByFaces(1)).RefPoint)
         If Not _edgeDict.TryGetValue(tvx, EdgeFacets(3)) Then
-            cED = New Tuple(Of Integer(), Point3D)(New Integer() {usedByFaces(0), CreateVertexPosition}, tvx)
+            cED = New Tuple(Of Integer(), Point3D)(New Integer() {usedByFaces(1), CreateVertexPosition}, tvx)
             CChn.createEdge.Add(cED)
         End If
 
@@ -109,7 +109,7 @@ Partial Public Class windowFixer2
         ' now dictionary of edge vertex assignments for creation of facets:
 
         Dim ceDict As New Dictionary(Of Integer, Boolean)
-        Dim et As New Dictionary(Of Integer(), Integer)
+        Dim et As New Dictionary(Of Integer(), Integer)(New IntArrayComparer)
 
         For FTP As Integer = 0 To edges(EdgeNumber).usedBy.Count - 1
             With faces(edges(EdgeNumber).usedBy(FTP))
@@ -447,8 +447,8 @@ Partial Public Class windowFixer2
         'since faces are not referenced by a numeric value, flip facets too
         With _Face
             nFace.Edge = CType(.Edge.Clone, Integer())
-            temp = nFace.Edge(1)
-            nFace.Edge(1) = nFace.Edge(2)
+            temp = nFace.Edge(0)
+            nFace.Edge(0) = nFace.Edge(2)
             nFace.Edge(2) = temp
             If .Group IsNot Nothing Then
                 nFace.Group = New List(Of Integer)
@@ -481,10 +481,10 @@ Partial Public Class windowFixer2
             End If
             If .Reverse IsNot Nothing Then
                 ' Every flag is negated because each side is now walked the other way. Example:
-                ' {T,T,F} becomes {F,T,F}, with entries 1 and 2 also trading places.
+                ' {T,T,F} becomes {T,F,F}, with entries 0 and 2 also trading places.
                 nFace.Reverse = New Boolean(.Reverse.Length - 1) {}
-                nFace.Reverse(0) = Not (.Reverse(0))
-                tIdx = 1
+                nFace.Reverse(0) = Not (.Reverse(.Reverse.Length - 1))
+                tIdx = 0
                 For Vidx = .Reverse.Length - 1 To 1 Step -1
                     nFace.Reverse(Vidx) = Not (.Reverse(tIdx))
                     tIdx += 1
@@ -688,6 +688,7 @@ Partial Public Class windowFixer2
                     ' directly by vertex number.
                     For VI As Integer = 0 To vertices.Count - 1
                         faceMesh.Positions.Add(vertices(VI).RefPoint)
+                        faceMesh.Normals.Add(New Vector3D())
                     Next
                     For FI As Integer = 0 To faces.Count - 1
                         With faces(FI)
@@ -708,9 +709,9 @@ Partial Public Class windowFixer2
                                     selFaceMesh.TriangleIndices.Add(sCount)
                                     sCount += 1
                                 Else
-                                    faceMesh.Normals.Add(.Normal)
-                                    faceMesh.Normals.Add(.Normal)
-                                    faceMesh.Normals.Add(.Normal)
+                                    faceMesh.Normals(.VertList(0)) += .Normal
+                                    faceMesh.Normals(.VertList(1)) += .Normal
+                                    faceMesh.Normals(.VertList(2)) += .Normal
                                     faceMesh.TriangleIndices.Add(.VertList(0))
                                     faceMesh.TriangleIndices.Add(.VertList(1))
                                     faceMesh.TriangleIndices.Add(.VertList(2))
@@ -760,5 +761,27 @@ Partial Public Class windowFixer2
             Title = "F: " & fCount.ToString & " (E: " & eCount.ToString & " V: " & vCount.ToString & ") " & changed
         End If
     End Sub
+
+    Private Class IntArrayComparer
+        Implements IEqualityComparer(Of Integer())
+
+        Private Function ArrEquals(ByVal x As Integer(), ByVal y As Integer()) As Boolean Implements IEqualityComparer(Of Integer()).Equals
+            If x Is Nothing OrElse y Is Nothing Then Return x Is y
+            If x.Length <> y.Length Then Return False
+            For i As Integer = 0 To x.Length - 1
+                If x(i) <> y(i) Then Return False
+            Next
+            Return True
+        End Function
+
+        Private Function ArrHash(ByVal obj As Integer()) As Integer Implements IEqualityComparer(Of Integer()).GetHashCode
+            Dim h As Integer = 0
+            If obj Is Nothing Then Return 0
+            For Each v As Integer In obj
+                h = (h << 5) Xor v
+            Next
+            Return h
+        End Function
+    End Class
 
 End Class
