@@ -202,6 +202,7 @@ Partial Public Class windowFixer2
                         ' The unselected mesh holds every vertex position in list order. A face's
                         ' VertList values can then be used directly as triangle indices.
                         combinedPolyFront.Positions.Add(vertices(f1).RefPoint)
+                        combinedPolyFront.Normals.Add(New Vector3D(0, 0, 0))
                     Next
 
                     ' Faces whose isVisible is False are left out of both meshes.
@@ -244,9 +245,9 @@ Partial Public Class windowFixer2
                                 '----------------------------------------------------------------
 
                                 'Normals
-                                combinedPolyFront.Normals.Add(fc.Normal)
-                                combinedPolyFront.Normals.Add(fc.Normal)
-                                combinedPolyFront.Normals.Add(fc.Normal)
+                                combinedPolyFront.Normals(fc.VertList(0)) = combinedPolyFront.Normals(fc.VertList(0)) + fc.Normal
+                                combinedPolyFront.Normals(fc.VertList(1)) = combinedPolyFront.Normals(fc.VertList(1)) + fc.Normal
+                                combinedPolyFront.Normals(fc.VertList(2)) = combinedPolyFront.Normals(fc.VertList(2)) + fc.Normal
 
 
                                 'Triangles
