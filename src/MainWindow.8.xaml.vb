@@ -584,8 +584,7 @@ Partial Public Class f
         Dim RotY As Double = r.Y * mSensitivities(7)
         Dim RotZ As Double = r.Z * mSensitivities(8)
 
-        ' The test is on the sum, so components that cancel, such as 1 and -1, skip the rotation.
-        If RotX + RotY + RotZ <> 0 Then
+        If RotX <> 0 OrElse RotY <> 0 OrElse RotZ <> 0 Then
             ' Speed is the length of the scaled rotation in radians, divided by 15. Components of
             ' (30, 0, 0) give 2 radians, about 114.6 degrees.
             Dim Speed As Double = ((RotX ^ 2 + RotY ^ 2 + RotZ ^ 2) ^ 0.5) / (defaultinputratio_rotation)

@@ -470,7 +470,7 @@ Partial Public Class windowFixer2
         RYr1 = mR.Y * _cfg.SpaceballRotSensitivityY
         RZr1 = mR.Z * _cfg.SpaceballRotSensitivityZ
 
-        If (RXr1 + RYr1 + RZr1 <> 0) Then
+        If (RXr1 <> 0 OrElse RYr1 <> 0 OrElse RZr1 <> 0) Then
             ' The rotation angle is the length of the scaled axis divided by 15, in radians. For
             ' example, (3, 0, 4) gives 5 / 15 ≈ 0.333 rad, about 19.1 degrees.
             Dim ptRadius As Double = (Math.Pow((Math.Pow(RXr1, 2) + Math.Pow(RYr1, 2) + Math.Pow(RZr1, 2)), 0.5) / mRotScale)
