@@ -113,8 +113,8 @@ Public Class windowLang
   End Sub
 
   Private Sub ResetLanguage() Handles btnReset.Click
-    Dim delLanguage As String = _lang.FileLocation
     Try
+      Dim delLanguage As String = _lang.FileLocation
       If MsgBox("Delete userLanguage.xml in " + AppInfo.AppPath + "?", MsgBoxStyle.YesNo) = MsgBoxResult.No Then Exit Sub
       ' If the user cancels the delete dialog, an exception is raised and caught below, so
       ' RestartApplication stays False.
