@@ -39,7 +39,7 @@ Partial Public Class windowListSelection
 
         ' Each option is read only if the array is long enough. Missing trailing entries count as
         ' False, so a short array hides the later boxes and turns multi-select off.
-        If Options IsNot Nothing AndAlso Options(0) = True Then
+        If Options IsNot Nothing AndAlso Options.Length > 0 AndAlso Options(0) = True Then
             chkAll.Visibility = Windows.Visibility.Visible
         Else
             chkAll.Visibility = Windows.Visibility.Collapsed
@@ -66,8 +66,8 @@ Partial Public Class windowListSelection
     Public Property ShowDeconsolidation() As Boolean
         Get
             ' IsVisible is False until the window is actually shown, even when Visibility is
-            ' Visible.
-            Return chkDeconsolidate.IsVisible
+            ' Visible, so the stored Visibility is read.
+            Return chkDeconsolidate.Visibility = Windows.Visibility.Visible
         End Get
         Set(ByVal value As Boolean)
             If value = True Then
