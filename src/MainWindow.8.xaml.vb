@@ -512,7 +512,7 @@ Partial Public Class f
                     myTransformGroup.Children.Add(Camera3D.Transform)
                 End If
 
-                Camera3D.Transform = myTransformGroup
+                If myTransformGroup.Children.Count > 0 Then Camera3D.Transform = myTransformGroup
                 ' The stereo camera receives the same transform object, so both views stay in
                 ' step.
                 Camera3D_Stereo.Transform = Camera3D.Transform

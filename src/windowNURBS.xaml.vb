@@ -334,9 +334,9 @@ Public Class windowNURBS
             grp.Children.Add(Camera3DN.Transform)
         End If
 
-        ' Each branch rebuilds the whole transform. mLastPos advances so the next event measures
-        ' only its own delta.
-        Camera3DN.Transform = grp
+        ' Each branch that moves the camera rebuilds the whole transform. mLastPos advances so the
+        ' next event measures only its own delta.
+        If grp.Children.Count > 0 Then Camera3DN.Transform = grp
         mLastPos = actPos
     End Sub
 
@@ -531,17 +531,18 @@ Public Class windowNURBS
 
         Dim patchColors(Patches.Count - 1) As Color
 
-        If bRandomColors Then
-            For j = 0 To Patches.Count - 1
-                ' The tick count is reduced below Integer.MaxValue so it fits the Int32 seed.
-                Dim r As New Random(Now.Ticks Mod Integer.MaxValue)
-                Dim rgb(2) As Byte
-                r.NextBytes(rgb)
-                ' Red comes from rgb(2), green from rgb(0) and blue from rgb(1). Alpha is fixed at
-                ' 255, so every patch colour is opaque.
-                patchColors(j) = Color.FromArgb(255, rgb(2), rgb(0), rgb(1))
-            Next
-        End If
+        ' The tick count is reduced below Integer.MaxValue so it fits the Int32 seed.
+        Dim rnd As New Random(Now.Ticks Mod Integer.MaxValue)
+        For j = 0 To Patches.Count - 1
+            ' Without random colours, seeding with the patch index gives each patch the same
+            ' colour on every run.
+            Dim r As Random = If(bRandomColors, rnd, New Random(j))
+            Dim rgb(2) As Byte
+            r.NextBytes(rgb)
+            ' Red comes from rgb(2), green from rgb(0) and blue from rgb(1). Alpha is fixed at
+            ' 255, so every patch colour is opaque.
+            patchColors(j) = Color.FromArgb(255, rgb(2), rgb(0), rgb(1))
+        Next
 
         If Not bShowCandidates Then
             For j = 0 To Patches.Count - 1
@@ -563,22 +564,20 @@ Public Class windowNURBS
                     For j = 0 To Patches.Count - 1
                         For k = 0 To Patches(j).FeatureList.Count - 1
                             Dim a As Integer = Patches(j).FeatureList(k)
-                            If Not dctPatch.ContainsKey(a) Then
+                            If Patches(j).BodyIndex = i AndAlso Not dctPatch.ContainsKey(a) Then
                                 dctPatch.Add(a, True)
                             End If
                         Next
                     Next
-                    For j = 0 To Patches.Count - 1
-                        For k = 0 To Patches(j).FeatureList.Count - 1
-                            If Not dctPatch.ContainsKey(Patches(j).FeatureList(k)) Then
-                                Dim ftgm As FeatureGeom = Bodies(Patches(j).BodyIndex).Feature(Patches(j).FeatureList(k))
-                                For n = 0 To ftgm.VertexPoints.Length - 1 Step 3
-                                    Dim STL As New DisplaySTL(Vertex(ftgm.VertexPoints(n)).Location, Vertex(ftgm.VertexPoints(n + 1)).Location, Vertex(ftgm.VertexPoints(n + 2)).Location, patchColors(j Mod patchColors.Length))
-                                    DispList.Add(STL)
-                                Next
-                                ftgm = Nothing
-                            End If
-                        Next
+                    For k = 0 To Bodies(i).Feature.Length - 1
+                        If Not dctPatch.ContainsKey(k) Then
+                            Dim ftgm As FeatureGeom = Bodies(i).Feature(k)
+                            For n = 0 To ftgm.VertexPoints.Length - 1 Step 3
+                                Dim STL As New DisplaySTL(Vertex(ftgm.VertexPoints(n)).Location, Vertex(ftgm.VertexPoints(n + 1)).Location, Vertex(ftgm.VertexPoints(n + 2)).Location, Colors.Gray)
+                                DispList.Add(STL)
+                            Next
+                            ftgm = Nothing
+                        End If
                     Next
                 Next
             End If
@@ -588,13 +587,13 @@ Public Class windowNURBS
 
             For b = 0 To Bodies.Length - 1
 
-                ' The array is sized per body, so every index in _candidates must be below this
-                ' body's feature count.
+                ' The array is sized per body. _candidates holds indices of the first body only, so
+                ' other bodies get no candidate marks.
                 Dim lstFoundIdx(Bodies(b).Feature.Length - 1) As Boolean
 
                 ' _candidates is set only in Update3DData, which must have run before this branch
                 ' is used.
-                For e = 0 To _candidates.Count - 1
+                For e = 0 To If(b = 0, _candidates.Count - 1, -1)
                     lstFoundIdx(_candidates(e)) = True
                 Next
 
@@ -654,9 +653,8 @@ Public Class windowNURBS
             bFoundIdx(HighlightItems(j)) = True
         Next
 
-        ' One flag array serves all bodies, so an index marked once counts for that position in
-        ' every body.
-        For b = 0 To _bodies.Length - 1
+        ' Only the first body is drawn, so only its features are listed.
+        For b = 0 To 0
             For j = 0 To _bodies(b).Feature.Length - 1
                 If Not bFoundIdx(j) Then lstNormal.Add(j)
             Next
@@ -721,7 +719,7 @@ Public Class windowNURBS
             Next
         Next
 
-        For b = 0 To _bodies.Length - 1
+        For b = 0 To 0
             For j = 0 To _bodies(b).Feature.Length - 1
                 If Not bFoundIdx(j) Then lstNormal.Add(j)
             Next
