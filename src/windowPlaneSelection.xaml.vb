@@ -75,13 +75,16 @@ Public Class windowPlaneSelection
         Else
             txtVal.Background = Nothing
             ' Only a parsed number is stored; empty or unparsable text keeps _D at the last valid
-            ' value, which Selection then returns.
+            ' value, and OK is refused until the text parses.
             _D = d
         End If
 
     End Sub
 
     Private Sub OkClick() Handles btnOk.Click
+        Dim d As Double
+        If txtVal Is Nothing OrElse Not Double.TryParse(txtVal.Text, d) Then Return
+        _D = d
         _Ok = True
         Me.Close()
     End Sub
