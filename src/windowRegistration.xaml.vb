@@ -140,7 +140,9 @@ Partial Public Class windowRegistration
             For j = 1 To Len(Holder(i).ToString)
                 ' Asc maps each character through the system ANSI code page, one byte per
                 ' character.
-                TempBuffer(k) = CByte(Asc(Mid(Holder(i).ToString, j, 1)))
+                Dim code As Integer = Asc(Mid(Holder(i).ToString, j, 1))
+                If code < 0 OrElse code > 255 Then code = Asc("?")
+                TempBuffer(k) = CByte(code)
                 k = k + 1
             Next
         Next
@@ -149,10 +151,11 @@ Partial Public Class windowRegistration
     End Sub
 
     Private Sub windowRegistration_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
-        OkPressed = True
         ' Closing also runs after the Close in btnOK, so CombineData runs again and replaces _B
         ' with a fresh buffer.
-        CombineData()
+        If OkPressed Then
+            CombineData()
+        End If
     End Sub
 
 End Class
