@@ -392,8 +392,9 @@ Partial Public Class windowFixer2
             mLastPos = NewPos
 
         Catch ex As Exception
-            ' Any error during a move replaces both cameras with new ones. The near plane is
-            ' 0.00001, and the far plane comes from f.zFarValue, or is 10000 if reading it throws.
+            ' Any error during a move replaces both cameras with new ones, shown and recentred. The
+            ' near plane is 0.00001, and the far plane comes from f.zFarValue, or is 10000 if
+            ' reading it throws.
             MsgBox("Viewer error; Viewer will now reset:" & vbCrLf & ex.Message)
             FCam3D_Orth = New OrthographicCamera
             FCam3D_Pers = New PerspectiveCamera
@@ -408,6 +409,8 @@ Partial Public Class windowFixer2
             End Try
 
             FCam3D_Pers.FieldOfView = _cfg.FieldOfView
+            SetCamera()
+            SetCenter()
         End Try
     End Sub
 

@@ -23,6 +23,10 @@ Public Class windowScanPreview
     ''' Scan input, never changed after the constructor; every rounding starts from here.
     ''' </summary>
     Private _origPoints() As Media.Media3D.Point3D
+    ''' <summary>
+    ''' Unprocessed points, rounded or not, that every UpdateData sorts and fills from.
+    ''' </summary>
+    Private _basePoints() As Media.Media3D.Point3D
     Private _tris As List(Of Integer())
     ''' <summary>
     ''' Result for the caller, filled only by OK.
@@ -60,6 +64,7 @@ Public Class windowScanPreview
         ' Add any initialization after the InitializeComponent() call.
         'Initialize point data from what we send to the form.
         _points = Points.Clone
+        _basePoints = _points
         ' Point3D is a structure, so the cloned array holds independent copies and changes to
         ' _points never reach _origPoints.
         _origPoints = Points.Clone
@@ -78,8 +83,8 @@ Public Class windowScanPreview
             Preview_BackGroundFill.Opacity = 1
             PV3D.Opacity = 1
             PV3D_Triad.Opacity = 1
-            ' UpdateData feeds the current _points back through sorting and fill, so the flag
-            ' keeps each switch to the 3D view from reprocessing them.
+            ' UpdateData rebuilds _points from _basePoints through sorting and fill, so the flag
+            ' keeps each switch to the 3D view from redoing that work.
             If Not _dataUpdated Then
                 UpdateData()
             End If
@@ -109,7 +114,12 @@ Public Class windowScanPreview
             If _points IsNot Nothing Then
                 ' Rounding always starts from _origPoints, so repeated rounding does not compound.
                 ' List edits and the previous sort or fill are dropped.
-                _points = RoundDataValues(_origPoints)
+                If chkRoundVals.IsChecked Then
+                    _points = RoundDataValues(_origPoints)
+                Else
+                    _points = _origPoints.Clone
+                End If
+                _basePoints = _points
             End If
             If dispList?.IsChecked Then
                 ShowListData()
@@ -135,12 +145,14 @@ Public Class windowScanPreview
         End If
 
         'Get triangles and point data
-        Dim ComputeTris As Tuple(Of List(Of Integer()), Media.Media3D.Point3D()) = ComputeTriangles(_points, mode)
+        Dim ComputeTris As Tuple(Of List(Of Integer()), Media.Media3D.Point3D()) = ComputeTriangles(_basePoints, mode)
         ' _points and _tris must be replaced together, because the indices refer to the new point
-        ' order, which is sorted and, in plateau modes, enlarged and merged. Later runs start from
-        ' these processed points, not from _origPoints, unless a rounding input has reset them.
+        ' order, which is sorted and, in plateau modes, enlarged and merged. Later runs start again
+        ' from _basePoints, not from filled points; direct modes only sort, so their result becomes
+        ' the base and list edits on it are kept.
         _points = ComputeTris.Item2
         _tris = ComputeTris.Item1
+        If mode = DataMode.DirectX OrElse mode = DataMode.DirectY Then _basePoints = _points
 
         'If the data is being shown in list format, update this only when clicking the button.
         If disp3d.IsChecked Then
@@ -185,7 +197,7 @@ Public Class windowScanPreview
                 Dim updatePoint As Media3D.Point3D = Media3D.Point3D.Parse(updatedVal)
                 ' Only the working copy changes and _dataUpdated stays as it is, so existing
                 ' triangles keep their indices and use the new position. A later rounding change
-                ' rebuilds from _origPoints and drops the edit.
+                ' rebuilds from _origPoints and drops the edit, as does a rebuild after a plateau mode.
                 _points(CInt(lstViewitem.Tag)) = updatePoint
                 ShowListData()
             Catch ex As Exception
@@ -799,6 +811,7 @@ Public Class windowScanPreview
         Dim cntDraw As Integer = 0
         Dim nVect As System.Windows.Media.Media3D.Vector3D
         Dim V1, V2 As System.Windows.Media.Media3D.Vector3D
+        Dim vNormals(lent) As System.Windows.Media.Media3D.Vector3D
         For i = 0 To _tris.Count - 1
             'compute normal for triangle
             Dim _selected As Integer() = _tris(i)
@@ -807,14 +820,17 @@ Public Class windowScanPreview
             ' Corner order sets which side the normal faces, by the right-hand rule for corners 0,
             ' 1, 2.
             nVect = System.Windows.Media.Media3D.Vector3D.CrossProduct(V1, V2)
-            _mesh3d.Normals.Add(nVect)
-            _mesh3d.Normals.Add(nVect)
-            _mesh3d.Normals.Add(nVect)
+            vNormals(_selected(0)) = vNormals(_selected(0)) + nVect
+            vNormals(_selected(1)) = vNormals(_selected(1)) + nVect
+            vNormals(_selected(2)) = vNormals(_selected(2)) + nVect
 
             _mesh3d.TriangleIndices.Add(_selected(0))
             _mesh3d.TriangleIndices.Add(_selected(1))
             _mesh3d.TriangleIndices.Add(_selected(2))
 
+        Next
+        For i = 0 To lent
+            _mesh3d.Normals.Add(vNormals(i))
         Next
 
         Dim Model3DG As Media.Media3D.Model3D
@@ -1237,6 +1253,8 @@ Public Class windowScanPreview
                 PCam3D_Pers.NearPlaneDistance = 0.000000001 * 10000
                 PCam3D_Pers.FarPlaneDistance = 1000000000
                 PCam3D_Pers.FieldOfView = 75
+                SetCamera()
+                SetCenter()
             End Try
         End If
 
