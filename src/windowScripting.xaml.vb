@@ -126,11 +126,17 @@ Partial Public Class windowScripting
         Dim i As Integer
 
         ' Locations are scaled in place and the same array is handed to the event. _vertDict is
-        ' not rebuilt here, so its keys keep the positions from the last MacroVertices assignment.
+        ' refilled in place, so its keys match the scaled positions.
         For i = 0 To _verts.Length - 1
             _verts(i).Location.X *= _scale
             _verts(i).Location.Y *= _scale
             _verts(i).Location.Z *= _scale
+        Next
+
+        Dim scaledDict As Dictionary(Of Point3D, Integer) = GenerateVertDictionary()
+        _vertDict.Clear()
+        For Each entry As KeyValuePair(Of Point3D, Integer) In scaledDict
+            _vertDict.Add(entry.Key, entry.Value)
         Next
 
         RaiseEvent Macro_UpdateVertices(_verts)
@@ -215,15 +221,15 @@ Partial Public Class windowScripting
                 Case "km", "kilometer"
                     ConversionFactor /= 0.000001
                 Case "mil", "thou"
-                    ConversionFactor /= 0.0254
+                    ConversionFactor /= 39.37007874015748
                 Case "in", "inch", "inches"
-                    ConversionFactor /= 25.4
+                    ConversionFactor /= 0.03937007874015748
                 Case "ft", "foot", "feet"
-                    ConversionFactor /= 304.79999999999995
+                    ConversionFactor /= 0.0032808398950131237
                 Case "yd", "yard", "yards"
-                    ConversionFactor /= 914.4
+                    ConversionFactor /= 0.0010936132983377078
                 Case "mi", "mile", "miles"
-                    ConversionFactor /= 1609344.0
+                    ConversionFactor /= 6.21371192237334E-07
             End Select
 
             Select Case OutputUnitName.ToLower
@@ -242,7 +248,7 @@ Partial Public Class windowScripting
                 Case "km", "kilometer"
                     ConversionFactor *= 0.000001
                 Case "mil", "thou"
-                    ConversionFactor *= 0.0254
+                    ConversionFactor *= 39.37007874015748
                 Case "in", "inch", "inches"
                     ConversionFactor *= 0.03937007874015748
                 Case "ft", "foot", "feet"
@@ -291,9 +297,8 @@ Partial Public Class windowScripting
             tester.Language = "VBScript"
 
             Try
-                MsgBox("Test VBScript OK")
-                ' Chr(34) puts double quotes around the msgbox argument in the evaluated VBScript.
-                Dim result As Double = tester.Eval("msgbox(" + Chr(34) + "OK" + Chr(34) + ")")
+                ' A trivial expression is evaluated to confirm the engine works.
+                Dim result As Double = tester.Eval("1")
                 Return CBool(result)
             Catch ex As Exception
                 Throw ex
@@ -367,7 +372,9 @@ RegResult:
             bln = Nothing
             ' The macro result counts as success only when its text parses as "True". Any other
             ' value, or an exception from the script, returns False.
-            If Boolean.TryParse(scc.Eval(code), bln) = False Then bln = False
+            scc.AddCode(code)
+            Dim args() As Object = {Verts}
+            If Boolean.TryParse(scc.Run("myMacro", args), bln) = False Then bln = False
             TryRun = CType(bln, Boolean)
         Catch ex As Exception
             TryRun = False

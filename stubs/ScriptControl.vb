@@ -1,6 +1,6 @@
 ' Stand-in for the ScriptControl class of MSScriptControl (a COM script host), which can't be
 ' had here. It keeps its settings and the added objects, but there is no script engine behind
-' it: Eval raises an error, which the caller's own error path reports.
+' it: Eval and Run raise an error, which the caller's own error path reports.
 Namespace Global.MSScriptControl
     ''' <summary>Script host without an engine.</summary>
     Public Class ScriptControl
@@ -25,6 +25,19 @@ Namespace Global.MSScriptControl
 
         ''' <summary>Always fails: there is no script engine.</summary>
         Public Function Eval(Expression As String) As Object Implements IScriptControl.Eval
+            Throw New NotSupportedException("No " & Language & " script engine is available.")
+        End Function
+
+        ' The code added for Run to call into.
+        Private ReadOnly _code As New Text.StringBuilder
+
+        ''' <summary>Adds script code, such as procedure definitions.</summary>
+        Public Sub AddCode(Code As String)
+            _code.AppendLine(Code)
+        End Sub
+
+        ''' <summary>Always fails: there is no script engine.</summary>
+        Public Function Run(ProcedureName As String, ParamArray Parameters() As Object) As Object
             Throw New NotSupportedException("No " & Language & " script engine is available.")
         End Function
     End Class
