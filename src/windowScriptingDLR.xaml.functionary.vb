@@ -89,15 +89,15 @@ Partial Public Class windowScriptingDLR
                 Case "km", "kilometer"
                     scale /= 0.000001
                 Case "mil", "thou"
-                    scale /= 25.4 / 1000
+                    scale /= 1000 / 25.4
                 Case "in", "inch", "inches"
-                    scale /= 25.4
+                    scale /= 1 / 25.4
                 Case "ft", "foot", "feet"
-                    scale /= 12 * 25.4
+                    scale /= 1 / (12 * 25.4)
                 Case "yd", "yard", "yards"
-                    scale /= 36 * 25.4
+                    scale /= 1 / (36 * 25.4)
                 Case "mi", "mile", "miles"
-                    scale /= 1760 * 36 * 25.4
+                    scale /= 1 / (1760 * 36 * 25.4)
             End Select
             Select Case OutputUnitName.ToLower
                 Case "a", "angstrom"
@@ -115,7 +115,7 @@ Partial Public Class windowScriptingDLR
                 Case "km", "kilometer"
                     scale *= 0.000001
                 Case "mil", "thou"
-                    scale *= 25.4 / 1000
+                    scale *= 1000 / 25.4
                 Case "in", "inch", "inches"
                     scale *= 1 / 25.4
                 Case "ft", "foot", "feet"
