@@ -47,6 +47,9 @@ Public Class windowToolInflation
             _minEdgeDist = value
             ' Same label layout and _lang requirement as SetMinEdge.
             radSmallestDist.Content = _lang.Translate("Closest Proximity", " (") & Format(value, "0.000e0") & ") X " & _lang.Translate("Factor")
+            ' Callers set this after Show and on each body change, so a checked Closest Proximity
+            ' falls back to Value here once the distance is -1 or below.
+            If _minEdgeDist <= -1 AndAlso radSmallestDist.IsChecked = True Then Call radConstant_Click(Me, Nothing)
         End Set
     End Property
 
@@ -228,9 +231,14 @@ Public Class windowToolInflation
     ''' Each sub-option sits in its own GroupName, apart from the Mode group, so WPF does not keep a
     ''' parent and its children in step. Every click handler therefore sets all three Mode buttons,
     ''' all sub-options and all text boxes itself. Choosing Constant falls back to Closest Proximity
-    ''' with only txtClosest editable.
+    ''' with only txtClosest editable, or to Value when SetMinDist is -1 or below.
     ''' </summary>
     Private Sub radConstant_Click(sender As Object, e As RoutedEventArgs) Handles radConstant.Click
+
+        If _minEdgeDist <= -1 Then
+            Call radValue_Click(sender, e)
+            Exit Sub
+        End If
 
         radConstant.IsChecked = True
         radLocal.IsChecked = False
@@ -707,6 +715,7 @@ Public Class windowToolInflation
             LangEquiv.Equivalent(radUniformVector)
             LangEquiv.Equivalent(radValue)
             LangEquiv.Equivalent(radVector)
+            LangEquiv.Equivalent(radVectorToPlane)
 
             LangEquiv.Equivalent(Me)
             LangEquiv.Equivalent(btnApply)
