@@ -127,6 +127,7 @@ Class windowVertexZipping
                 Dim label As Controls.Label = TryCast(lb, Controls.Label)
                 If label IsNot Nothing Then
                     cnv.Children.Remove(label)
+                    Exit For
                 End If
             Next
             Dim trans As Media.ScaleTransform = TryCast(cnv.LayoutTransform, Media.ScaleTransform)
