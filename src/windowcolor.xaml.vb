@@ -123,7 +123,11 @@ Partial Public Class windowColor
                 End If
             Next
             '  alle vakjes zijn vol, kleur toevoegen op volgende manier
-            _CustomColors(nextBtn) = Color.FromArgb(CByte(txtA.Text), CByte(txtR.Text), CByte(txtG.Text), CByte(txtB.Text))
+            Try
+                _CustomColors(nextBtn) = Color.FromArgb(CByte(txtA.Text), CByte(txtR.Text), CByte(txtG.Text), CByte(txtB.Text))
+            Catch ex As Exception
+                Exit Sub
+            End Try
             SelectedCol = _CustomColors(nextBtn)
             nextBtn += 1
             If nextBtn = 8 Then
