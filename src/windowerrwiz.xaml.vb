@@ -150,17 +150,17 @@ Public Class windowErrWiz
     Private Sub BtnErrNext_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles BtnErrNext.Click
         ' Next and Previous move one step and then go through ItemsSelected, which still reads the
         ' live modifier keys.
-        If SelectedItem < ListErrs.Items.Count - 1 Then
-            SelectedItem += 1
-            ListErrs.SelectedIndex = SelectedItem
+        Dim pos As Integer = ListErrs.SelectedIndex
+        If pos < ListErrs.Items.Count - 1 AndAlso TypeOf ListErrs.Items(pos + 1) Is ListBoxItem Then
+            ListErrs.SelectedIndex = pos + 1
             ItemsSelected(ListErrs.SelectedItem, Nothing)
         End If
     End Sub
 
     Private Sub BtnErrPrev_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles BtnErrPrev.Click
-        If SelectedItem > 0 Then
-            SelectedItem -= 1
-            ListErrs.SelectedIndex = SelectedItem
+        Dim pos As Integer = ListErrs.SelectedIndex
+        If pos > 0 Then
+            ListErrs.SelectedIndex = pos - 1
             ItemsSelected(ListErrs.SelectedItem, Nothing)
         End If
     End Sub
@@ -183,7 +183,7 @@ Public Class windowErrWiz
             If SFile.ShowDialog Then
                 ' False overwrites an existing file; the dialog has already asked before
                 ' overwriting.
-                Dim tempFile As New StreamWriter(SFile.FileName, False)
+                Using tempFile As New StreamWriter(SFile.FileName, False)
                 tempFile.WriteLine("################## File Report #################################")
                 tempFile.WriteLine("## Application: " & AppInfo.AppName & " " & AppInfo.AppVer & " (" & AppInfo.AppBuild & ")")
                 tempFile.WriteLine("## By: " & System.Environment.UserName)
@@ -236,8 +236,10 @@ Public Class windowErrWiz
                 Next
 
                 tempFile.Close()
+                End Using
             End If
         Catch ex As Exception
+            MsgBox(_lang.Translate("Error Exporting Error Report", ". ") & ex.Message)
         End Try
     End Sub
 
@@ -527,9 +529,9 @@ Public Class windowErrWiz
         ' With several entries selected, Next stays enabled and Previous is disabled.
         If SelectedError = -1 Then
             BtnErrNext.IsEnabled = True : BtnErrPrev.IsEnabled = False
-        ElseIf SelectedItem >= ListErrs.Items.Count - 1 AndAlso ListErrs.Items.Count > 1 Then
+        ElseIf ListErrs.SelectedIndex >= ListErrs.Items.Count - 1 AndAlso ListErrs.Items.Count > 1 Then
             BtnErrNext.IsEnabled = False : BtnErrPrev.IsEnabled = True
-        ElseIf SelectedItem = 0 AndAlso ListErrs.Items.Count > 1 Then
+        ElseIf ListErrs.SelectedIndex = 0 AndAlso ListErrs.Items.Count > 1 Then
             BtnErrPrev.IsEnabled = False : BtnErrNext.IsEnabled = True
         ElseIf ListErrs.Items.Count = 1 Then
             BtnErrNext.IsEnabled = False : BtnErrPrev.IsEnabled = False
