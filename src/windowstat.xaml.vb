@@ -69,8 +69,7 @@ Public Class windowStat
       Return Me.cancelButton.ActualHeight
     End Get
     Set(ByVal value As Double)
-      Me.btnRowDef.Height = New GridLength(1, GridUnitType.Star)
-      Me.Height = 100
+      Me.cancelButton.Height = value
     End Set
   End Property
 
