@@ -1022,11 +1022,11 @@ Public Class onshapeManager
                     Case "meter"
                         lmmConverter = 0.001
                     Case "inch"
-                        lmmConverter = 25.400000000000001
+                        lmmConverter = 1.0# / 25.4
                     Case "foot"
-                        lmmConverter = 304.79999999999995
+                        lmmConverter = 1.0# / 304.8
                     Case "yard"
-                        lmmConverter = 914.39999999999986
+                        lmmConverter = 1.0# / 914.4
                     Case Else
                         lmmConverter = 1
                 End Select
@@ -1035,8 +1035,8 @@ Public Class onshapeManager
                 RParams.Add("angleTolerance", (System.Math.PI * AppCFG.Onshape.AngleTolerance / 180.00).ToString)
                 ' The stored value is divided by 1000, e.g. 0.5 is sent as 0.0005.
                 RParams.Add("chordTolerance", (AppCFG.Onshape.ChordTolerance / 1000.0).ToString)
-                ' Widths are scaled by lmmConverter, e.g. a width of 2 with work unit "inch" is
-                ' sent as 50.8.
+                ' Widths are converted from millimeters by lmmConverter, e.g. a width of 2 with work
+                ' unit "inch" is sent as about 0.0787.
                 RParams.Add("maxFacetWidth", (AppCFG.Onshape.MaxFacetWidth * lmmConverter).ToString)
                 RParams.Add("minFacetWidth", (AppCFG.Onshape.MinFacetWidth * lmmConverter).ToString)
                 RParams.Add("mode", "binary")

@@ -453,8 +453,13 @@ Class onshape
             wndPrg.Close()
         End If
         ' A non-Nothing result is adopted as _docs. Nothing makes GetData fetch everything again,
-        ' synchronously, on the UI thread.
-        GetData(e.Result)
+        ' synchronously, on the UI thread. A failed worker leaves an empty document list.
+        If e.Error Is Nothing Then
+            GetData(e.Result)
+        Else
+            MsgBox("Error getting Document data. Please report issue: " + e.Error.Message)
+            GetData(New Dictionary(Of String, Document))
+        End If
         If Not bgTimer Is Nothing Then
             bgTimer.Stop()
             bgTimer = Nothing
@@ -1348,6 +1353,7 @@ Class onshape
             _allowListUpdate = True
 
         Catch ex As Exception
+            _allowListUpdate = True
             MsgBox("Error: " + ex.Message + vbCrLf + "Please report to " + AppInfo.SupportEmail)
         End Try
 
@@ -1388,9 +1394,10 @@ Class onshape
                 ' name to start with. If we are selecting a new document and this is a save, then
                 ' set the filename control to the name of the selected element
 
-                If _selExt <> "*" AndAlso _selExt <> "" Then
-                    ' Strips the previous selection's extension plus its dot, e.g. "part.stl" with
-                    ' _selExt "stl" gives "part". The name is taken to end with that extension.
+                _selExt = doc.Extension.ToLower
+                If _selExt <> "*" AndAlso _selExt <> "" AndAlso nme.ToLower.EndsWith("." & _selExt) Then
+                    ' Strips the selected document's extension plus its dot, e.g. "part.stl" with
+                    ' _selExt "stl" gives "part". Other names go through the dot rule below.
                     txtOnshapeFileName.Text = Mid(nme, 1, Len(nme) - Len(_selExt) - 1)
                 Else
 
@@ -1416,9 +1423,6 @@ Class onshape
                 ' OK_Click reads the selection from this tag, so it must be the name-column
                 ' dictionary.
                 txtOnshapeFileName.Tag = tagdict
-                ' _selExt is set after the file name is derived, so the name above is trimmed with
-                ' the previous selection's extension.
-                _selExt = doc.Extension.ToLower
             End If
 
 
@@ -1715,6 +1719,7 @@ Class onshape
         Catch ex As Exception
             MsgBox("Error: " + ex.Message + vbCrLf + "Please report to " + AppInfo.SupportEmail)
             _dataAvailable = False
+            resetOKButton()
         End Try
 
 
@@ -1826,9 +1831,9 @@ Class onshape
         ' Model data defaults to PartStudio unit system at time of creation
         ' re. workspace default settings. i.e. font size, Decimal places, type of Unit
         Dim unitMult As Double = 1.0
-        ' unitMult scales the configured facet widths: "inch" gives 25.4, "foot" 304.8 and "yard"
-        ' 914.4. A width of 2 with "inch" is therefore sent as 50.8, and unknown unit names keep
-        ' 1.0.
+        ' unitMult converts the configured facet widths from millimeters: "inch" divides by 25.4,
+        ' "foot" by 304.8 and "yard" by 914.4. A width of 2 with "inch" is therefore sent as about
+        ' 0.0787, and unknown unit names keep 1.0.
         Select Case AppCFG.Main.WorkUnitName.ToLower()
             Case "millimeter"
                 unitMult = 1.0
@@ -1837,11 +1842,11 @@ Class onshape
             Case "meter"
                 unitMult = 0.001
             Case "inch"
-                unitMult = 25.4
+                unitMult = 1.0 / 25.4
             Case "foot"
-                unitMult = 25.4 * 12
+                unitMult = 1.0 / (25.4 * 12)
             Case "yard"
-                unitMult = 25.4 * 12 * 3
+                unitMult = 1.0 / (25.4 * 12 * 3)
             Case Else
                 ' Do nothing
                 unitMult = 1.0
