@@ -170,13 +170,14 @@ Public Class wndProgress
                     chunk.Add(Datas(i))
                     maxWriteTotal += 1
                 Next
-                If bytesToChunk > 0 Then
+                If chunk.Count > 0 Then
                     chunks.Add(chunk.ToArray)
                 End If
                 bytesToChunk = 0
                 Dim totalBytes As Int32 = Datas.Length
                 ' The compressed length is unknown, so ContentLength is left unset; leaveOpen True
                 ' lets closing gzipStream finish the compressed data without closing req.
+                Try
                 If useGZIP Then
                     req = Request.GetRequestStream
                     req.ReadTimeout = Int32.MaxValue
@@ -218,6 +219,10 @@ Public Class wndProgress
                     req.Flush()
                     req.Close()
                 End If
+                Catch
+                    Request.Abort()
+                    Throw
+                End Try
 
             End If
         End If
