@@ -369,8 +369,12 @@ Partial Public Class f
             ' get values for the line
             AssociatedFeatures = Edges(EdgeIndex).AssocFeats.ToArray
             ' The pair −1, −1 matches no feature index, so the own-feature skip below never fires
-            ' for such an edge.
-            If AssociatedFeatures Is Nothing Then AssociatedFeatures = {-1, -1}
+            ' for such an edge. A list of one is padded with −1.
+            If AssociatedFeatures Is Nothing OrElse AssociatedFeatures.Length = 0 Then
+                AssociatedFeatures = {-1, -1}
+            ElseIf AssociatedFeatures.Length = 1 Then
+                AssociatedFeatures = {AssociatedFeatures(0), -1}
+            End If
             AssociatedBody = Edges(EdgeIndex).AssocBody
             If AssociatedBody >= Bodies.Length Then Continue For
             ' Only edges flagged UseEdge on bodies whose representation is "FULL" are tested.

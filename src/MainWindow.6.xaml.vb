@@ -304,7 +304,11 @@ Partial Public Class f
             For p = 0 To Edges.Length - 1
                 Dim body As Integer = Edges(p).AssocBody
                 Dim featNumbers() As Integer = Edges(p).AssocFeats.ToArray
-                If featNumbers Is Nothing Then featNumbers = New Integer() {-1, -1} 'This one was already added so ignore
+                If featNumbers Is Nothing OrElse featNumbers.Length = 0 Then
+                    featNumbers = New Integer() {-1, -1} 'This one was already added so ignore
+                ElseIf featNumbers.Length = 1 Then
+                    featNumbers = New Integer() {featNumbers(0), -1}
+                End If
 
                 If Not featNumbers(0) = -1 Then
                     With Bodies(body).Feature(featNumbers(0))

@@ -501,8 +501,13 @@ Partial Public Class f
                 If Pi.abort Then Exit For
 
                 FeatEdge = Edges(J).AssocFeats.ToArray
-                ' -1 never matches a facet index, so no facet is skipped as the edge's own.
-                If FeatEdge Is Nothing Then FeatEdge = New Integer() {-1, -1}
+                ' -1 never matches a facet index, so no facet is skipped as the edge's own. A list
+                ' of one is padded with -1.
+                If FeatEdge Is Nothing OrElse FeatEdge.Length = 0 Then
+                    FeatEdge = New Integer() {-1, -1}
+                ElseIf FeatEdge.Length = 1 Then
+                    FeatEdge = New Integer() {FeatEdge(0), -1}
+                End If
                 BodyNum = Edges(J).AssocBody
 
 

@@ -182,12 +182,14 @@ Partial Public Class f
             If stopProgressUpdate = True Then
                 Exit For
             End If
-            ' Ints1(1) is read below, so an edge with associated facets must list at least two.
+            ' Ints1(1) is read below, so a shorter list is padded with -1.
             ' Only its first two facets are excluded from the check.
             Ints1 = Edges(EdgeID).AssocFeats.ToArray
 
-            If Ints1 Is Nothing Then
+            If Ints1 Is Nothing OrElse Ints1.Length = 0 Then
                 Ints1 = {-1, -1} 'This will ensure that edges with no associated facets can still get checked.
+            ElseIf Ints1.Length = 1 Then
+                Ints1 = {Ints1(0), -1}
             End If
             B1 = Edges(EdgeID).AssocBody
             ' Edges whose AssocBody is not below Bodies.Length are skipped.
@@ -556,7 +558,7 @@ VertOnEdge:
                                                 ' third, with -1 marking a mismatch.
                                                 If dist > 0 AndAlso dist < 1 Then
                                                     If ByX Then
-                                                        If vectorEdge.Y <> 0 Then
+                                                        If u.Y <> 0 Then
                                                             tP = (P1.Y + dist * vectorEdge.Y - P0.Y) / u.Y
                                                             If P0.Z + tP * u.Z <> P1.Z + dist * vectorEdge.Z Then
                                                                 tP = -1
@@ -568,7 +570,7 @@ VertOnEdge:
                                                             End If
                                                         End If
                                                     ElseIf ByY Then
-                                                        If vectorEdge.X <> 0 Then
+                                                        If u.X <> 0 Then
                                                             tP = (P1.X + dist * vectorEdge.X - P0.X) / u.X
                                                             If P0.Z + tP * u.Z <> P1.Z + dist * vectorEdge.Z Then
                                                                 tP = -1
@@ -580,7 +582,7 @@ VertOnEdge:
                                                             End If
                                                         End If
                                                     ElseIf ByZ Then
-                                                        If vectorEdge.X <> 0 Then
+                                                        If u.X <> 0 Then
                                                             tP = (P1.X + dist * vectorEdge.X - P0.X) / u.X
                                                             If P0.Y + tP * u.Y <> P1.Y + dist * vectorEdge.Y Then
                                                                 tP = -1
