@@ -142,10 +142,11 @@ Partial Public Class f
                 Next
 
                 sw.Write("part" & Space(75) & CRLF)
-                ' The four characters 1, 0, 0, 0 are the part number 1 as a little-endian 32-bit
-                ' integer. The body name follows, padded to an 80-byte record. A name longer than
+                ' The four characters are the part number i + 1 as a 32-bit integer. The body name
+                ' follows, padded to an 80-byte record. A name longer than
                 ' 79 characters makes Space throw.
-                sw.Write(ChrW(1) & ChrW(0) & ChrW(0) & ChrW(0) & VolMeshNames(i) & Space(79 - Len(VolMeshNames(i))) & CRLF)
+                Dim PartBytes As Byte() = CharsFromInt(i + 1)
+                sw.Write(Chr(PartBytes(0)) & Chr(PartBytes(1)) & Chr(PartBytes(2)) & Chr(PartBytes(3)) & VolMeshNames(i) & Space(79 - Len(VolMeshNames(i))) & CRLF)
                 sw.Write("coordinates" & Space(68) & CRLF)
                 Dim TmpBytes As Byte() = CharsFromInt(GeoVerts.Length)
                 For j = 0 To 3
@@ -215,7 +216,7 @@ Partial Public Class f
                 For j = 0 To TypeResults.Count - 1
                     For n = 0 To ElementTypes.Length - 1
                         If GeoTypes(n) = CInt(TypeResults(k)) Then
-                            If NumTypeResults.Contains(ElementTypes(n)) = False Then
+                            If NumTypeResults.Count = k Then
                                 NumTypeResults.Add(ElementTypes(n))
                                 k += 1
                                 If k >= TypeResults.Count Then Exit For
@@ -395,7 +396,8 @@ Partial Public Class f
 
 
                 sw.Write("part" & Space(75) & CRLF)
-                sw.Write(ChrW(1) & ChrW(0) & ChrW(0) & ChrW(0) & VolMeshNames(i) & Space(79 - Len(VolMeshNames(i))) & CRLF)
+                Dim PartBytes As Byte() = CharsFromInt(i + 1)
+                sw.Write(Chr(PartBytes(0)) & Chr(PartBytes(1)) & Chr(PartBytes(2)) & Chr(PartBytes(3)) & VolMeshNames(i) & Space(79 - Len(VolMeshNames(i))) & CRLF)
                 sw.Write("coordinates" & Space(68) & CRLF)
                 Dim TmpBytes As Byte() = CharsFromInt(GeoVerts.Length)
                 For j = 0 To 3
@@ -454,12 +456,15 @@ Partial Public Class f
                 Next
                 'Put sections into proper order
                 k = 0
-                For j = 0 To ElementTypes.Length - 1
-                    If GeoTypes(j) = CInt(TypeResults(k)) Then
-                        NumTypeResults.Add(ElementTypes(j))
-                        k += 1
-                        If k >= TypeResults.Count Then Exit For
-                    End If
+                For n = 0 To TypeResults.Count - 1
+                    For j = 0 To ElementTypes.Length - 1
+                        If GeoTypes(j) = CInt(TypeResults(k)) Then
+                            NumTypeResults.Add(ElementTypes(j))
+                            k += 1
+                            If k >= TypeResults.Count Then Exit For
+                        End If
+                    Next
+                    If k >= TypeResults.Count Then Exit For
                 Next
 
                 If AppSettings.isTimeExpired Then
