@@ -216,11 +216,9 @@ Partial Public Class f
                 For j = 0 To TypeResults.Count - 1
                     For n = 0 To ElementTypes.Length - 1
                         If GeoTypes(n) = CInt(TypeResults(k)) Then
-                            If NumTypeResults.Count = k Then
-                                NumTypeResults.Add(ElementTypes(n))
-                                k += 1
-                                If k >= TypeResults.Count Then Exit For
-                            End If
+                            NumTypeResults.Add(ElementTypes(n))
+                            k += 1
+                            If k >= TypeResults.Count Then Exit For
                         End If
                     Next
                     If k >= TypeResults.Count Then Exit For
