@@ -1,5 +1,0 @@
-Partial Public Class f
-    Inherits System.Windows.Window
-
-
-End Class

@@ -1,6 +1,0 @@
-Imports WF = System.Windows.Forms
-
-Partial Public Class f
-    Inherits System.Windows.Window
-
-End Class
