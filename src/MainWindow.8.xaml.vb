@@ -723,8 +723,7 @@ Partial Public Class f
     End Function
 
     Private Function CheckErrorHTML(ByVal Location As Object) As String
-        Dim Temp As String = ""
-        Return Temp
+        Return ""
     End Function
 
 

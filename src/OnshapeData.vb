@@ -1558,8 +1558,7 @@ Public Class OnshapeData
             Dim wcl As New System.Net.WebClient()
             wcl.Headers.Add("Authorization: Bearer " + _token)
             Dim s1 = GETMessageHeaders(Params)
-            Dim sr = wcl.DownloadString(SERVER_PATH + API_Folder + s1)
-            Return sr
+            Return wcl.DownloadString(SERVER_PATH + API_Folder + s1)
         End Function
 
         Private Function GetRequestData(API_Folder As String) As String

@@ -288,8 +288,7 @@ Public Class VolumeMath
             If lum Is Nothing Then Return 0
             ExtractLower(lum)
             ExtractUpper(lum)
-            Dim result As Double = MatrixDeterminant(_matrix)
-            Return result
+            Return MatrixDeterminant(_matrix)
 
         End Function
 

@@ -207,15 +207,13 @@ Public Class commandLine
 
     Public Function ReadKey() As String
         ' Keys with no character, such as arrows, give a one-character string holding Chr(0).
-        Dim ck As String = Console.ReadKey.KeyChar
-        Return ck
+        Return Console.ReadKey.KeyChar
     End Function
 
     Public Function ReadKey(ByVal ShowKey As Boolean) As String
         ' ReadKey's argument means intercept, so it is inverted to show the key when ShowKey
         ' is True.
-        Dim ck As String = Console.ReadKey(Not ShowKey).KeyChar
-        Return ck
+        Return Console.ReadKey(Not ShowKey).KeyChar
     End Function
 
     Public Function ReadKey(ByRef Modifiers As ConsoleModifiers) As String

@@ -95,7 +95,7 @@ Partial Public Class f
                 ' 8 style entities per body, and the manifolds come after those. With 3 bodies in
                 ' millimetres the ids are 61, 62 and 63. In inch or foot mode the length unit
                 ' takes 4 extra entities, so every later id shifts by 4.
-                ManifoldHash(k) = 37 + (Elements * CInt(8)) + k + LengthFactor
+                ManifoldHash(k) = 37 + (Elements * 8) + k + LengthFactor
                 k += 1
             End If
         Next

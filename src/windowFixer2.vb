@@ -259,7 +259,7 @@ Partial Public Class windowFixer2
 
                         ' The roll axis is the camera's local Z carried into world space by its
                         ' current transform. It replaces the axis derived above.
-                        mAxis = FCam3D.Transform.Transform(New Vector3D(Convert.ToDouble(0), Convert.ToDouble(0), Convert.ToDouble(1)))
+                        mAxis = FCam3D.Transform.Transform(New Vector3D(0, 0, 1))
 
                         If bClockWise = True Then
                             Dim myAxisRotation As New Media3D.QuaternionRotation3D(New Media3D.Quaternion(mAxis, deltaHyp * 180 / Math.PI))
