@@ -38,7 +38,7 @@ Partial Public Class f
         statWindow = New windowStat(LANG, CBool(Me.Opacity))
         _statWindow = statWindow
         ' Each call advances the progress bar and reads its cancel flag into stopProgressUpdate.
-        Dim upd As New Action(Sub() statWindow.IncrementValue(stopProgressUpdate)), upddd As Action = upd
+        Dim updateProgress As New Action(Sub() statWindow.IncrementValue(stopProgressUpdate))
         TotalOps = 0
         For B1 = 0 To Bodies.Length - 1
             TotalOps += Bodies(B1).Feature.Length
@@ -157,7 +157,7 @@ Partial Public Class f
                     ' Invoking at Background priority lets dispatcher work queued at higher
                     ' priority, such as layout and rendering of the progress window, run before
                     ' the delegate. Doing this only every 100 operations keeps the cost small.
-                    Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, upddd)
+                    Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, updateProgress)
                 End If
 
                 If stopProgressUpdate = True Then
@@ -176,7 +176,7 @@ Partial Public Class f
 #Region "Update Progress Indicator"
             opCount += 1
             If opCount Mod 100 = 0 Then
-                Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, upd)
+                Application.Current.Dispatcher.Invoke(DispatcherPriority.Background, updateProgress)
             End If
 #End Region
             If stopProgressUpdate = True Then

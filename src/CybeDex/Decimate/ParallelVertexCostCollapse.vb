@@ -331,7 +331,7 @@ Public Class ParallelVertexCostCollapse
         Dim oppositeVerts As List(Of Integer)
         Dim assocFacets As List(Of Integer)
         Dim EdgeDuplications As Dictionary(Of Integer, Integer)
-        Dim xxx As List(Of Integer)
+        Dim tetraEdges As List(Of Integer)
         Dim deleteEdges As Dictionary(Of Integer, Integer)
         Dim assocFacets2 As List(Of Integer)
         Dim collapseFacets As List(Of Integer)
@@ -454,7 +454,7 @@ Public Class ParallelVertexCostCollapse
 
         ' Fix the local variables so that if a tetrahedron (island) edge collapse is occuring
         ' that all references get changed properly.
-        xxx = UpdateTetraCollapseItems(holeVerts, oppositeVerts, assocFacets, EdgeDuplications, oldCollapse,
+        tetraEdges = UpdateTetraCollapseItems(holeVerts, oppositeVerts, assocFacets, EdgeDuplications, oldCollapse,
             MoveVertex, TargetVertex)
 
 
@@ -470,14 +470,14 @@ Public Class ParallelVertexCostCollapse
         ' At this point, we can proceed to updating the model, facets, edges, vertices,
         ' vertex-facets references, and vertex-edge references.
 
-        oldAttachedEdges = ExcludeCollapsedEdgeFromAssociatedEdges(oldAttachedEdges, EdgeDuplications, xxx)
+        oldAttachedEdges = ExcludeCollapsedEdgeFromAssociatedEdges(oldAttachedEdges, EdgeDuplications, tetraEdges)
         collapseFacets = Nothing
 
         RemoveFacetsFromOpposingVertices(oppositeVerts, assocFacets)
-        RemoveEdgesFromOpposingVertices(oppositeVerts, EdgeDuplications, xxx)
+        RemoveEdgesFromOpposingVertices(oppositeVerts, EdgeDuplications, tetraEdges)
 
         CombineFacetUseInTarget(TargetVertex, MoveVertex, assocFacets, collapseFacets)
-        CombineEdgeUseInTarget(TargetVertex, MoveVertex, oldCollapse, EdgeDuplications, xxx)
+        CombineEdgeUseInTarget(TargetVertex, MoveVertex, oldCollapse, EdgeDuplications, tetraEdges)
 
 
         ' Replace move vertex references in all facets and update target.
