@@ -267,7 +267,7 @@ Public Module modMeshClasses
             ReDim EdgeFlip(2)
             ReDim EdgeUse(2)
             ReDim IsHoleEdge(2)
-            Type = 3
+            Type = FeatureType.Triangle
             ReDim VertexPoints(2)
         End Sub
 
@@ -787,29 +787,29 @@ Public Module modMeshClasses
         ''' </summary>
         Shared Function GetTypeName(ByVal Element As Elements) As String
             Select Case Element.Type
-                Case 23
+                Case modMeshClasses.Elements.eType.Tri3
                     Return "TRI3"
-                Case 26
+                Case modMeshClasses.Elements.eType.Tri6
                     Return "TRI6"
-                Case 24
+                Case modMeshClasses.Elements.eType.Quad4
                     Return "QUAD4"
-                Case 28
+                Case modMeshClasses.Elements.eType.Quad8
                     Return "QUAD8"
-                Case 34
+                Case modMeshClasses.Elements.eType.Tetra4
                     Return "TETRA4"
-                Case 310
+                Case modMeshClasses.Elements.eType.Tetra10
                     Return "TETRA10"
-                Case 35
+                Case modMeshClasses.Elements.eType.Pyramid5
                     Return "PYRA5"
-                Case 313
+                Case modMeshClasses.Elements.eType.Pyramid13
                     Return "PYRA13"
-                Case 36
+                Case modMeshClasses.Elements.eType.Wedge6
                     Return "PENTA6"
-                Case 315
+                Case modMeshClasses.Elements.eType.Wedge15
                     Return "PENTA15"
-                Case 38
+                Case modMeshClasses.Elements.eType.Hex8
                     Return "HEXA8"
-                Case 320
+                Case modMeshClasses.Elements.eType.Hex20
                     Return "HEXA20"
                 Case Else
                     Return "N/A"
@@ -1062,7 +1062,7 @@ Public Module modMeshClasses
                     Dim id As Integer = el.ID
                     If el.VIndices IsNot Nothing Then
                         Select Case el.Type
-                            Case 23 'three node triangle
+                            Case modMeshClasses.Elements.eType.Tri3 'three node triangle
                                 ' Surface elements take part only when IncludeSurfaces is set. A
                                 ' surface triangle then shares its key with the face of the volume
                                 ' element beneath it. That face gets a second owner and moves to
@@ -1070,19 +1070,19 @@ Public Module modMeshClasses
                                 If Not _inclSurf Then GoTo next_i
                                 Dim Face() As Integer = {el.VIndices(0), el.VIndices(1), el.VIndices(2)}
                                 PlaceMeshFaceDictionary(Face, id)
-                            Case 26 'six node triangle
+                            Case modMeshClasses.Elements.eType.Tri6 'six node triangle
                                 If Not _inclSurf Then GoTo next_i
                                 Dim Face() As Integer = {el.VIndices(0), el.VIndices(1), el.VIndices(2)}
                                 PlaceMeshFaceDictionary(Face, id)
-                            Case 24 'four node quadrilateral
+                            Case modMeshClasses.Elements.eType.Quad4 'four node quadrilateral
                                 If Not _inclSurf Then GoTo next_i
                                 Dim Face() As Integer = {el.VIndices(0), el.VIndices(1), el.VIndices(2), el.VIndices(3)}
                                 PlaceMeshFaceDictionary(Face, id)
-                            Case 28 'eight node quadrilateral
+                            Case modMeshClasses.Elements.eType.Quad8 'eight node quadrilateral
                                 If Not _inclSurf Then GoTo next_i
                                 Dim Face() As Integer = {el.VIndices(0), el.VIndices(1), el.VIndices(2), el.VIndices(3)}
                                 PlaceMeshFaceDictionary(Face, id)
-                            Case 34 '4-node Tetrahedral 
+                            Case modMeshClasses.Elements.eType.Tetra4 '4-node Tetrahedral 
                                 Dim Face1() As Integer = {el.VIndices(0), el.VIndices(2), el.VIndices(1)}
                                 PlaceMeshFaceDictionary(Face1, id)
                                 Face1 = {el.VIndices(0), el.VIndices(1), el.VIndices(3)}
@@ -1094,7 +1094,7 @@ Public Module modMeshClasses
                             ' Only VIndices 0 to 3 are read, so a 310 element gives the same four
                             ' faces as a 34 and its extra nodes are ignored. The other
                             ' higher-order cases below follow the same rule.
-                            Case 310 '10-Node Tetrahedral
+                            Case modMeshClasses.Elements.eType.Tetra10 '10-Node Tetrahedral
                                 Dim Face1() As Integer = {el.VIndices(0), el.VIndices(2), el.VIndices(1)}
                                 PlaceMeshFaceDictionary(Face1, id)
                                 Face1 = {el.VIndices(0), el.VIndices(1), el.VIndices(3)}
@@ -1103,7 +1103,7 @@ Public Module modMeshClasses
                                 PlaceMeshFaceDictionary(Face1, id)
                                 Face1 = {el.VIndices(0), el.VIndices(3), el.VIndices(2)}
                                 PlaceMeshFaceDictionary(Face1, id)
-                            Case 35, 313 'Pyramid: Five Vertices
+                            Case modMeshClasses.Elements.eType.Pyramid5, modMeshClasses.Elements.eType.Pyramid13 'Pyramid: Five Vertices
                                 Dim Face1() As Integer = {el.VIndices(0), el.VIndices(1), el.VIndices(4)}
                                 PlaceMeshFaceDictionary(Face1, id)
                                 Face1 = {el.VIndices(1), el.VIndices(2), el.VIndices(4)}
@@ -1114,7 +1114,7 @@ Public Module modMeshClasses
                                 PlaceMeshFaceDictionary(Face1, id)
                                 Face1 = {el.VIndices(0), el.VIndices(3), el.VIndices(2), el.VIndices(1)}
                                 PlaceMeshFaceDictionary(Face1, id)
-                            Case 36, 315 'Wedge: 6 Vertices
+                            Case modMeshClasses.Elements.eType.Wedge6, modMeshClasses.Elements.eType.Wedge15 'Wedge: 6 Vertices
                                 Dim Face1() As Integer = {el.VIndices(0), el.VIndices(1), el.VIndices(4), el.VIndices(3)}
                                 PlaceMeshFaceDictionary(Face1, id)
                                 Face1 = {el.VIndices(1), el.VIndices(2), el.VIndices(5), el.VIndices(4)}
@@ -1125,7 +1125,7 @@ Public Module modMeshClasses
                                 PlaceMeshFaceDictionary(Face1, id)
                                 Face1 = {el.VIndices(0), el.VIndices(2), el.VIndices(1)}
                                 PlaceMeshFaceDictionary(Face1, id)
-                            Case 38, 320 'Hexahedral 8 Vertices
+                            Case modMeshClasses.Elements.eType.Hex8, modMeshClasses.Elements.eType.Hex20 'Hexahedral 8 Vertices
                                 Dim Face1() As Integer = {el.VIndices(0), el.VIndices(1), el.VIndices(5), el.VIndices(4)}
                                 PlaceMeshFaceDictionary(Face1, id)
                                 Face1 = {el.VIndices(1), el.VIndices(2), el.VIndices(6), el.VIndices(5)}
@@ -1725,7 +1725,7 @@ next_i:
         ''' </summary>
         Private Sub SetFaceData(ByVal Type As Integer, ByVal VIndices() As Integer, ByVal Index As Integer, ByVal FaceNum As Integer, ByVal SourceElement As Integer, ByVal NeighborElement As Integer)
             Select Case Type
-                Case 34
+                Case modMeshClasses.Elements.eType.Tetra4
                     _mf4(Index) = -1
                     Select Case FaceNum
                         Case 0
@@ -1746,7 +1746,7 @@ next_i:
                             _mf3(Index) = VIndices(1)
                     End Select
 
-                Case 35
+                Case modMeshClasses.Elements.eType.Pyramid5
                     Select Case FaceNum
                         Case 0
                             _mf1(Index) = VIndices(0)
@@ -1775,7 +1775,7 @@ next_i:
                             _mf4(Index) = VIndices(1)
                     End Select
 
-                Case 36
+                Case modMeshClasses.Elements.eType.Wedge6
                     Select Case FaceNum
                         Case 0
                             _mf1(Index) = VIndices(0)
@@ -1803,7 +1803,7 @@ next_i:
                             _mf3(Index) = VIndices(1)
                             _mf4(Index) = -1
                     End Select
-                Case 38
+                Case modMeshClasses.Elements.eType.Hex8
                     Select Case FaceNum
                         Case 0
                             _mf1(Index) = VIndices(0)
@@ -1851,7 +1851,7 @@ next_i:
 
             'Set the element data of the external element.
             Select Case Type
-                Case 34
+                Case modMeshClasses.Elements.eType.Tetra4
                     If Neighbor(0) = -1 Then
                         _mfE1.Add(VIndices(0))
                         _mfE2.Add(VIndices(1))
@@ -1885,7 +1885,7 @@ next_i:
                         _mfE6.Add(-1)
                     End If
 
-                Case 35
+                Case modMeshClasses.Elements.eType.Pyramid5
                     If Neighbor(0) = -1 Then
                         _mfE1.Add(VIndices(0))
                         _mfE2.Add(VIndices(1))
@@ -1926,7 +1926,7 @@ next_i:
                         _mfE5.Add(e)
                         _mfE6.Add(-1)
                     End If
-                Case 36
+                Case modMeshClasses.Elements.eType.Wedge6
                     If Neighbor(0) = -1 Then
                         _mfE1.Add(VIndices(0))
                         _mfE2.Add(VIndices(1))
@@ -1967,7 +1967,7 @@ next_i:
                         _mfE5.Add(e)
                         _mfE6.Add(-1)
                     End If
-                Case 38
+                Case modMeshClasses.Elements.eType.Hex8
                     If Neighbor(0) = -1 Then
                         _mfE1.Add(VIndices(0))
                         _mfE2.Add(VIndices(1))
@@ -2124,19 +2124,19 @@ next_i:
                 Dim el As Elements = _elements(i)
                 If el.VIndices IsNot Nothing Then
                     Select Case el.Type
-                        Case 34 '4-node Tetrahedral 
+                        Case modMeshClasses.Elements.eType.Tetra4 '4-node Tetrahedral 
                             el.Neighbor = {-1, -1, -1, -1}
                             el.FaceUse = New Boolean(3) {}
-                        Case 35 'Pyramid: Five Vertices
+                        Case modMeshClasses.Elements.eType.Pyramid5 'Pyramid: Five Vertices
                             el.Neighbor = {-1, -1, -1, -1, -1}
                             el.FaceUse = New Boolean(4) {}
-                        Case 36 'Wedge: 6 Vertices
+                        Case modMeshClasses.Elements.eType.Wedge6 'Wedge: 6 Vertices
                             el.Neighbor = {-1, -1, -1, -1, -1}
                             el.FaceUse = New Boolean(4) {}
-                        Case 38 'Hexahedral 8 Vertices
+                        Case modMeshClasses.Elements.eType.Hex8 'Hexahedral 8 Vertices
                             el.Neighbor = {-1, -1, -1, -1, -1, -1}
                             el.FaceUse = New Boolean(5) {}
-                        Case 23, 24, 26, 28, 310, 313, 315, 320
+                        Case modMeshClasses.Elements.eType.Tri3, modMeshClasses.Elements.eType.Quad4, modMeshClasses.Elements.eType.Tri6, modMeshClasses.Elements.eType.Quad8, modMeshClasses.Elements.eType.Tetra10, modMeshClasses.Elements.eType.Pyramid13, modMeshClasses.Elements.eType.Wedge15, modMeshClasses.Elements.eType.Hex20
 
                         Case Else
                             MsgBox("Unknown Element encountered: EL " & i & ", Type=" & el.Type)
@@ -2214,7 +2214,7 @@ next_i:
                         Select Case el.Type
                             'Only applicable to four noded elements
                             'Note that positive values are reserved for elements neighbors
-                            Case 34 '4-node Tetrahedral 
+                            Case modMeshClasses.Elements.eType.Tetra4 '4-node Tetrahedral 
                                 ' Slot k here defines face k for SetFaceData and SetExtFaceData as
                                 ' well. Example: slot 0 of a tetrahedron is vertices 0, 1 and 3 in
                                 ' all three places. If the order changes in one place and not the
@@ -2224,14 +2224,14 @@ next_i:
                                 el.Neighbor(2) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy2, vUsedBy3, vUsedBy0}, e)
                                 el.Neighbor(3) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy0, vUsedBy2, vUsedBy1}, e)
 
-                            Case 35 'Pyramid: Five Vertices
+                            Case modMeshClasses.Elements.eType.Pyramid5 'Pyramid: Five Vertices
                                 vUsedBy4 = New List(Of Integer)(CType(_verts(el.VIndices(4) - 1).UsedBy, List(Of Integer)))
                                 el.Neighbor(0) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy0, vUsedBy1, vUsedBy4}, e)
                                 el.Neighbor(1) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy1, vUsedBy2, vUsedBy4}, e)
                                 el.Neighbor(2) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy2, vUsedBy3, vUsedBy4}, e)
                                 el.Neighbor(3) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy0, vUsedBy4, vUsedBy3}, e)
                                 el.Neighbor(4) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy0, vUsedBy3, vUsedBy2, vUsedBy1}, e)
-                            Case 36 'Wedge: 6 Vertices
+                            Case modMeshClasses.Elements.eType.Wedge6 'Wedge: 6 Vertices
                                 vUsedBy4 = New List(Of Integer)(CType(_verts(el.VIndices(4) - 1).UsedBy, List(Of Integer)))
                                 vUsedBy5 = New List(Of Integer)(CType(_verts(el.VIndices(5) - 1).UsedBy, List(Of Integer)))
                                 el.Neighbor(0) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy0, vUsedBy1, vUsedBy4, vUsedBy3}, e)
@@ -2239,7 +2239,7 @@ next_i:
                                 el.Neighbor(2) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy2, vUsedBy0, vUsedBy3, vUsedBy5}, e)
                                 el.Neighbor(3) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy3, vUsedBy4, vUsedBy5}, e)
                                 el.Neighbor(4) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy0, vUsedBy2, vUsedBy1}, e)
-                            Case 38 'Hexahedral 8 Vertices
+                            Case modMeshClasses.Elements.eType.Hex8 'Hexahedral 8 Vertices
                                 vUsedBy4 = New List(Of Integer)(CType(_verts(el.VIndices(4) - 1).UsedBy, List(Of Integer)))
                                 vUsedBy5 = New List(Of Integer)(CType(_verts(el.VIndices(5) - 1).UsedBy, List(Of Integer)))
                                 vUsedBy6 = New List(Of Integer)(CType(_verts(el.VIndices(6) - 1).UsedBy, List(Of Integer)))
@@ -2299,20 +2299,20 @@ next_i:
                         Select Case el.Type
                             'Only applicable to four noded elements
                             'Note that positive values are reserved for elements neighbors
-                            Case 34 '4-node Tetrahedral 
+                            Case modMeshClasses.Elements.eType.Tetra4 '4-node Tetrahedral 
                                 el.Neighbor(0) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy0, vUsedBy1, vUsedBy3}, e)
                                 el.Neighbor(1) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy1, vUsedBy2, vUsedBy3}, e)
                                 el.Neighbor(2) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy2, vUsedBy3, vUsedBy0}, e)
                                 el.Neighbor(3) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy0, vUsedBy2, vUsedBy1}, e)
 
-                            Case 35 'Pyramid: Five Vertices
+                            Case modMeshClasses.Elements.eType.Pyramid5 'Pyramid: Five Vertices
                                 vUsedBy4 = New List(Of Integer)(CType(_verts(el.VIndices(4) - 1).UsedBy, List(Of Integer)))
                                 el.Neighbor(0) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy0, vUsedBy1, vUsedBy4}, e)
                                 el.Neighbor(1) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy1, vUsedBy2, vUsedBy4}, e)
                                 el.Neighbor(2) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy2, vUsedBy3, vUsedBy4}, e)
                                 el.Neighbor(3) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy0, vUsedBy4, vUsedBy3}, e)
                                 el.Neighbor(4) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy0, vUsedBy3, vUsedBy2, vUsedBy1}, e)
-                            Case 36 'Wedge: 6 Vertices
+                            Case modMeshClasses.Elements.eType.Wedge6 'Wedge: 6 Vertices
                                 vUsedBy4 = New List(Of Integer)(CType(_verts(el.VIndices(4) - 1).UsedBy, List(Of Integer)))
                                 vUsedBy5 = New List(Of Integer)(CType(_verts(el.VIndices(5) - 1).UsedBy, List(Of Integer)))
                                 el.Neighbor(0) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy0, vUsedBy1, vUsedBy4, vUsedBy3}, e)
@@ -2320,7 +2320,7 @@ next_i:
                                 el.Neighbor(2) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy2, vUsedBy0, vUsedBy3, vUsedBy5}, e)
                                 el.Neighbor(3) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy3, vUsedBy4, vUsedBy5}, e)
                                 el.Neighbor(4) = GetFaceNeighbor(New List(Of Integer)() {vUsedBy0, vUsedBy2, vUsedBy1}, e)
-                            Case 38 'Hexahedral 8 Vertices
+                            Case modMeshClasses.Elements.eType.Hex8 'Hexahedral 8 Vertices
                                 vUsedBy4 = New List(Of Integer)(CType(_verts(el.VIndices(4) - 1).UsedBy, List(Of Integer)))
                                 vUsedBy5 = New List(Of Integer)(CType(_verts(el.VIndices(5) - 1).UsedBy, List(Of Integer)))
                                 vUsedBy6 = New List(Of Integer)(CType(_verts(el.VIndices(6) - 1).UsedBy, List(Of Integer)))
@@ -2381,20 +2381,20 @@ next_i:
                         Select Case el.Type
                             'Only applicable to four noded elements
                             'Note that positive values are reserved for elements neighbors
-                            Case 34 '4-node Tetrahedral 
+                            Case modMeshClasses.Elements.eType.Tetra4 '4-node Tetrahedral 
                                 el.Neighbor(0) = GetFaceNeighbor(New List(Of Integer)() {VUseBy0, VUseBy1, vUseBy3}, e)
                                 el.Neighbor(1) = GetFaceNeighbor(New List(Of Integer)() {VUseBy1, VUseBy2, vUseBy3}, e)
                                 el.Neighbor(2) = GetFaceNeighbor(New List(Of Integer)() {VUseBy2, vUseBy3, VUseBy0}, e)
                                 el.Neighbor(3) = GetFaceNeighbor(New List(Of Integer)() {VUseBy0, VUseBy2, VUseBy1}, e)
 
-                            Case 35 'Pyramid: Five Vertices
+                            Case modMeshClasses.Elements.eType.Pyramid5 'Pyramid: Five Vertices
                                 VUseBy4 = New List(Of Integer)(CType(Vertices(el.VIndices(4) - 1).UsedBy, List(Of Integer)))
                                 el.Neighbor(0) = GetFaceNeighbor(New List(Of Integer)() {VUseBy0, VUseBy1, VUseBy4}, e)
                                 el.Neighbor(1) = GetFaceNeighbor(New List(Of Integer)() {VUseBy1, VUseBy2, VUseBy4}, e)
                                 el.Neighbor(2) = GetFaceNeighbor(New List(Of Integer)() {VUseBy2, vUseBy3, VUseBy4}, e)
                                 el.Neighbor(3) = GetFaceNeighbor(New List(Of Integer)() {VUseBy0, VUseBy4, vUseBy3}, e)
                                 el.Neighbor(4) = GetFaceNeighbor(New List(Of Integer)() {VUseBy0, vUseBy3, VUseBy2, VUseBy1}, e)
-                            Case 36 'Wedge: 6 Vertices
+                            Case modMeshClasses.Elements.eType.Wedge6 'Wedge: 6 Vertices
                                 VUseBy4 = New List(Of Integer)(CType(Vertices(el.VIndices(4) - 1).UsedBy, List(Of Integer)))
                                 VUseBy5 = New List(Of Integer)(CType(Vertices(el.VIndices(5) - 1).UsedBy, List(Of Integer)))
                                 el.Neighbor(0) = GetFaceNeighbor(New List(Of Integer)() {VUseBy0, VUseBy1, VUseBy4, vUseBy3}, e)
@@ -2402,7 +2402,7 @@ next_i:
                                 el.Neighbor(2) = GetFaceNeighbor(New List(Of Integer)() {VUseBy2, VUseBy0, vUseBy3, VUseBy5}, e)
                                 el.Neighbor(3) = GetFaceNeighbor(New List(Of Integer)() {vUseBy3, VUseBy4, VUseBy5}, e)
                                 el.Neighbor(4) = GetFaceNeighbor(New List(Of Integer)() {VUseBy0, VUseBy2, VUseBy1}, e)
-                            Case 38 'Hexahedral 8 Vertices
+                            Case modMeshClasses.Elements.eType.Hex8 'Hexahedral 8 Vertices
                                 VUseBy4 = New List(Of Integer)(CType(Vertices(el.VIndices(4) - 1).UsedBy, List(Of Integer)))
                                 VUseBy5 = New List(Of Integer)(CType(Vertices(el.VIndices(5) - 1).UsedBy, List(Of Integer)))
                                 VUseBy6 = New List(Of Integer)(CType(Vertices(el.VIndices(6) - 1).UsedBy, List(Of Integer)))

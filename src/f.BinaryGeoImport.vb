@@ -409,7 +409,7 @@ Partial Public Class f
 
                                 With VolMesh.Element(CurrentIndex)
 
-                                    .Type = 34 ' "tetra"
+                                    .Type = modMeshClasses.Elements.eType.Tetra4 ' "tetra"
                                     Ln = 0
                                     .VIndices = New Integer(3) {}
 
@@ -434,7 +434,7 @@ Partial Public Class f
 
                                 With VolMesh.Element(CurrentIndex)
 
-                                    .Type = 34 ' "tetra"
+                                    .Type = modMeshClasses.Elements.eType.Tetra4 ' "tetra"
                                     Ln = 0
                                     .VIndices = New Integer(3) {}
 
@@ -501,7 +501,7 @@ Partial Public Class f
                                 VolMesh.Element(CurrentIndex) = New Elements
 
                                 With VolMesh.Element(CurrentIndex)
-                                    .Type = 35 ' "pyramid"
+                                    .Type = modMeshClasses.Elements.eType.Pyramid5 ' "pyramid"
                                     Ln = 0
                                     .VIndices = New Integer(4) {}
                                     For k = 0 To 5 * 4 - 1 Step 4
@@ -519,7 +519,7 @@ Partial Public Class f
                                 VolMesh.Element(CurrentIndex) = New Elements
 
                                 With VolMesh.Element(CurrentIndex)
-                                    .Type = 35 ' "pyramid"
+                                    .Type = modMeshClasses.Elements.eType.Pyramid5 ' "pyramid"
                                     Ln = 0
                                     .VIndices = New Integer(4) {}
                                     For k = 0 To 5 * 4 - 1 Step 4
@@ -586,7 +586,7 @@ Partial Public Class f
                                 VolMesh.Element(CurrentIndex) = New Elements
 
                                 With VolMesh.Element(CurrentIndex)
-                                    .Type = 36 ' "wedge"
+                                    .Type = modMeshClasses.Elements.eType.Wedge6 ' "wedge"
                                     Ln = 0
                                     .VIndices = New Integer(5) {}
                                     For k = 0 To 6 * 4 - 1 Step 4
@@ -604,7 +604,7 @@ Partial Public Class f
                                 VolMesh.Element(CurrentIndex) = New Elements
 
                                 With VolMesh.Element(CurrentIndex)
-                                    .Type = 36 ' "wedge"
+                                    .Type = modMeshClasses.Elements.eType.Wedge6 ' "wedge"
                                     Ln = 0
                                     .VIndices = New Integer(5) {}
                                     For k = 0 To 6 * 4 - 1 Step 4
@@ -671,7 +671,7 @@ Partial Public Class f
                                 VolMesh.Element(CurrentIndex) = New Elements
 
                                 With VolMesh.Element(CurrentIndex)
-                                    .Type = 38 ' "hexa8"
+                                    .Type = modMeshClasses.Elements.eType.Hex8 ' "hexa8"
                                     Ln = 0
                                     ReDim .VIndices(7)
                                     For k = 0 To 8 * 4 - 1 Step 4
@@ -689,7 +689,7 @@ Partial Public Class f
                                 VolMesh.Element(CurrentIndex) = New Elements
 
                                 With VolMesh.Element(CurrentIndex)
-                                    .Type = 38 ' "hexa8"
+                                    .Type = modMeshClasses.Elements.eType.Hex8 ' "hexa8"
                                     Ln = 0
                                     ReDim .VIndices(7)
                                     For k = 0 To 8 * 4 - 1 Step 4
@@ -763,7 +763,7 @@ Partial Public Class f
                                 VolMesh.Element(CurrentIndex) = New Elements
 
                                 With VolMesh.Element(CurrentIndex)
-                                    .Type = 23 ' "triangle"
+                                    .Type = modMeshClasses.Elements.eType.Tri3 ' "triangle"
                                     Ln = 0
                                     .VIndices = New Integer(2) {}
                                     For k = 0 To 3 * 4 - 1 Step 4
@@ -784,7 +784,7 @@ Partial Public Class f
                                 VolMesh.Element(CurrentIndex) = New Elements
 
                                 With VolMesh.Element(CurrentIndex)
-                                    .Type = 23 ' "triangle"
+                                    .Type = modMeshClasses.Elements.eType.Tri3 ' "triangle"
                                     Ln = 0
                                     .VIndices = New Integer(2) {}
                                     For k = 0 To 3 * 4 - 1 Step 4
@@ -855,7 +855,7 @@ Partial Public Class f
                                 VolMesh.Element(CurrentIndex) = New Elements
 
                                 With VolMesh.Element(CurrentIndex)
-                                    .Type = 26
+                                    .Type = modMeshClasses.Elements.eType.Tri6
                                     Ln = 0
                                     .VIndices = New Integer(5) {}
                                     For k = 0 To 6 * 4 - 1 Step 4
@@ -874,7 +874,7 @@ Partial Public Class f
                                 VolMesh.Element(CurrentIndex) = New Elements
 
                                 With VolMesh.Element(CurrentIndex)
-                                    .Type = 26
+                                    .Type = modMeshClasses.Elements.eType.Tri6
                                     Ln = 0
                                     .VIndices = New Integer(5) {}
                                     For k = 0 To 6 * 4 - 1 Step 4
@@ -945,7 +945,7 @@ Partial Public Class f
                                 VolMesh.Element(CurrentIndex) = New Elements
 
                                 With VolMesh.Element(CurrentIndex)
-                                    .Type = 24 ' "quad"
+                                    .Type = modMeshClasses.Elements.eType.Quad4 ' "quad"
                                     Ln = 0
                                     .VIndices = New Integer(3) {}
                                     For k = 0 To 4 * 4 - 1 Step 4
@@ -964,7 +964,7 @@ Partial Public Class f
                                 VolMesh.Element(CurrentIndex) = New Elements
 
                                 With VolMesh.Element(CurrentIndex)
-                                    .Type = 24 ' "quad"
+                                    .Type = modMeshClasses.Elements.eType.Quad4 ' "quad"
                                     Ln = 0
                                     .VIndices = New Integer(3) {}
                                     For k = 0 To 4 * 4 - 1 Step 4
@@ -1034,7 +1034,7 @@ Partial Public Class f
                                 VolMesh.Element(CurrentIndex) = New Elements
 
                                 With VolMesh.Element(CurrentIndex)
-                                    .Type = 28 ' "quad(8)"
+                                    .Type = modMeshClasses.Elements.eType.Quad8 ' "quad(8)"
                                     Ln = 0
                                     .VIndices = New Integer(7) {}
                                     For k = 0 To 8 * 4 - 1 Step 4
@@ -1053,7 +1053,7 @@ Partial Public Class f
                                 VolMesh.Element(CurrentIndex) = New Elements
 
                                 With VolMesh.Element(CurrentIndex)
-                                    .Type = 28 ' "quad(8)"
+                                    .Type = modMeshClasses.Elements.eType.Quad8 ' "quad(8)"
                                     Ln = 0
                                     .VIndices = New Integer(7) {}
                                     For k = 0 To 8 * 4 - 1 Step 4

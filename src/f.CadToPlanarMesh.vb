@@ -73,7 +73,7 @@ Partial Public Class f
                             VolMesh.Element(ElemCounter) = New Elements
                             With VolMesh.Element(ElemCounter)
                                 .ID = BodyIdCounter
-                                .Type = 23
+                                .Type = modMeshClasses.Elements.eType.Tri3
                                 ReDim .VIndices(2)
                                 .VIndices(0) = VList(k)
                                 .VIndices(1) = VList(k + 1)
@@ -190,34 +190,34 @@ Partial Public Class f
         For j As Integer = 0 To VolMesh.Element.Length - 1
             With VolMesh.Element(j)
                 Select Case .Type
-                    Case 26
+                    Case modMeshClasses.Elements.eType.Tri6
                         ' 6 Node Triangle
-                        .Type = 23
+                        .Type = modMeshClasses.Elements.eType.Tri3
                         ReDim Preserve .VIndices(2)
                         Counter = Counter + 1
-                    Case 28
+                    Case modMeshClasses.Elements.eType.Quad8
                         ' 8 Node Quad
-                        .Type = 24
+                        .Type = modMeshClasses.Elements.eType.Quad4
                         ReDim Preserve .VIndices(3)
                         Counter = Counter + 1
-                    Case 310
+                    Case modMeshClasses.Elements.eType.Tetra10
                         ' 10 Node Tet
-                        .Type = 34
+                        .Type = modMeshClasses.Elements.eType.Tetra4
                         ReDim Preserve .VIndices(3)
                         Counter = Counter + 1
-                    Case 313
+                    Case modMeshClasses.Elements.eType.Pyramid13
                         ' 13 Node Pyramid
-                        .Type = 35
+                        .Type = modMeshClasses.Elements.eType.Pyramid5
                         ReDim Preserve .VIndices(4)
                         Counter = Counter + 1
-                    Case 315
+                    Case modMeshClasses.Elements.eType.Wedge15
                         ' 15 Node Wedge
-                        .Type = 36
+                        .Type = modMeshClasses.Elements.eType.Wedge6
                         ReDim Preserve .VIndices(5)
                         Counter = Counter + 1
-                    Case 320
+                    Case modMeshClasses.Elements.eType.Hex20
                         ' 20 Node Hex
-                        .Type = 38
+                        .Type = modMeshClasses.Elements.eType.Hex8
                         ReDim Preserve .VIndices(7)
                         Counter = Counter + 1
                 End Select
@@ -336,7 +336,7 @@ Partial Public Class f
 
                 Dim OriginalVolume As Double
                 Select Case .Type
-                    Case 34
+                    Case modMeshClasses.Elements.eType.Tetra4
                         ' Tetrahedron
                         OriginalVolume = VolChecker.EquivTetVolume(
                             {Point3Ds.CPt3D(VolMesh.Vertex(OrdInds(0)).Loc), Point3Ds.CPt3D(VolMesh.Vertex(OrdInds(1)).Loc),
@@ -380,7 +380,7 @@ Partial Public Class f
                                 ElementIssues.Add({i, OriginalVolume, MaxVol})
                             End If
                         End If
-                    Case 35
+                    Case modMeshClasses.Elements.eType.Pyramid5
                         ' Pyramid
                         OriginalVolume = VolChecker.EquivPyramidVolume(
                             {Point3Ds.CPt3D(VolMesh.Vertex(OrdInds(0)).Loc), Point3Ds.CPt3D(VolMesh.Vertex(OrdInds(1)).Loc),
@@ -416,7 +416,7 @@ Partial Public Class f
                                 ElementIssues.Add({i, OriginalVolume, MaxVol})
                             End If
                         End If
-                    Case 36
+                    Case modMeshClasses.Elements.eType.Wedge6
                         ' Wedge
                         OriginalVolume = VolChecker.EquivWedgeVolume(
                             {Point3Ds.CPt3D(VolMesh.Vertex(OrdInds(0)).Loc), Point3Ds.CPt3D(VolMesh.Vertex(OrdInds(1)).Loc),
@@ -452,7 +452,7 @@ Partial Public Class f
                                 ElementIssues.Add({i, OriginalVolume, MaxVol})
                             End If
                         End If
-                    Case 38
+                    Case modMeshClasses.Elements.eType.Hex8
                         ' Cube
                         OriginalVolume = VolChecker.EquivCubeVolume(
                             {Point3Ds.CPt3D(VolMesh.Vertex(OrdInds(0)).Loc), Point3Ds.CPt3D(VolMesh.Vertex(OrdInds(1)).Loc),

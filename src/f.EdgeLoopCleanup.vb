@@ -517,7 +517,7 @@ Partial Public Class f
                 With Bodies(i).Feature(k)
                     .Type = .Edge.Length
                     If .Type = 6 Then
-                        .Type = 4
+                        .Type = FeatureGeom.FeatureType.Quadrilateral
                     End If
                 End With
             Next

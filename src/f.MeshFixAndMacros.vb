@@ -23,7 +23,7 @@ Partial Public Class f
         ' the triangle on the three vertices used, and swapping the two SubtractS arguments to
         ' CrossProduct flips its direction.
         Select Case Element.Type
-            Case 34 'Tetrahedron
+            Case modMeshClasses.Elements.eType.Tetra4 'Tetrahedron
                 Select Case VertexIndex
                     Case 0
                         Return modMeshClasses.Vector3Ds.CrossProduct( _
@@ -52,7 +52,7 @@ Partial Public Class f
                     Case Else
                         Return Nothing
                 End Select
-            Case 35 'Pyramid
+            Case modMeshClasses.Elements.eType.Pyramid5 'Pyramid
                 Select Case VertexIndex
                     ' Each pyramid vertex gets its own normal, built from three of the other four
                     ' vertices.
@@ -89,7 +89,7 @@ Partial Public Class f
                     Case Else
                         Return Nothing
                 End Select
-            Case 36 'Prism
+            Case modMeshClasses.Elements.eType.Wedge6 'Prism
                 Select Case VertexIndex
                     ' Each listed pair of vertices shares one normal, built from three vertices
                     ' outside that pair; for example, 0 and 3 use vertices 1, 4 and 2.
@@ -114,7 +114,7 @@ Partial Public Class f
                     Case Else
                         Return Nothing
                 End Select
-            Case 38 'Hexahedron
+            Case modMeshClasses.Elements.eType.Hex8 'Hexahedron
                 Select Case VertexIndex
                     ' As with the prism, each pair shares one normal from vertices outside the
                     ' pair; for example, 0 and 4 use vertices 1, 5 and 3.

@@ -250,11 +250,11 @@ Partial Public Class f
                             impForce3D = True
                             If InStr(strData.ToUpper, "TRIA3", CompareMethod.Text) > 0 Then
                                 VolMesh.Element(iEleCount) = New Elements
-                                VolMesh.Element(iEleCount).Type = 23
+                                VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Tri3
                                 ReDim valuesStr(5)
                             Else
                                 VolMesh.Element(iEleCount) = New Elements
-                                VolMesh.Element(iEleCount).Type = 26
+                                VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Tri6
                                 ReDim valuesStr(8)
                             End If
 
@@ -287,11 +287,11 @@ Partial Public Class f
                             ReDim valuesCont(0)
                             If InStr(strData.ToUpper, "QUAD4", CompareMethod.Text) > 0 Then
                                 VolMesh.Element(iEleCount) = New Elements
-                                VolMesh.Element(iEleCount).Type = 24
+                                VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Quad4
                                 ReDim valuesStr(6)
                             Else
                                 VolMesh.Element(iEleCount) = New Elements
-                                VolMesh.Element(iEleCount).Type = 28
+                                VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Quad8
                                 ReDim valuesStr(10)
                                 nIndex = nIndex + 1
                                 If nIndex >= Data.Length Then
@@ -329,14 +329,14 @@ Partial Public Class f
                             ReDim valuesCont(0)
                             If Len(strData) < 60 AndAlso nDeLim <> 1 Then
                                 VolMesh.Element(iEleCount) = New Elements
-                                VolMesh.Element(iEleCount).Type = 34
+                                VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Tetra4
                                 ReDim valuesStr(6)
                             Else
                                 If nDeLim = 1 Then
                                     valuesStr = strData.Split(delimiters)
                                     If valuesStr.Length > 7 Then
                                         VolMesh.Element(iEleCount) = New Elements
-                                        VolMesh.Element(iEleCount).Type = 310
+                                        VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Tetra10
                                         ReDim valuesStr(12)
                                         nIndex = nIndex + 1
                                         If nIndex >= Data.Length Then
@@ -346,13 +346,13 @@ Partial Public Class f
                                         valuesCont = strData_Cont.Split(delimiters)
                                     Else
                                         VolMesh.Element(iEleCount) = New Elements
-                                        VolMesh.Element(iEleCount).Type = 34
+                                        VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Tetra4
                                         ReDim valuesStr(6)
                                     End If
 
                                 Else
                                     VolMesh.Element(iEleCount) = New Elements
-                                    VolMesh.Element(iEleCount).Type = 310
+                                    VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Tetra10
                                     ReDim valuesStr(12)
                                     nIndex = nIndex + 1
                                     If nIndex >= Data.Length Then
@@ -393,14 +393,14 @@ Partial Public Class f
                             impForce3D = True
                             If Len(strData) < 74 AndAlso nDeLim <> 1 Then
                                 VolMesh.Element(iEleCount) = New Elements
-                                VolMesh.Element(iEleCount).Type = 36
+                                VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Wedge6
                                 ReDim valuesStr(8)
                             Else
                                 If nDeLim = 1 Then
                                     valuesStr = strData.Split(delimiters)
                                     If valuesStr.Length > 9 Then
                                         VolMesh.Element(iEleCount) = New Elements
-                                        VolMesh.Element(iEleCount).Type = 315
+                                        VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Wedge15
                                         ReDim Preserve valuesStr(17)
                                         nIndex = nIndex + 1
                                         If nIndex >= Data.Length Then
@@ -418,11 +418,11 @@ Partial Public Class f
                                         valuesStr(17) = Data(nIndex).Split(delimiters)(1)
                                     Else
                                         VolMesh.Element(iEleCount) = New Elements
-                                        VolMesh.Element(iEleCount).Type = 36
+                                        VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Wedge6
                                     End If
                                 Else
                                     VolMesh.Element(iEleCount) = New Elements
-                                    VolMesh.Element(iEleCount).Type = 315
+                                    VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Wedge15
                                     ReDim valuesStr(17)
                                 End If
                             End If
@@ -465,14 +465,14 @@ Partial Public Class f
                             impForce3D = True
                             If Len(strData) < 74 AndAlso nDeLim <> 1 Then
                                 VolMesh.Element(iEleCount) = New Elements
-                                VolMesh.Element(iEleCount).Type = 35
+                                VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Pyramid5
                                 ReDim valuesStr(7)
                             Else
                                 If nDeLim = 1 Then
                                     valuesStr = strData.Split(delimiters)
                                     If valuesStr.Length > 8 Then
                                         VolMesh.Element(iEleCount) = New Elements
-                                        VolMesh.Element(iEleCount).Type = 313
+                                        VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Pyramid13
                                         ReDim Preserve valuesStr(15)
                                         nIndex = nIndex + 1
                                         If nIndex >= Data.Length Then
@@ -485,7 +485,7 @@ Partial Public Class f
                                         Next
                                     Else
                                         VolMesh.Element(iEleCount) = New Elements
-                                        VolMesh.Element(iEleCount).Type = 35
+                                        VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Pyramid5
                                     End If
                                 Else
                                     nIndex = nIndex + 1
@@ -494,7 +494,7 @@ Partial Public Class f
                                     End If
                                     strData_Cont = Data(nIndex)
                                     VolMesh.Element(iEleCount) = New Elements
-                                    VolMesh.Element(iEleCount).Type = 313
+                                    VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Pyramid13
                                     ReDim valuesStr(15)
                                 End If
                             End If
@@ -527,7 +527,7 @@ Partial Public Class f
                             strData_Cont = Data(nIndex)
                             If Len(strData_Cont) < 34 AndAlso nDeLim <> 1 Then
                                 VolMesh.Element(iEleCount) = New Elements
-                                VolMesh.Element(iEleCount).Type = 38
+                                VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Hex8
                                 ReDim valuesStr(10)
                             Else
                                 If nDeLim = 1 Then
@@ -535,7 +535,7 @@ Partial Public Class f
                                     valuesCont = strData_Cont.Split(delimiters)
                                     If valuesCont.Length > 3 Then
                                         VolMesh.Element(iEleCount) = New Elements
-                                        VolMesh.Element(iEleCount).Type = 320
+                                        VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Hex20
                                         ReDim Preserve valuesStr(22)
                                         nIndex = nIndex + 1
                                         If nIndex >= Data.Length Then
@@ -553,7 +553,7 @@ Partial Public Class f
                                         Next
                                     Else
                                         VolMesh.Element(iEleCount) = New Elements
-                                        VolMesh.Element(iEleCount).Type = 38
+                                        VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Hex8
                                         ReDim Preserve valuesStr(10)
                                         valuesStr(9) = valuesCont(1)
                                         valuesStr(10) = valuesCont(2)
@@ -565,7 +565,7 @@ Partial Public Class f
                                     End If
                                     strData_Cont2 = Data(nIndex)
                                     VolMesh.Element(iEleCount) = New Elements
-                                    VolMesh.Element(iEleCount).Type = 320
+                                    VolMesh.Element(iEleCount).Type = modMeshClasses.Elements.eType.Hex20
                                     ReDim valuesStr(22)
                                 End If
                             End If

@@ -140,19 +140,19 @@ Partial Public Class f
             ' An unmatched type leaves Surfkey and VolKey as the previous element set them, or 0
             ' for the first element.
             Select Case VolMesh.Element(i).Type
-                Case 23 : Surfkey = 3 : VolKey = 3
-                Case 24 : Surfkey = 4 : VolKey = 4
-                Case 34 : Surfkey = 5 : VolKey = 4
-                Case 35 : Surfkey = 7 : VolKey = 5
-                Case 36 : Surfkey = 7 : VolKey = 6
-                Case 38 : Surfkey = 8 : VolKey = 8
+                Case modMeshClasses.Elements.eType.Tri3 : Surfkey = 3 : VolKey = 3
+                Case modMeshClasses.Elements.eType.Quad4 : Surfkey = 4 : VolKey = 4
+                Case modMeshClasses.Elements.eType.Tetra4 : Surfkey = 5 : VolKey = 4
+                Case modMeshClasses.Elements.eType.Pyramid5 : Surfkey = 7 : VolKey = 5
+                Case modMeshClasses.Elements.eType.Wedge6 : Surfkey = 7 : VolKey = 6
+                Case modMeshClasses.Elements.eType.Hex8 : Surfkey = 8 : VolKey = 8
 
-                Case 26 : Surfkey = 3 : VolKey = 3 : If Use1000style = True Then pt = 2
-                Case 28 : Surfkey = 4 : VolKey = 4 : If Use1000style = True Then pt = 3
-                Case 310 : Surfkey = 5 : VolKey = 4 : If Use1000style = True Then pt = 3
-                Case 313, 314 : Surfkey = 9 : VolKey = 5 : If Use1000style = True Then pt = 5
-                Case 315 : Surfkey = 7 : VolKey = 6 : If Use1000style = True Then pt = 5
-                Case 320 : Surfkey = 8 : VolKey = 8 : If Use1000style = True Then pt = 7
+                Case modMeshClasses.Elements.eType.Tri6 : Surfkey = 3 : VolKey = 3 : If Use1000style = True Then pt = 2
+                Case modMeshClasses.Elements.eType.Quad8 : Surfkey = 4 : VolKey = 4 : If Use1000style = True Then pt = 3
+                Case modMeshClasses.Elements.eType.Tetra10 : Surfkey = 5 : VolKey = 4 : If Use1000style = True Then pt = 3
+                Case modMeshClasses.Elements.eType.Pyramid13, 314 : Surfkey = 9 : VolKey = 5 : If Use1000style = True Then pt = 5
+                Case modMeshClasses.Elements.eType.Wedge15 : Surfkey = 7 : VolKey = 6 : If Use1000style = True Then pt = 5
+                Case modMeshClasses.Elements.eType.Hex20 : Surfkey = 8 : VolKey = 8 : If Use1000style = True Then pt = 7
             End Select
 
             If VolMesh.Element(i).Type >= 34 Or lineWithThreeElements = True Then
@@ -306,10 +306,10 @@ Partial Public Class f
                             ' Two-character shape code. With six spaces in front it fills the
                             ' first 8-column field.
                             Select Case VolMesh.Element(p).Type
-                                Case 34, 310 : nString = " 9"
-                                Case 35, 313, 314 : nString = "11"
-                                Case 36, 315 : nString = "11"
-                                Case 38, 320 : nString = "12"
+                                Case modMeshClasses.Elements.eType.Tetra4, modMeshClasses.Elements.eType.Tetra10 : nString = " 9"
+                                Case modMeshClasses.Elements.eType.Pyramid5, modMeshClasses.Elements.eType.Pyramid13, 314 : nString = "11"
+                                Case modMeshClasses.Elements.eType.Wedge6, modMeshClasses.Elements.eType.Wedge15 : nString = "11"
+                                Case modMeshClasses.Elements.eType.Hex8, modMeshClasses.Elements.eType.Hex20 : nString = "12"
                                 Case Else
                                     MsgBox(LANG.Translate("Error in Volume Mesh assignment. Please report issue", "."))
                                     ' Stops collecting at the first unrecognised type. The set is

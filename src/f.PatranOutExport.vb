@@ -179,45 +179,45 @@ Partial Public Class f
                 ' MM+1 indices are written while Midsides is True.
                 MM = VolMesh.Element(n).VIndices.Length - 1
                 Select Case VolMesh.Element(n).Type
-                    Case 23
+                    Case modMeshClasses.Elements.eType.Tri3
                         k = 3
                         i = 3
-                    Case 24
+                    Case modMeshClasses.Elements.eType.Quad4
                         k = 4
                         i = 4
-                    Case 34
+                    Case modMeshClasses.Elements.eType.Tetra4
                         k = 5
                         i = 4
-                    Case 35
+                    Case modMeshClasses.Elements.eType.Pyramid5
                         k = 7
                         i = 5
-                    Case 36
+                    Case modMeshClasses.Elements.eType.Wedge6
                         k = 7
                         i = 6
-                    Case 38
+                    Case modMeshClasses.Elements.eType.Hex8
                         k = 8
                         i = 8
-                    Case 26
+                    Case modMeshClasses.Elements.eType.Tri6
                         k = 3
                         i = 3
                         If Midsides Then MM = 2
-                    Case 28
+                    Case modMeshClasses.Elements.eType.Quad8
                         k = 4
                         i = 4
                         If Midsides Then MM = 3
-                    Case 310
+                    Case modMeshClasses.Elements.eType.Tetra10
                         k = 5
                         i = 4
                         If Midsides Then MM = 3
-                    Case 313, 314
+                    Case modMeshClasses.Elements.eType.Pyramid13, 314
                         k = 9
                         i = 5
                         If Midsides Then MM = 5
-                    Case 315
+                    Case modMeshClasses.Elements.eType.Wedge15
                         k = 7
                         i = 6
                         If Midsides Then MM = 5
-                    Case 320
+                    Case modMeshClasses.Elements.eType.Hex20
                         k = 8
                         i = 8
                         If Midsides Then MM = 7
@@ -359,13 +359,13 @@ Partial Public Class f
                             If VolMesh.Element(i).ID = n And (VolMesh.Element(i).Type >= 34 Or SurfaceElements) Then
                                 Dim ZoneTypeID As String = "  "
                                 Select Case VolMesh.Element(i).Type
-                                    Case 34, 310
+                                    Case modMeshClasses.Elements.eType.Tetra4, modMeshClasses.Elements.eType.Tetra10
                                         ZoneTypeID = " 9"
-                                    Case 35, 313
+                                    Case modMeshClasses.Elements.eType.Pyramid5, modMeshClasses.Elements.eType.Pyramid13
                                         ZoneTypeID = "11"
-                                    Case 36, 315
+                                    Case modMeshClasses.Elements.eType.Wedge6, modMeshClasses.Elements.eType.Wedge15
                                         ZoneTypeID = "11"
-                                    Case 38, 320
+                                    Case modMeshClasses.Elements.eType.Hex8, modMeshClasses.Elements.eType.Hex20
                                         ZoneTypeID = "12"
                                     Case Else
                                         MsgBox(LANG.Translate("Error in Volume Mesh assignment. Please report issue", "."))

@@ -72,15 +72,15 @@ Partial Public Class f
                 ' otherwise 28. A shape not listed keeps its raw column-18 value as Type.
                 Select Case ID
                     Case 3
-                        If IndCount = 2 Then ID = 23 Else ID = 26
+                        If IndCount = 2 Then ID = modMeshClasses.Elements.eType.Tri3 Else ID = modMeshClasses.Elements.eType.Tri6
                     Case 4
-                        If IndCount = 3 Then ID = 24 Else ID = 28
+                        If IndCount = 3 Then ID = modMeshClasses.Elements.eType.Quad4 Else ID = modMeshClasses.Elements.eType.Quad8
                     Case 5
-                        If IndCount = 3 Then ID = 34 Else ID = 310
+                        If IndCount = 3 Then ID = modMeshClasses.Elements.eType.Tetra4 Else ID = modMeshClasses.Elements.eType.Tetra10
                     Case 7
-                        If IndCount = 5 Then ID = 36 Else ID = 315
+                        If IndCount = 5 Then ID = modMeshClasses.Elements.eType.Wedge6 Else ID = modMeshClasses.Elements.eType.Wedge15
                     Case 8
-                        If IndCount = 7 Then ID = 38 Else ID = 320
+                        If IndCount = 7 Then ID = modMeshClasses.Elements.eType.Hex8 Else ID = modMeshClasses.Elements.eType.Hex20
                 End Select
 
                 VolMesh.Element(ElementCount).Type = ID
@@ -197,40 +197,40 @@ Partial Public Class f
                     ' Type unset.
                     Select Case numP + 1
                         Case 3
-                            VolMesh.Element(ElementCount).Type = 23
+                            VolMesh.Element(ElementCount).Type = modMeshClasses.Elements.eType.Tri3
                         Case 4
                             If v = 5 Then
-                                VolMesh.Element(ElementCount).Type = 34
+                                VolMesh.Element(ElementCount).Type = modMeshClasses.Elements.eType.Tetra4
                             Else
-                                VolMesh.Element(ElementCount).Type = 24
+                                VolMesh.Element(ElementCount).Type = modMeshClasses.Elements.eType.Quad4
                             End If
                         Case 5
-                            VolMesh.Element(ElementCount).Type = 35
+                            VolMesh.Element(ElementCount).Type = modMeshClasses.Elements.eType.Pyramid5
                         Case 6
                             If v = 7 Then
-                                VolMesh.Element(ElementCount).Type = 36
+                                VolMesh.Element(ElementCount).Type = modMeshClasses.Elements.eType.Wedge6
                             Else
-                                VolMesh.Element(ElementCount).Type = 26
+                                VolMesh.Element(ElementCount).Type = modMeshClasses.Elements.eType.Tri6
                             End If
                         Case 8
                             If v = 8 Then
-                                VolMesh.Element(ElementCount).Type = 38
+                                VolMesh.Element(ElementCount).Type = modMeshClasses.Elements.eType.Hex8
                             Else
-                                VolMesh.Element(ElementCount).Type = 28
+                                VolMesh.Element(ElementCount).Type = modMeshClasses.Elements.eType.Quad8
                             End If
                         Case 10
-                            VolMesh.Element(ElementCount).Type = 310
+                            VolMesh.Element(ElementCount).Type = modMeshClasses.Elements.eType.Tetra10
                         Case 7
                         Case 9
                         Case 11
                         Case 12
                         Case 13
-                            VolMesh.Element(ElementCount).Type = 313
+                            VolMesh.Element(ElementCount).Type = modMeshClasses.Elements.eType.Pyramid13
                         Case 14
                         Case 15
-                            VolMesh.Element(ElementCount).Type = 315
+                            VolMesh.Element(ElementCount).Type = modMeshClasses.Elements.eType.Wedge15
                         Case 20
-                            VolMesh.Element(ElementCount).Type = 320
+                            VolMesh.Element(ElementCount).Type = modMeshClasses.Elements.eType.Hex20
                     End Select
 
                     ElementCount += 1

@@ -345,7 +345,7 @@ Partial Public Class f
                             End With
                             If Bodies(CInt(OpenBodies(i))).Feature(NewFeat) Is Nothing Then Bodies(CInt(OpenBodies(i))).Feature(NewFeat) = New modMeshClasses.FeatureGeom(True)
                             With Bodies(CInt(OpenBodies(i))).Feature(NewFeat)
-                                .Type = 3
+                                .Type = FeatureGeom.FeatureType.Triangle
                                 .Name = "Tria_" & (CInt(OpenBodies(i)) + 1).ToString & ":" & (NewFeat + 1).ToString
                                 .Edge = New Integer(2) {}
                                 .EdgeFlip = New Boolean(2) {}
@@ -476,7 +476,7 @@ Partial Public Class f
                             End With
                             If Bodies(CInt(OpenBodies(i))).Feature(NewFeat) Is Nothing Then Bodies(CInt(OpenBodies(i))).Feature(NewFeat) = New modMeshClasses.FeatureGeom(True)
                             With Bodies(CInt(OpenBodies(i))).Feature(NewFeat)
-                                .Type = 3
+                                .Type = FeatureGeom.FeatureType.Triangle
                                 .Name = "Tria_" & (CInt(OpenBodies(i)) + 1).ToString & ":" & (NewFeat + 1).ToString
                                 .Edge = New Integer(2) {}
                                 .EdgeFlip = New Boolean(2) {}

@@ -474,7 +474,7 @@ Partial Public Class f
                     ' Type 3 reads only Edge(0) and Edge(1). The first edge gives corners 0 and 1,
                     ' and the far end of the second gives corner 2. Corner order sets the winding
                     ' and so the sign of the flat normal.
-                    If Bodies(i).Feature(q).Type = 3 Then
+                    If Bodies(i).Feature(q).Type = FeatureGeom.FeatureType.Triangle Then
                         'STL tris stored directly
                         If Bodies(i).Feature(q).EdgeFlip(0) Then
                             ' EdgeFlip decides which end of the edge becomes corner 0.
@@ -635,7 +635,7 @@ Partial Public Class f
         i = BodyNum
         For q = 0 To Bodies(i).Feature.Length - 1
             If Bodies(i).Feature(q).UseFeature Then 'show the feature if requested, else skip
-                If Bodies(i).Feature(q).Type = 3 Then
+                If Bodies(i).Feature(q).Type = FeatureGeom.FeatureType.Triangle Then
                     'STL tris stored directly
                     If Bodies(i).Feature(q).EdgeFlip(0) Then
                         FeatIdx(0) = Edges(Bodies(i).Feature(q).Edge(0)).P(0)

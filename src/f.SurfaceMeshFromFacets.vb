@@ -312,7 +312,7 @@ Partial Public Class f
                 End If
 
                 Select Case VolMesh.Element(m).Type
-                    Case 23, 26
+                    Case modMeshClasses.Elements.eType.Tri3, modMeshClasses.Elements.eType.Tri6
                         ReDim STL(FacetCount).P(2)
                         ReDim STL(FacetCount).Color(2)
                         ReDim STL(FacetCount).Normal(2)
@@ -327,7 +327,7 @@ Partial Public Class f
                         STL(FacetCount).Normal(1) = STL(FacetCount).Normal(0)
                         STL(FacetCount).Normal(2) = STL(FacetCount).Normal(0)
                         FacetCount = FacetCount + 1
-                    Case 24, 28 'Output tris and quads
+                    Case modMeshClasses.Elements.eType.Quad4, modMeshClasses.Elements.eType.Quad8 'Output tris and quads
 
                         'Facet 1 - Tris
                         ReDim STL(FacetCount).P(2)

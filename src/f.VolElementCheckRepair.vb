@@ -125,11 +125,11 @@ Partial Class f
         If Element.VIndices Is Nothing Then Return True
 
         Select Case Element.Type
-            Case 23, 26 'Quad(Planar), Quad ShellBody
+            Case modMeshClasses.Elements.eType.Tri3, modMeshClasses.Elements.eType.Tri6 'Quad(Planar), Quad ShellBody
                 Return True
-            Case 24, 28 'Tri(Planar), Tri ShellBody
+            Case modMeshClasses.Elements.eType.Quad4, modMeshClasses.Elements.eType.Quad8 'Tri(Planar), Tri ShellBody
                 Return True
-            Case 34, 310 'Tet, Tet10
+            Case modMeshClasses.Elements.eType.Tetra4, modMeshClasses.Elements.eType.Tetra10 'Tet, Tet10
                 Dim CheckP1 As New Plane(VolMesh.Vertex(Element.VIndices(0)).Loc, _
                                    VolMesh.Vertex(Element.VIndices(1)).Loc, _
                                    VolMesh.Vertex(Element.VIndices(3)).Loc) '1,2,4
@@ -168,7 +168,7 @@ Partial Class f
                     End If
                 End If
 
-            Case 35, 313 'Pyramid, Pyramid13
+            Case modMeshClasses.Elements.eType.Pyramid5, modMeshClasses.Elements.eType.Pyramid13 'Pyramid, Pyramid13
                 Dim CheckP1 As New Plane(VolMesh.Vertex(Element.VIndices(0)).Loc, _
                                    VolMesh.Vertex(Element.VIndices(1)).Loc, _
                                    VolMesh.Vertex(Element.VIndices(4)).Loc) '1,2,5
@@ -239,7 +239,7 @@ Partial Class f
                     End If
                 End If
 
-            Case 36, 315 'Prism (Wedge), Prism15
+            Case modMeshClasses.Elements.eType.Wedge6, modMeshClasses.Elements.eType.Wedge15 'Prism (Wedge), Prism15
                 Dim CheckP1 As New Plane(VolMesh.Vertex(Element.VIndices(0)).Loc, _
                                    VolMesh.Vertex(Element.VIndices(2)).Loc, _
                                    VolMesh.Vertex(Element.VIndices(1)).Loc) '1,3,2
@@ -319,7 +319,7 @@ Partial Class f
                     End If
                 End If
 
-            Case 38, 320 'Brick, Brick20
+            Case modMeshClasses.Elements.eType.Hex8, modMeshClasses.Elements.eType.Hex20 'Brick, Brick20
                 Dim CheckP1 As New Plane(VolMesh.Vertex(Element.VIndices(0)).Loc, _
                                    VolMesh.Vertex(Element.VIndices(3)).Loc, _
                                    VolMesh.Vertex(Element.VIndices(2)).Loc) '1,4,3

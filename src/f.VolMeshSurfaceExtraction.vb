@@ -31,7 +31,7 @@ Partial Public Class f
             With VolMesh.Element(i)
                 If .VIndices IsNot Nothing Then
                     Select Case .Type
-                        Case 34, 310 'tetrahedra
+                        Case modMeshClasses.Elements.eType.Tetra4, modMeshClasses.Elements.eType.Tetra10 'tetrahedra
                             ' Index lists are local corner positions of the element, in the
                             ' counter-clockwise order the NOTE above relies on for outward
                             ' normals.
@@ -44,7 +44,7 @@ Partial Public Class f
                             Surfs(idx) = MeshFaceString({0, 3, 2}, i)
                             idx += 1
 
-                        Case 35, 313 'pyramids
+                        Case modMeshClasses.Elements.eType.Pyramid5, modMeshClasses.Elements.eType.Pyramid13 'pyramids
                             Surfs(idx) = MeshFaceString({0, 3, 2, 1}, i)
                             idx += 1
                             Surfs(idx) = MeshFaceString({0, 1, 4}, i)
@@ -56,7 +56,7 @@ Partial Public Class f
                             Surfs(idx) = MeshFaceString({3, 0, 4}, i)
                             idx += 1
 
-                        Case 36, 315 'prisms
+                        Case modMeshClasses.Elements.eType.Wedge6, modMeshClasses.Elements.eType.Wedge15 'prisms
                             Surfs(idx) = MeshFaceString({0, 2, 1}, i)
                             idx += 1
                             Surfs(idx) = MeshFaceString({3, 4, 5}, i)
@@ -68,7 +68,7 @@ Partial Public Class f
                             Surfs(idx) = MeshFaceString({2, 0, 3, 5}, i)
                             idx += 1
 
-                        Case 38, 320 'hexahedra
+                        Case modMeshClasses.Elements.eType.Hex8, modMeshClasses.Elements.eType.Hex20 'hexahedra
                             Surfs(idx) = MeshFaceString({0, 3, 2, 1}, i)
                             idx += 1
                             Surfs(idx) = MeshFaceString({0, 1, 5, 4}, i)
@@ -84,11 +84,11 @@ Partial Public Class f
 
                         ' Shell elements add one face each, so a shell lying on a solid face
                         ' can pair with it and cancel it in the loop below.
-                        Case 24, 28 'quadrangles
+                        Case modMeshClasses.Elements.eType.Quad4, modMeshClasses.Elements.eType.Quad8 'quadrangles
                             Surfs(idx) = MeshFaceString({0, 1, 2, 3}, i)
                             idx += 1
 
-                        Case 23, 26 'triangles
+                        Case modMeshClasses.Elements.eType.Tri3, modMeshClasses.Elements.eType.Tri6 'triangles
                             Surfs(idx) = MeshFaceString({0, 1, 2}, i)
                             idx += 1
                     End Select
@@ -422,7 +422,7 @@ Partial Public Class f
                             VStruct.Element(stdx).ID = stdx + 1
                             ' Uses a quadrangle code from the face listing above, so the
                             ' shells are recognised if extraction runs again.
-                            VStruct.Element(stdx).Type = 24
+                            VStruct.Element(stdx).Type = modMeshClasses.Elements.eType.Quad4
                             stdx += 1
                         Catch ex As Exception
                             'continue
@@ -447,7 +447,7 @@ Partial Public Class f
                             VStruct.Element(stdx).VIndices = el
                             VStruct.Element(stdx).ID = stdx + 1
                             ' Uses a triangle code from the face listing above.
-                            VStruct.Element(stdx).Type = 23
+                            VStruct.Element(stdx).Type = modMeshClasses.Elements.eType.Tri3
                             stdx += 1
                         Catch ex As Exception
                             'continue

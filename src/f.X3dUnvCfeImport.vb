@@ -508,7 +508,7 @@ Partial Public Class f
               Elems(curElem) = New Elements
               ' IDs are 1-based and consecutive over accepted elements, not taken from the file.
               Elems(curElem).ID = curElem + 1
-              Elems(curElem).Type = 23
+              Elems(curElem).Type = modMeshClasses.Elements.eType.Tri3
               Elems(curElem).VIndices = {iNode(0), iNode(1), iNode(2)}
               curElem += 1
             End If
