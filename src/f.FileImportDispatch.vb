@@ -663,9 +663,8 @@ Partial Public Class f
             AppErrs.FnPt = 1018010
 
             ' Every import resets the view to faces mode.
-            Dim src As New BitmapImage(New Uri("pack://application:,,,/resources/icons/viewfaces.ico"))
-            BtnViewModeIcon.Source = src
-            ViewMode = 0
+            BtnViewModeIcon.Source = New BitmapImage(New Uri("pack://application:,,,/resources/icons/viewfaces.ico"))
+            ViewMode = ModelViewMode.Faces
 
             If _DesignLicenseOK OrElse _FELicenseOK Then
                 If Bodies IsNot Nothing Then
