@@ -385,7 +385,7 @@ Partial Public Class f
                 Next
             End If
             ReDim Preserve NewVec(VectorCount)
-            Directions = CType(NewVec, Vector3D())
+            Directions = NewVec
 
         Catch ex As Exception
             Directions = Nothing

@@ -375,7 +375,7 @@ RegResult:
             scc.AddCode(code)
             Dim args() As Object = {Verts}
             If Boolean.TryParse(scc.Run("myMacro", args), bln) = False Then bln = False
-            TryRun = CType(bln, Boolean)
+            TryRun = bln
         Catch ex As Exception
             TryRun = False
         End Try
