@@ -325,13 +325,13 @@ Partial Public Class f
                 If FaceencounteredInBody Then
                     For j = 0 To feat.Length - 1
                         If BadBody(j) Then
-                            Dim BadairyBadBody As New CheckBox
-                            BadairyBadBody.Tag = j
-                            BadairyBadBody.Content = Bodies(j).Name
-                            BadairyBadBody.FontStyle = FontStyles.Italic
-                            BadairyBadBody.Foreground = New SolidColorBrush(Colors.Red)
-                            BadairyBadBody.IsChecked = New Boolean?(True)
-                            FixerBodySel.stackPanel.Children.Add(BadairyBadBody)
+                            Dim BadBodyBox As New CheckBox
+                            BadBodyBox.Tag = j
+                            BadBodyBox.Content = Bodies(j).Name
+                            BadBodyBox.FontStyle = FontStyles.Italic
+                            BadBodyBox.Foreground = New SolidColorBrush(Colors.Red)
+                            BadBodyBox.IsChecked = New Boolean?(True)
+                            FixerBodySel.stackPanel.Children.Add(BadBodyBox)
                         Else
                             Dim BadBody2 As New CheckBox
                             BadBody2.Tag = j

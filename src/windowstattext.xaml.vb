@@ -47,13 +47,13 @@ Public Class windowStatText
   Private Sub BtnPressed(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Button1.Click, Button2.Click, Button3.Click, Button4.Click
 
     ' Get control
-    Dim competitorButton As Button = TryCast(sender, Button)
+    Dim pressedButton As Button = TryCast(sender, Button)
 
     ' TryCast yields Nothing for a sender that is not a Button, and then nothing happens.
-    If competitorButton IsNot Nothing Then
+    If pressedButton IsNot Nothing Then
 
       ' Determine which button is pressed.
-      Select Case competitorButton.Tag.ToString().ToLower()
+      Select Case pressedButton.Tag.ToString().ToLower()
 
         Case "btn1"
           _btn = 1
