@@ -361,7 +361,7 @@ Public Class OnshapeData
                 End If
                 hlListener = New Net.HttpListener()
 
-                hlListener.Prefixes.Add(SERVER_URI + Convert.ToString("/"))
+                hlListener.Prefixes.Add(SERVER_URI + "/")
                 hlListener.IgnoreWriteExceptions = False
                 If listenerActive Then hlListener.Stop()
                 listenerActive = True
@@ -408,7 +408,7 @@ Public Class OnshapeData
                 listenerActive = False
 
                 AuthCode = req.QueryString.Item("code")
-                AddLogEntry(Convert.ToString("Authentication code: ") + If(String.IsNullOrEmpty(AuthCode), "(none)", "(received)"))
+                AddLogEntry("Authentication code: " + If(String.IsNullOrEmpty(AuthCode), "(none)", "(received)"))
             Catch ex As Exception
                 AddLogEntry("Error occured in Listen: " + ex.ToString)
                 Status = OnshapeOAuthStatus.Error
@@ -461,8 +461,8 @@ Public Class OnshapeData
                     RefreshToken = o.ToString
                 End If
 
-                AddLogEntry(Convert.ToString("Access Token: ") + If(String.IsNullOrEmpty(AccessToken), "(none)", "(received)"))
-                AddLogEntry(Convert.ToString("Refresh Token: ") + If(String.IsNullOrEmpty(RefreshToken), "(none)", "(received)"))
+                AddLogEntry("Access Token: " + If(String.IsNullOrEmpty(AccessToken), "(none)", "(received)"))
+                AddLogEntry("Refresh Token: " + If(String.IsNullOrEmpty(RefreshToken), "(none)", "(received)"))
 
             Catch ex As Exception
                 Status = OnshapeOAuthStatus.Error
@@ -1584,14 +1584,14 @@ Public Class OnshapeData
                 End Try
                 headers = respo.Headers
                 Try
-                    stcode = CType(respo.StatusCode, Global.System.Net.HttpStatusCode)
+                    stcode = respo.StatusCode
                 Catch ex As Exception
                     stcode = 0
                 End Try
                 If stcode > 299 AndAlso stcode < 310 Then
                     Dim url As String = headers.Get("location")
                     If url <> "" Then
-                        Return GetRequestData(url, 3)
+                        Return GetRequestData(url, DEFAULT_MAX_LEVELS)
                     End If
                 End If
                 Dim io As New IO.StreamReader(respo.GetResponseStream, AppInfo.SysEncoding)
@@ -1629,14 +1629,14 @@ Public Class OnshapeData
             Dim headers As Net.WebHeaderCollection = respo.Headers
             Dim stcode As Integer
             Try
-                stcode = CType(respo.StatusCode, Global.System.Net.HttpStatusCode)
+                stcode = respo.StatusCode
             Catch ex As Exception
                 stcode = 0
             End Try
             If stcode = 307 Then
                 Dim url As String = headers.Get("location")
                 If url <> "" Then
-                    Return GetRequestData(url, 3)
+                    Return GetRequestData(url, DEFAULT_MAX_LEVELS)
                 End If
             End If
             Dim io As New IO.StreamReader(respo.GetResponseStream, AppInfo.SysEncoding)

@@ -300,7 +300,7 @@ Partial Public Class f
                 Group3D_Stereo.Children.Add(DL6)
                 Group3D_Stereo.Children.Add(DL7)
                 Group3D_Stereo.Children.Add(DL8)
-            ElseIf Type = 0 Then
+            ElseIf Type = LightType.Tet Then
                 DL1.Color = LColor
                 DL2.Color = LColor
                 DL3.Color = LColor

@@ -668,8 +668,8 @@ Partial Public Class f
                     txtBodyBox.Text = "{" & CStr(Math.Round(.ExtentMax.X - .ExtentMin.X, 4)) & "/" & _
                                       CStr(Math.Round(.ExtentMax.Y - .ExtentMin.Y, 4)) & "/" & _
                                       CStr(Math.Round(.ExtentMax.Z - .ExtentMin.Z, 4)) & "} [" & CFG.WorkUnits & "]"
-                    txtBodyBox.ToolTip = "Max Point: " & CStr(.ExtentMax.ToString) & vbCrLf & _
-                                         "Min Point: " & CStr(.ExtentMin.ToString)
+                    txtBodyBox.ToolTip = "Max Point: " & .ExtentMax.ToString & vbCrLf & _
+                                         "Min Point: " & .ExtentMin.ToString
 
                     txtBodyArea.Text = Math.Round(.SurfaceArea, 4).ToString & " [" & CFG.WorkUnits & "^2]"
                     txtBodyType.Text = CStr(IIf(.IsSolid, "Solid", "Shell"))

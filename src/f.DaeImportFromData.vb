@@ -159,7 +159,7 @@ Partial Public Class f
                                 SearchLen = 0
                                 For d = 0 To p.Length - 1
                                     If Len(p(d).Replace(" ", "")) > 1 And p(d).Length > SearchLen AndAlso InStr(p(d), "float_array", CompareMethod.Text) = 0 Then
-                                        SearchLen = CInt(p(d).Length)
+                                        SearchLen = p(d).Length
                                         iv = d
                                     End If
                                 Next
@@ -258,9 +258,9 @@ Partial Public Class f
                                 ' Break up the data string
                                 p = n.ToLower.Split({">", "<"}, StringSplitOptions.RemoveEmptyEntries)
                                 If Len(p(0).Replace(" ", "")) = 0 Then
-                                    p = CType(p(2).Split(" "c), String())
+                                    p = p(2).Split(" "c)
                                 Else
-                                    p = CType(p(1).Split(" "c), String())
+                                    p = p(1).Split(" "c)
                                 End If
                                 g = 0
                                 For A = SourcePtr To p.Length - 1 Step MaxPtr + 1

@@ -26,8 +26,8 @@ Partial Public Class f
         Dim k As Integer
         Dim m As Integer
         Dim t() As String
-        Dim sp() As Char = {CType(CChar(ControlChars.Quote), Char)}
-        Dim SplitChar() As Char = {CType(CChar(ControlChars.Quote), Char), CType(CChar(" "), Char), CType(">", Char), CType("<", Char)}
+        Dim sp() As Char = {CChar(ControlChars.Quote)}
+        Dim SplitChar() As Char = {CChar(ControlChars.Quote), CChar(" "), CType(">", Char), CType("<", Char)}
         Dim cNormCheck As New ArrayList
         Dim Units As Single
         Dim SplitList() As Char
@@ -366,7 +366,7 @@ Partial Public Class f
                 ReDim PV3D(Offsets.Length \ 3 - 1)
                 j = 0
                 For k = 0 To Offsets.Length - 1 Step 3
-                    PV3D(j) = New Point3D(CDbl(Offsets(k)), CDbl(Offsets(k + 1)), CDbl(Offsets(k + 2)))
+                    PV3D(j) = New Point3D(Offsets(k), Offsets(k + 1), Offsets(k + 2))
                     j += 1
                 Next
                 If i > NodesTriangles.Length - 1 Then ReDim Preserve NodesTriangles(i + 1000)
@@ -376,10 +376,10 @@ Partial Public Class f
                 End If
                 For j = 0 To NodesTriangles(i).AL.Count - 1
                     GeomMatrix = CType(NodesTriangles(i).AL.Item(j), Double())
-                    Matrix3DD = New Matrix3D(CDbl(GeomMatrix(0)), CDbl(GeomMatrix(4)), CDbl(GeomMatrix(8)), CDbl(GeomMatrix(12)), _
-                                             CDbl(GeomMatrix(1)), CDbl(GeomMatrix(5)), CDbl(GeomMatrix(9)), CDbl(GeomMatrix(13)), _
-                                             CDbl(GeomMatrix(2)), CDbl(GeomMatrix(6)), CDbl(GeomMatrix(10)), CDbl(GeomMatrix(14)), _
-                                             CDbl(GeomMatrix(3)), CDbl(GeomMatrix(7)), CDbl(GeomMatrix(11)), CDbl(GeomMatrix(15)))
+                    Matrix3DD = New Matrix3D(GeomMatrix(0), GeomMatrix(4), GeomMatrix(8), GeomMatrix(12), _
+                                             GeomMatrix(1), GeomMatrix(5), GeomMatrix(9), GeomMatrix(13), _
+                                             GeomMatrix(2), GeomMatrix(6), GeomMatrix(10), GeomMatrix(14), _
+                                             GeomMatrix(3), GeomMatrix(7), GeomMatrix(11), GeomMatrix(15))
                     For k = 0 To B.Length - 1 Step 3
                         If ID > STL.Length - 1 Then ReDim Preserve STL(ID + 100000)
                         ReDim STL(ID).Color(2)
@@ -394,7 +394,7 @@ Partial Public Class f
             End If
         Next
         ReDim Preserve STL(ID - 1)
-        RoundD = CDbl(Math.Round(CDbl(Units), 4))
+        RoundD = Math.Round(CDbl(Units), 4)
 
         'Scale Model
         If RoundD = 1.0 Then

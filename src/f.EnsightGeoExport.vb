@@ -115,7 +115,7 @@ Partial Public Class f
                     ' Type codes are the dimension followed by the node count. For example, 23 is
                     ' a 3-node triangle and 320 a 20-node hexahedron, so every code above 33 is a
                     ' volume element.
-                    If GeoElements(j).Type > 33 Then 'Not a 2D element
+                    If GeoElements(j).Type > ElementType.shell3 Then 'Not a 2D element
                         tGeoElements(ElementsProcessed) = New Elements(GeoElements(j))
                         ElementsProcessed += 1
                     End If
@@ -351,7 +351,7 @@ Partial Public Class f
                 Dim tGeoElements(GeoElements.Length - 1) As Elements
                 ElementsProcessed = 0
                 For j = 0 To GeoElements.Length - 1
-                    If CInt(GeoElements(j).AL(1)) > 33 Then 'Not a 2D element
+                    If CInt(GeoElements(j).AL(1)) > ElementType.shell3 Then 'Not a 2D element
                         If tGeoElements(ElementsProcessed) Is Nothing Then tGeoElements(ElementsProcessed) = New Elements
                         ReDim tGeoElements(ElementsProcessed).VIndices(GeoElements(j).AL.Count - 3)
                         tGeoElements(ElementsProcessed).ID = CInt(GeoElements(j).AL(0))

@@ -161,14 +161,14 @@ Partial Public Class f
         ' not exceed 255.
         Select Case tmp
             Case 1
-                Ret = CInt(Integer.Parse(Chr(Character1))) * 1
+                Ret = Integer.Parse(Chr(Character1)) * 1
             Case 2
-                Ret = CInt(Integer.Parse(Chr(Character1))) * 10
-                Ret += CInt(Integer.Parse(Chr(Character2))) * 1
+                Ret = Integer.Parse(Chr(Character1)) * 10
+                Ret += Integer.Parse(Chr(Character2)) * 1
             Case 3
-                Ret = CInt(Integer.Parse(Chr(Character1))) * 100
-                Ret += CInt(Integer.Parse(Chr(Character2))) * 10
-                Ret += CInt(Integer.Parse(Chr(Character3))) * 1
+                Ret = Integer.Parse(Chr(Character1)) * 100
+                Ret += Integer.Parse(Chr(Character2)) * 10
+                Ret += Integer.Parse(Chr(Character3)) * 1
             Case Else
                 Ret = IfFail
         End Select

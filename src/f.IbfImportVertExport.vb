@@ -72,7 +72,7 @@ Partial Public Class f
                 If InStr(OL.ToUpper, "<INSTEP", CompareMethod.Text) > 0 Then
                     'This is the initial tag
                     s = OL.Split(StringDelim, StringSplitOptions.RemoveEmptyEntries)
-                    For i = 0 To CInt(s.Length - 1)
+                    For i = 0 To s.Length - 1
                         If InStr(s(i).ToUpper, "VERSION=", CompareMethod.Text) > 0 Then
                             Version = s(i + 1)
                             Exit For
@@ -96,21 +96,21 @@ Partial Public Class f
                     fldCamera(2) = ""
                     Do
                         s = OL.Split(StringDelim, StringSplitOptions.RemoveEmptyEntries)
-                        For i = 0 To CInt(s.Length - 1)
+                        For i = 0 To s.Length - 1
                             If InStr(s(i).ToUpper, "LOCATION=", CompareMethod.Text) > 0 Then
                                 fldCamera(0) = s(i + 1)
                                 Exit For
                             End If
                         Next
 
-                        For i = 0 To CInt(s.Length - 1)
+                        For i = 0 To s.Length - 1
                             If InStr(s(i).ToUpper, "LOOKDIRECTION=", CompareMethod.Text) > 0 Then
                                 fldCamera(1) = s(i + 1)
                                 Exit For
                             End If
                         Next
 
-                        For i = 0 To CInt(s.Length - 1)
+                        For i = 0 To s.Length - 1
                             If InStr(s(i).ToUpper, "UP=", CompareMethod.Text) > 0 Then
                                 fldCamera(2) = s(i + 1)
                                 Exit For
@@ -144,7 +144,7 @@ Partial Public Class f
                         End If
                         s = OL.Split(StringDelim, StringSplitOptions.RemoveEmptyEntries)
                         If s.Length > 1 Then
-                            For i = 0 To CInt(s.Length - 1)
+                            For i = 0 To s.Length - 1
                                 If InStr(s(i).ToUpper, "INDEX=", CompareMethod.Text) > 0 Then
                                     DefBodyIndex = s(i + 1)
                                     s1 = DefBodyIndex.Split(IndexDelim)
@@ -154,91 +154,91 @@ Partial Public Class f
                                 End If
                             Next
 
-                            For i = 0 To CInt(s.Length - 1)
+                            For i = 0 To s.Length - 1
                                 If InStr(s(i).ToUpper, "NAME=", CompareMethod.Text) > 0 Then
                                     DefBodyName = s(i + 1)
                                     Exit For
                                 End If
                             Next
 
-                            For i = 0 To CInt(s.Length - 1)
+                            For i = 0 To s.Length - 1
                                 If InStr(s(i).ToUpper, "MAX=", CompareMethod.Text) > 0 Then
                                     DefBodyMax = s(i + 1)
                                     Exit For
                                 End If
                             Next
 
-                            For i = 0 To CInt(s.Length - 1)
+                            For i = 0 To s.Length - 1
                                 If InStr(s(i).ToUpper, "MIN=", CompareMethod.Text) > 0 Then
                                     DefBodyMin = s(i + 1)
                                     Exit For
                                 End If
                             Next
 
-                            For i = 0 To CInt(s.Length - 1)
+                            For i = 0 To s.Length - 1
                                 If InStr(s(i).ToUpper, "AREA=", CompareMethod.Text) > 0 Then
                                     DefBodyArea = s(i + 1)
                                     Exit For
                                 End If
                             Next
 
-                            For i = 0 To CInt(s.Length - 1)
+                            For i = 0 To s.Length - 1
                                 If InStr(s(i).ToUpper, "VERTICES=", CompareMethod.Text) > 0 Then
                                     DefBodyVertices = s(i + 1)
                                     Exit For
                                 End If
                             Next
 
-                            For i = 0 To CInt(s.Length - 1)
+                            For i = 0 To s.Length - 1
                                 If InStr(s(i).ToUpper, "EDGES=", CompareMethod.Text) > 0 Then
                                     DefBodyEdges = s(i + 1)
                                     Exit For
                                 End If
                             Next
 
-                            For i = 0 To CInt(s.Length - 1)
+                            For i = 0 To s.Length - 1
                                 If InStr(s(i).ToUpper, "COLOR=", CompareMethod.Text) > 0 Then
                                     DefBodyColor = s(i + 1)
                                     Exit For
                                 End If
                             Next
 
-                            For i = 0 To CInt(s.Length - 1)
+                            For i = 0 To s.Length - 1
                                 If InStr(s(i).ToUpper, "OPACITY=", CompareMethod.Text) > 0 Then
                                     DefBodyOpacity = s(i + 1)
                                     Exit For
                                 End If
                             Next
 
-                            For i = 0 To CInt(s.Length - 1)
+                            For i = 0 To s.Length - 1
                                 If InStr(s(i).ToUpper, "DIFFUSE=", CompareMethod.Text) > 0 Then
                                     DefBodyDiffuse = s(i + 1)
                                     Exit For
                                 End If
                             Next
 
-                            For i = 0 To CInt(s.Length - 1)
+                            For i = 0 To s.Length - 1
                                 If InStr(s(i).ToUpper, "SPECULAR=", CompareMethod.Text) > 0 Then
                                     DefBodySpecular = s(i + 1)
                                     Exit For
                                 End If
                             Next
 
-                            For i = 0 To CInt(s.Length - 1)
+                            For i = 0 To s.Length - 1
                                 If InStr(s(i).ToUpper, "SPECULARPOWER=", CompareMethod.Text) > 0 Then
                                     DefBodySpecularPwr = s(i + 1)
                                     Exit For
                                 End If
                             Next
 
-                            For i = 0 To CInt(s.Length - 1)
+                            For i = 0 To s.Length - 1
                                 If InStr(s(i).ToUpper, "EMISSIVE=", CompareMethod.Text) > 0 Then
                                     DefBodyEmissive = s(i + 1)
                                     Exit For
                                 End If
                             Next
 
-                            For i = 0 To CInt(s.Length - 1)
+                            For i = 0 To s.Length - 1
                                 If InStr(s(i).ToUpper, "REPRESENTATION=", CompareMethod.Text) > 0 Then
                                     DefBodyRepr = s(i + 1)
                                     Exit For
@@ -281,7 +281,7 @@ Partial Public Class f
                 End If
             Loop While InStr(OL.ToUpper, "<DATA ", CompareMethod.Text) <= 0
             s = Mid(OL, 1, 80).Split(New Char() {" ", ">"}, StringSplitOptions.RemoveEmptyEntries)
-            For i = 0 To CInt(s.Length - 1)
+            For i = 0 To s.Length - 1
                 If InStr(s(i).ToUpper, "<DATA", CompareMethod.Text) > 0 Then
                     ByteIndex = CInt(s(i + 1))
                     Exit For
@@ -306,7 +306,7 @@ Partial Public Class f
             Next
 
             ReDim Vertices(ver.Length - 1)
-            For i = 0 To CInt(ver.Length - 1)
+            For i = 0 To ver.Length - 1
                 Vertices(i).Location = ver(i)
             Next
 

@@ -45,7 +45,7 @@ Partial Public Class f
                     ' A "facet normal x y z" line puts x, y and z at S(2) to S(4). That normal
                     ' holds for the vertices that follow until the next normal line, and (1,1,1)
                     ' is used before any appears.
-                    Norm = New Vector3D(CDbl(System.Math.Round(Double.Parse(S(2)), 8)), CDbl(System.Math.Round(Double.Parse(S(3)), 8)), CDbl(System.Math.Round(Double.Parse(S(4)), 8)))
+                    Norm = New Vector3D(System.Math.Round(Double.Parse(S(2)), 8), System.Math.Round(Double.Parse(S(3)), 8), System.Math.Round(Double.Parse(S(4)), 8))
 
                 ElseIf InStr(1, T, "vertex") > 0 Then
                     S = T.Split(New [Char]() {CChar(" ")}, StringSplitOptions.RemoveEmptyEntries)
@@ -147,7 +147,7 @@ Partial Public Class f
                     .Type = I
                     ' Issues(100 + I) must run parallel to Issues(I). The label at position X
                     ' belongs to the point at position X, so both lists need the same count.
-                    .Tag = CStr(Issues(CInt(100 + I)).AL(X))
+                    .Tag = CStr(Issues(100 + I).AL(X))
                 End With
 
                 ErrCtr += 1

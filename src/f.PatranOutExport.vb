@@ -290,7 +290,7 @@ Partial Public Class f
                         ' Each member takes two 8-character fields, so the header holds 2*m. The
                         ' line count is the name line plus one line per 10 fields. For example, m
                         ' = 7 gives 14 fields and 1 + 23\10 = 3 lines.
-                        SW.Write("21" & Space(8 - MaxZone.ToString.Length) & MaxZone.ToString & Space(8 - (2 * m).ToString.Length) & (2 * m).ToString & Space(8 - CType(1 + ((2 * m + 9) \ 10), Integer).ToString.Length) & CType(1 + ((2 * m + 9) \ 10), Integer).ToString & "       0       0       0       0       0")
+                        SW.Write("21" & Space(8 - MaxZone.ToString.Length) & MaxZone.ToString & Space(8 - (2 * m).ToString.Length) & (2 * m).ToString & Space(8 - (1 + ((2 * m + 9) \ 10)).ToString.Length) & (1 + ((2 * m + 9) \ 10)).ToString & "       0       0       0       0       0")
                         SW.Write(CR)
 
                         SaveFaceZoneName = VolMeshNames(n).ToUpper
@@ -345,7 +345,7 @@ Partial Public Class f
 
                         MaxZone = MaxZone + 1
 
-                        SW.Write("21" & Space(8 - MaxZone.ToString.Length) & MaxZone.ToString & Space(8 - (2 * m).ToString.Length) & (2 * m).ToString & Space(8 - CType(1 + ((2 * m + 9) \ 10), Integer).ToString.Length) & CType(1 + ((2 * m + 9) \ 10), Integer).ToString & "       0       0       0       0       0")
+                        SW.Write("21" & Space(8 - MaxZone.ToString.Length) & MaxZone.ToString & Space(8 - (2 * m).ToString.Length) & (2 * m).ToString & Space(8 - (1 + ((2 * m + 9) \ 10)).ToString.Length) & (1 + ((2 * m + 9) \ 10)).ToString & "       0       0       0       0       0")
                         SW.Write(CR)
 
                         SW.Write(ZoneGenericName)

@@ -484,7 +484,7 @@ Partial Public Class f
                         ' Element type 23 is a triangle type that SurfacesToSTL reads. Indices are
                         ' stored one-based, which is why SurfacesToSTL subtracts 1 from every
                         ' VIndices entry.
-                        VolMesh.Element(ElementCount) = New Elements(ElementCount + 1, 23, {EdgeIdx(0) + 1, EdgeIdx(1) + 1, EdgeIdx(2) + 1})
+                        VolMesh.Element(ElementCount) = New Elements(ElementCount + 1, modMeshClasses.Elements.eType.Tri3, {EdgeIdx(0) + 1, EdgeIdx(1) + 1, EdgeIdx(2) + 1})
                         ElementCount = ElementCount + 1
 
                     Next

@@ -332,9 +332,9 @@ Partial Public Class f
             With .Vertex(A)
                ' Scales about the origin. For example, (1,2,3) with factor 2 becomes (2,4,6).
                ' Results are stored as Single.
-               .Loc = New Point3Ds(CSng(.Loc.X * ScaleFactor), _
-                                   CSng(.Loc.Y * ScaleFactor), _
-                                   CSng(.Loc.Z * ScaleFactor))
+               .Loc = New Point3Ds(.Loc.X * ScaleFactor, _
+                                   .Loc.Y * ScaleFactor, _
+                                   .Loc.Z * ScaleFactor)
             End With
          Next
       End With

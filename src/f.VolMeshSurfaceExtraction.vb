@@ -138,7 +138,7 @@ Partial Public Class f
         ' Every triangle gets this one colour.
         Dim clr As System.Windows.Media.Color = System.Windows.Media.Colors.White
 
-        If Action = 0 Then
+        If Action = MeshAction.ToSurface Then
             'ok to remove old mesh for surface
             Dim stdx As Integer = 0
             ' A quad face splits into two triangles, so twice the face count is the most that

@@ -360,7 +360,7 @@ Partial Public Class windowFixer2
     End Function
 
     Private Function AvgPoint(Point1 As Point3D, Point2 As Point3D) As Point3D
-        Return New Point3D(CDbl((Point1.X + Point2.X) / 2), CDbl((Point1.Y + Point2.Y) / 2), CDbl((Point1.Z + Point2.Z) / 2))
+        Return New Point3D((Point1.X + Point2.X) / 2, (Point1.Y + Point2.Y) / 2, (Point1.Z + Point2.Z) / 2)
     End Function
 
     Private Function RoundPt3(Pt As Point3D, Decimals As Integer) As Point3D

@@ -729,8 +729,7 @@ Public Class windowGDML
         Dim s As String = InputBox("Fraction for " & ObjName & " (single,string)", "Z Value")
         If s <> "" Then
             Dim Splitter As Char = ","
-            Dim tagSplit As String = s
-            Dim DataArray() As String = tagSplit.Split(Splitter)
+            Dim DataArray() As String = s.Split(Splitter)
             Try
                 ' When fract is still Nothing, reading Length throws. The Catch below then starts
                 ' a one-element array.

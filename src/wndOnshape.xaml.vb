@@ -440,8 +440,7 @@ Class onshape
     Private Sub getDocsAsync(sender As Object, e As System.ComponentModel.DoWorkEventArgs)
         ' GetDataAsync builds its own dictionary instead of filling _docs, so the worker writes
         ' nothing the UI thread reads.
-        Dim _d As Object = GetDataAsync()
-        e.Result = _d
+        e.Result = GetDataAsync()
     End Sub
 
     ''' <summary>

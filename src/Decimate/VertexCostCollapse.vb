@@ -1233,9 +1233,8 @@ Rollback:
     End Function
 
     Private Function TEMP_CheckFullDataIntegrity(Optional ByRef location As Object = Nothing) As Boolean
-        Dim returnVal As Boolean = True
 
-        Return returnVal
+        Return True
 
     End Function
 
@@ -2304,15 +2303,13 @@ Rollback:
 
     Private Function FixColinearEdgeCollapses(OpposingVerts As List(Of Integer), IssueFacet As Integer, TargetVert As Integer) _
                                                 As List(Of Integer)
-        Dim retList As List(Of Integer) = Nothing
        
-        Return retList
+        Return Nothing
     End Function
 
     Private Function ModifiedFlippedFacet(FacetIndex As Integer, StaticVertex As Integer, ByRef MoveVertexIndex As Integer) As List(Of Integer)
-        Dim retList As List(Of Integer) = Nothing
        
-        Return retList
+        Return Nothing
     End Function
 
     ''' <summary>
