@@ -428,7 +428,7 @@ Partial Public Class f
                         ' Integer division differs from the real quotient only when there is a
                         ' remainder, so this rounds up to whole bytes. Example: 10 \ 8 = 1 but 10
                         ' / 8 = 1.25, so 2 bytes.
-                        If CBool((.Feature(j).Edge.Length \ 8) <> CSng(.Feature(j).Edge.Length / 8)) Then
+                        If (.Feature(j).Edge.Length \ 8) <> CSng(.Feature(j).Edge.Length / 8) Then
                             PDefLen += ((.Feature(j).Edge.Length \ 8) + 1) * 3  ' Length of boolean arrays
                         Else
                             PDefLen += ((.Feature(j).Edge.Length \ 8)) * 3
@@ -441,7 +441,7 @@ Partial Public Class f
                             PDefLen += 4 * .Feature(j).Holes.Length                  ' Length of holes block
                             For ii As Int32 = 0 To .Feature(j).Holes.Length - 1
                                 PDefLen += 4 * .Feature(j).Holes(ii).Edge.Length                 ' Length of holes edge reference section
-                                If CBool((.Feature(j).Holes(ii).Edge.Length \ 8) <> CSng(.Feature(j).Holes(ii).Edge.Length / 8)) Then
+                                If (.Feature(j).Holes(ii).Edge.Length \ 8) <> CSng(.Feature(j).Holes(ii).Edge.Length / 8) Then
                                     PDefLen += (.Feature(j).Holes(ii).Edge.Length \ 8) + 1
                                 Else
                                     PDefLen += (.Feature(j).Holes(ii).Edge.Length \ 8)
@@ -450,7 +450,7 @@ Partial Public Class f
                         End If
                     Next j
 
-                    If CBool((NumPoly \ 8) <> CSng(NumPoly / 8)) Then
+                    If (NumPoly \ 8) <> CSng(NumPoly / 8) Then
                         PDefLen += 3 * ((NumPoly \ 8) + 1)  ' Assume virtual edges for all
                     Else
                         PDefLen += 3 * ((NumPoly \ 8) + 0)

@@ -774,7 +774,7 @@ Partial Public Class ParallelVertexCostCollapse
     ' Appends the move vertex's edges to the target's, leaving out edges being replaced. It then
     ' removes the collapsed edge and any tetrahedron edges from the target.
     Dim i As Integer
-    Dim bMaybeIWantToDeleteYou As Boolean
+    Dim addedCollapseEdge As Boolean
 
     ' This procedure is somewhat different from the others.  We're going to make a completely
     ' new list which does not include dead edges.
@@ -784,9 +784,9 @@ Partial Public Class ParallelVertexCostCollapse
       ' into the target. It is taken out again afterwards, and a caller's existing entry for it
       ' stays.
       Replacements.Add(CollapseEdge, -1)
-      bMaybeIWantToDeleteYou = True
+      addedCollapseEdge = True
     Else
-      bMaybeIWantToDeleteYou = False
+      addedCollapseEdge = False
     End If
 
     For i = 0 To _verts(MoveVert).UsedByEdge.Count - 1
@@ -799,7 +799,7 @@ Partial Public Class ParallelVertexCostCollapse
     ' List.Remove removes only the first occurrence.
     _verts(TargetVert).UsedByEdge.Remove(CollapseEdge)
 
-    If bMaybeIWantToDeleteYou Then Replacements.Remove(CollapseEdge)
+    If addedCollapseEdge Then Replacements.Remove(CollapseEdge)
 
     ' Facets always carry the same edge index, so they should be clean.
     If DeletedEdges Is Nothing Then Exit Sub
@@ -1874,7 +1874,7 @@ Partial Public Class ParallelVertexCostCollapse
       ByVal OpposingVerts As List(Of Integer)) As List(Of Integer)
     ' Performs the same repair without a pass limit, fixing each flipped facet as soon as it is
     ' found.
-    Static xx As Integer = 0
+    Static callCount As Integer = 0
     Dim i As Integer
     Dim j As Integer
     Dim changeOnFacetFlipOccurred As Boolean
@@ -1886,7 +1886,7 @@ Partial Public Class ParallelVertexCostCollapse
     Dim FacetNeighbors As List(Of Integer)
     Dim f1 As List(Of Integer)
 
-    xx += 1
+    callCount += 1
 
 
     iter = 0
