@@ -334,7 +334,7 @@ Public Class VolMeshCheck
         Dim permList As New List(Of Integer())
 
         ' values is swapped in place during recursion but is back in its original order on return.
-        permuteWorker(values, 0, CInt(values.Length), permList)
+        permuteWorker(values, 0, values.Length, permList)
         Return permList
     End Function
 

@@ -640,14 +640,14 @@ Partial Public Class f
             ' shortest real edge.
             For x = 0 To lengthArray.Length - 1
                 If lengthArray(x) > 0.0 Then
-                    mystr += " Point " & CStr(Edges(edgeOrder(x)).P(1).ToString) & " to Point " & CStr(Edges(edgeOrder(x)).P(0).ToString) & " Distance is smallest at " & lengthArray(x).ToString & vbCrLf
+                    mystr += " Point " & Edges(edgeOrder(x)).P(1).ToString & " to Point " & Edges(edgeOrder(x)).P(0).ToString & " Distance is smallest at " & lengthArray(x).ToString & vbCrLf
                     Exit For
                 End If
             Next
             ' This lists every zero-length edge and stops at the first positive length.
             For x = 0 To lengthArray.Length - 1
                 If lengthArray(x) = 0.0 Then
-                    mystr += " Point " & CStr(Edges(edgeOrder(x)).P(1).ToString) & " to Point " & CStr(Edges(edgeOrder(x)).P(0).ToString) & " Distance is Zero!" & vbCrLf
+                    mystr += " Point " & Edges(edgeOrder(x)).P(1).ToString & " to Point " & Edges(edgeOrder(x)).P(0).ToString & " Distance is Zero!" & vbCrLf
                 ElseIf lengthArray(x) > 0.0 Then
                     Exit For
                 End If

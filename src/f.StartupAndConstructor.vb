@@ -32,7 +32,7 @@ Partial Public Class f
 
     Dim _STLinBinary As String = "binary"
 
-    Dim _ViewMode As Integer = 0
+    Dim _ViewMode As Integer = ModelViewMode.Faces
 
     Dim _FacetsConsolidated As Boolean = False 'show only outer loop of STL mesh
     Dim _LoadSurfacesFromPlanarElements As Boolean = False 'a version 1.1.2 feature change. It alters version 1.1.1 of how simple non-port-hole surfaces were coded in the JSON file.

@@ -437,8 +437,7 @@ Partial Public Class f
         OBJ.Body(0).Facet = FacetGroups
 
         timeToSort.Stop()
-        Dim tmpVar As Long = timeToSort.ElapsedMilliseconds
-        MsgBox(tmpVar.ToString)
+        MsgBox(timeToSort.ElapsedMilliseconds.ToString)
 
         StatusUpdate(LANG.Translate("Done"), True)
 
