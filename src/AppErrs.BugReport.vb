@@ -7,6 +7,6 @@ Partial Public Class AppErrs
     ''' the site confirmed it. The user asked for this report, so CanUploadErr does not stop it.
     ''' </summary>
     Public Shared Function SubmitReport(ByVal Report As String) As Boolean
-        Return PostToPHP(phpLoc, Report, "http://www.valvatix.example/instep/_err/ok.htm")
+        Return PostToPHP(phpLoc, Report, "https://www.valvatix.example/instep/_err/ok.htm")
     End Function
 End Class

@@ -21,7 +21,7 @@ Public Class AppErrs
     Private Shared isInProcess As Boolean = False
     Private Shared phpTimeout As Int32 = 10000
     Private Shared phpTimeoutAsync As Int32 = 10000
-    Private Const phpLoc As String = "http://www.valvatix.example/instep/_err/errnotify.php"
+    Private Const phpLoc As String = "https://www.valvatix.example/instep/_err/errnotify.php"
     Private Shared Event PostAsyncCompleted(ByVal PostOK As Boolean)
 
 
@@ -81,7 +81,7 @@ Public Class AppErrs
         End If
         Dim sData As String = CollectData()
         ' Only a confirmed post clears the record; any other result stores it for a later attempt.
-        If PostToPHP(phpLoc, sData, "http://www.valvatix.example/instep/_err/ok.htm") Then Clear() Else StoreErrEntry()
+        If PostToPHP(phpLoc, sData, "https://www.valvatix.example/instep/_err/ok.htm") Then Clear() Else StoreErrEntry()
     End Sub
     Public Shared Sub SubmitErr(ByVal Message As String)
         ' When uploading is not allowed, the current record is stored, not Message.
@@ -90,7 +90,7 @@ Public Class AppErrs
             Exit Sub
         End If
         ' The post result is not checked here, so nothing is cleared or stored afterwards.
-        PostToPHP(phpLoc, Message, "http://www.valvatix.example/instep/_err/ok.htm")
+        PostToPHP(phpLoc, Message, "https://www.valvatix.example/instep/_err/ok.htm")
     End Sub
 
     Public Shared Sub SubmitCurrentErrAsync()
@@ -219,7 +219,7 @@ Public Class AppErrs
     End Function
     Private Shared Sub PostToPHPAsync_Start()
         Dim sData As String = CollectData()
-        RaiseEvent PostAsyncCompleted(PostToPHP(phpLoc, sData, "http://www.valvatix.example/instep/_err/ok.htm", phpTimeoutAsync))
+        RaiseEvent PostAsyncCompleted(PostToPHP(phpLoc, sData, "https://www.valvatix.example/instep/_err/ok.htm", phpTimeoutAsync))
     End Sub
     ''' <summary>
     ''' Raised from PostToPHPAsync_Start, so this runs on the worker thread. The busy flag is

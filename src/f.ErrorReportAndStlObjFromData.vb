@@ -144,7 +144,8 @@ Partial Public Class f
         FileName = "ERR" & FileName
 
         Dim Request As FtpWebRequest = CType(WebRequest.Create(Server & "/" & FileName & ".log"), FtpWebRequest)
-        Request.Credentials = New NetworkCredential("<ftp-user>", "<ftp-password>")
+        ' The login comes from the user's settings, not from the program file.
+        Request.Credentials = New NetworkCredential(My.Settings.ErrFtpUser, My.Settings.ErrFtpPassword)
         Request.Method = "STOR"
         Request.EnableSsl = True
 

@@ -458,7 +458,7 @@ Partial Public Class f
                         If t > iElms.Length - 1 Then
                             ReDim Preserve iElms(t + 10000)
                         End If
-                        If iElms(t).AL Is Nothing Then iElms(t).AL = New ArrayList
+                        If iElms(t) Is Nothing Then iElms(t) = New IntegerArrayList
                         iElms(t).AL.Add(New Integer() {CInt(Mid(inStr, 25, 8)), CInt(Mid(inStr, 33, 8)), CInt(Mid(inStr, 41, 8)), CInt(Mid(inStr, 49, 8))})
                         If t > ElmCount Then ElmCount = t
 
@@ -468,7 +468,7 @@ Partial Public Class f
                         If t > iElms.Length - 1 Then
                             ReDim Preserve iElms(t + 10000)
                         End If
-                        If iElms(t).AL Is Nothing Then iElms(t).AL = New ArrayList
+                        If iElms(t) Is Nothing Then iElms(t) = New IntegerArrayList
                         iElms(t).AL.Add(New Integer() {CInt(Mid(inStr, 25, 8)), CInt(Mid(inStr, 33, 8)), CInt(Mid(inStr, 41, 8))})
                         If t > ElmCount Then ElmCount = t
 
@@ -511,8 +511,8 @@ Partial Public Class f
                     If TNd > oNodesCont.Length - 1 Then ReDim Preserve oNodesCont(TNd + 10000)
 
                     'Open the contour:
-                    If oNodesCont(TNd).AL Is Nothing Then
-                        oNodesCont(TNd).AL = New ArrayList
+                    If oNodesCont(TNd) Is Nothing Then
+                        oNodesCont(TNd) = New IntegerArrayList
                     End If
 
                     'Add Value to Contour:
@@ -523,7 +523,7 @@ Partial Public Class f
 
             'Average the Nodes in the ArrayList:
             For i = 0 To oNodesCont.Length - 1
-                If oNodesCont(i).AL Is Nothing = False Then
+                If oNodesCont(i) Is Nothing = False Then
                     PresNode = 0
                     For j = 0 To oNodesCont(i).AL.Count - 1
                         PresNode += CDbl(oNodesCont(i).AL.Item(j))
@@ -561,7 +561,7 @@ Partial Public Class f
                     oWrite.WriteLine("x [mm],y [mm], z[mm], p [psi]")
 
                     For i = 0 To oNodesCont.Length - 1
-                        If oNodesCont(i).AL Is Nothing = False Then
+                        If oNodesCont(i) Is Nothing = False Then
                             ' Only nodes that received at least one pressure are written; after
                             ' averaging, item 0 holds the node's single value. Coordinates are
                             ' written as read, and the unit labels in the header do not convert

@@ -261,9 +261,9 @@ Partial Public Class f
                             VolRef = L(1)
                         End If
                     Loop Until InStr(Ln.ToLower, "</physvol>", CompareMethod.Text) > 0
-                    ' A physvol without volumeref is stored under "". A second physvol naming the
-                    ' same volume makes Add raise ArgumentException.
-                    OffSetTable.Add(VolRef, VolLocation)
+                    ' A physvol without volumeref is stored under "". A later physvol naming the
+                    ' same volume replaces the earlier offset.
+                    OffSetTable(VolRef) = VolLocation
                     ParameterFound = True
                 End If
             End If

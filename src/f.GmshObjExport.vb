@@ -177,21 +177,21 @@ Partial Public Class f
 
                 'write the element type
                 ByteOut = BitConverter.GetBytes(ElTypes(.Type))
-                GmshOut.Write(System.Text.Encoding.Default.GetString(ByteOut))
+                GmshOut.Write(AppInfo.SysEncoding.GetString(ByteOut))
                 'Write the Number of Tags (1)
                 ByteOut = BitConverter.GetBytes(1)
-                GmshOut.Write(System.Text.Encoding.Default.GetString(ByteOut))
+                GmshOut.Write(AppInfo.SysEncoding.GetString(ByteOut))
                 'write the count of the following int32s (2)
                 ByteOut = BitConverter.GetBytes(2)
-                GmshOut.Write(System.Text.Encoding.Default.GetString(ByteOut))
+                GmshOut.Write(AppInfo.SysEncoding.GetString(ByteOut))
                 'Write the Element Index Number
                 'Write the Element Tags (2)
                 ByteOut = BitConverter.GetBytes(i + 1)
-                GmshOut.Write(System.Text.Encoding.Default.GetString(ByteOut))
+                GmshOut.Write(AppInfo.SysEncoding.GetString(ByteOut))
                 ByteOut = BitConverter.GetBytes(0)
-                GmshOut.Write(System.Text.Encoding.Default.GetString(ByteOut))
+                GmshOut.Write(AppInfo.SysEncoding.GetString(ByteOut))
                 ByteOut = BitConverter.GetBytes(0)
-                GmshOut.Write(System.Text.Encoding.Default.GetString(ByteOut))
+                GmshOut.Write(AppInfo.SysEncoding.GetString(ByteOut))
 
 
                 'The Vertex Indices
@@ -199,7 +199,7 @@ Partial Public Class f
                     ' Node indices are 4-byte integers and must match the 1-based node numbers
                     ' above.
                     ByteOut = BitConverter.GetBytes(.VIndices(j))
-                    GmshOut.Write(System.Text.Encoding.Default.GetString(ByteOut))
+                    GmshOut.Write(AppInfo.SysEncoding.GetString(ByteOut))
                 Next
 
             End With

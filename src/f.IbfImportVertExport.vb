@@ -402,7 +402,7 @@ Partial Public Class f
                                 EdgeUse += 1
                             Next PE
                             FlipArray = BooleandFromChars(TempFlipArray)
-                            k += edgelength + 4
+                            k += edgelength + 5
                             ReDim Preserve FlipArray(HoleCount - 1)
                             Bodies(NumBodies - 1).Feature(NumFeatures).Holes(hole).EdgeFlip = FlipArray
                             index = 0

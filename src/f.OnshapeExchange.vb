@@ -79,7 +79,7 @@ Partial Public Class f
             InitLoadedData()
             FnPt = 392
             'post-import
-            RunOnshapeImportPostItems(Name)
+            RunOnshapeImportPostItems(fileName)
         Catch ex As Exception
             ErrEx = ex
             SubmitCurrentErrAsync()
@@ -145,7 +145,7 @@ Partial Public Class f
         'run decimation on the data
         FnPt = 407
         TempStr = ""
-        If _errWindow Is Nothing AndAlso INI.TryGet("Run_Decimate", TempStr) Then
+        If Not _errWindowLoading AndAlso _errWindow Is Nothing AndAlso INI.TryGet("Run_Decimate", TempStr) Then
             If TempStr.ToLower = "true" Then
                 LaunchDecimateTool()
             ElseIf TempStr.ToLower <> "false" AndAlso Mid(TempStr.ToLower, 1, 1) = "f" Then

@@ -294,9 +294,8 @@ Partial Public Class f
         ' Scale and triangle list are shared by both branches below.
         SaveGSTL()
 
-        ' Bytes travel as characters here: Encoding.Default turns each group into text and
-        ' AppInfo.SysEncoding turns it back. The layout holds only when both map every byte value
-        ' to exactly one character and back.
+        ' Bytes travel as characters here: AppInfo.SysEncoding turns each group into text and
+        ' back, one character per byte value.
         If Output Is Nothing Then
             'open the file
             bstlfile = New StreamWriter(FileName, False, AppInfo.SysEncoding)
@@ -328,21 +327,21 @@ Partial Public Class f
                 FacetA = STL(i).Normal(0)
                 ' Normals are narrowed to Single and are not scaled.
                 bBuf = BitConverter.GetBytes(CSng(FacetA.X))
-                bstlfile.Write(System.Text.Encoding.Default.GetString(bBuf))
+                bstlfile.Write(AppInfo.SysEncoding.GetString(bBuf))
                 bBuf = BitConverter.GetBytes(CSng(FacetA.Y))
-                bstlfile.Write(System.Text.Encoding.Default.GetString(bBuf))
+                bstlfile.Write(AppInfo.SysEncoding.GetString(bBuf))
                 bBuf = BitConverter.GetBytes(CSng(FacetA.Z))
-                bstlfile.Write(System.Text.Encoding.Default.GetString(bBuf))
+                bstlfile.Write(AppInfo.SysEncoding.GetString(bBuf))
 
                 'all three vertices
                 For q = 0 To 2
                     'write each vertex
                     bBuf = BitConverter.GetBytes(CSng(STL(i).P(q).X * UseScale))
-                    bstlfile.Write(System.Text.Encoding.Default.GetChars(bBuf))
+                    bstlfile.Write(AppInfo.SysEncoding.GetChars(bBuf))
                     bBuf = BitConverter.GetBytes(CSng(STL(i).P(q).Y * UseScale))
-                    bstlfile.Write(System.Text.Encoding.Default.GetChars(bBuf))
+                    bstlfile.Write(AppInfo.SysEncoding.GetChars(bBuf))
                     bBuf = BitConverter.GetBytes(CSng(STL(i).P(q).Z * UseScale))
-                    bstlfile.Write(System.Text.Encoding.Default.GetChars(bBuf))
+                    bstlfile.Write(AppInfo.SysEncoding.GetChars(bBuf))
                 Next q
 
                 'end the facet
@@ -383,21 +382,21 @@ Partial Public Class f
                 'facet normal nx ny nz
                 FacetA = STL(i).Normal(0)
                 bBuf = BitConverter.GetBytes(CSng(FacetA.X))
-                outputString = outputString & System.Text.Encoding.Default.GetString(bBuf)
+                outputString = outputString & AppInfo.SysEncoding.GetString(bBuf)
                 bBuf = BitConverter.GetBytes(CSng(FacetA.Y))
-                outputString = outputString & System.Text.Encoding.Default.GetString(bBuf)
+                outputString = outputString & AppInfo.SysEncoding.GetString(bBuf)
                 bBuf = BitConverter.GetBytes(CSng(FacetA.Z))
-                outputString = outputString & System.Text.Encoding.Default.GetString(bBuf)
+                outputString = outputString & AppInfo.SysEncoding.GetString(bBuf)
 
                 'all three vertices
                 For q = 0 To 2
                     'write each vertex
                     bBuf = BitConverter.GetBytes(CSng(STL(i).P(q).X * UseScale))
-                    outputString = outputString & New String(System.Text.Encoding.Default.GetChars(bBuf))
+                    outputString = outputString & New String(AppInfo.SysEncoding.GetChars(bBuf))
                     bBuf = BitConverter.GetBytes(CSng(STL(i).P(q).Y * UseScale))
-                    outputString = outputString & New String(System.Text.Encoding.Default.GetChars(bBuf))
+                    outputString = outputString & New String(AppInfo.SysEncoding.GetChars(bBuf))
                     bBuf = BitConverter.GetBytes(CSng(STL(i).P(q).Z * UseScale))
-                    outputString = outputString & New String(System.Text.Encoding.Default.GetChars(bBuf))
+                    outputString = outputString & New String(AppInfo.SysEncoding.GetChars(bBuf))
                 Next q
 
                 'end the facet
@@ -764,7 +763,7 @@ Partial Public Class f
         ReDim Preserve out_STL(StlIdx - 1)
 
         ' Removes the last triangle only when its first two points are equal and X is 0.
-        If out_STL(out_STL.Length - 1).P(0) = out_STL(out_STL.Length - 1).P(1) AndAlso out_STL(out_STL.Length - 1).P(0) = out_STL(out_STL.Length - 1).P(1) AndAlso out_STL(out_STL.Length - 1).P(0).X = 0 Then
+        If out_STL.Length > 0 AndAlso out_STL(out_STL.Length - 1).P(0) = out_STL(out_STL.Length - 1).P(1) AndAlso out_STL(out_STL.Length - 1).P(0) = out_STL(out_STL.Length - 1).P(1) AndAlso out_STL(out_STL.Length - 1).P(0).X = 0 Then
             'if last triangle is 0degree (no area), remove...
             ReDim Preserve out_STL(out_STL.Length - 2)
         End If

@@ -519,8 +519,8 @@ Partial Public Class f
         HTMLout &= "            Color3f black = new Color3f(0.0f, 0.0f, 0.0f);" & vbCrLf
         ' Colour channels are scaled from 0-255 to 0-1 and shown with one decimal. R = 200 gives
         ' 0.784, written as 0.8.
-        HTMLout &= "            Color3f red = new Color3f(" & Format(Math.Round(RightCol.R / 255, 3), "0.0") & "f " & Format(Math.Round(RightCol.G / 255, 3), "0.0") & "f " & Format(Math.Round(RightCol.B / 255, 3), "0.0") & "f);" & vbCrLf
-        HTMLout &= "            Color3f green = new Color3f(" & Format(Math.Round(LeftCol.R / 255, 3), "0.0") & "f " & Format(Math.Round(LeftCol.G / 255, 3), "0.0") & "f " & Format(Math.Round(LeftCol.B / 255, 3), "0.0") & "f);" & vbCrLf
+        HTMLout &= "            Color3f red = new Color3f(" & Format(Math.Round(RightCol.R / 255, 3), "0.0") & "f, " & Format(Math.Round(RightCol.G / 255, 3), "0.0") & "f, " & Format(Math.Round(RightCol.B / 255, 3), "0.0") & "f);" & vbCrLf
+        HTMLout &= "            Color3f green = new Color3f(" & Format(Math.Round(LeftCol.R / 255, 3), "0.0") & "f, " & Format(Math.Round(LeftCol.G / 255, 3), "0.0") & "f, " & Format(Math.Round(LeftCol.B / 255, 3), "0.0") & "f);" & vbCrLf
         HTMLout &= "            ap.setMaterial(new Material(green,black, green, black, 1.0f));" & vbCrLf
         HTMLout &= "            Appearance ap2 = new Appearance();" & vbCrLf
         HTMLout &= "            ap2.setMaterial(new Material(red, black, red, black, 1.0f));" & vbCrLf

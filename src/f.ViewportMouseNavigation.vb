@@ -650,7 +650,7 @@ Partial Public Class f
                     Exit Sub
                 End Try
 
-                If _childInflations IsNot Nothing Then
+                If _childInflations IsNot Nothing AndAlso _SelBody >= 0 Then
                     _childInflations.SelectionUpdate = _SelBody
                     Dim TwoMinEdge As Double = FindShortestEdge(_SelBody, False)
                     _childInflations.SetMinEdge = TwoMinEdge

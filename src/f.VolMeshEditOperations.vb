@@ -413,7 +413,7 @@ Partial Public Class f
          Parts = SR.ReadLine.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
          ' Only lines whose first token contains "TEMP" and that have at least four tokens are
          ' used. Token 2 is the vertex number and token 3 is the temperature.
-         If InStr(Parts(0).ToUpper, "TEMP") > 0 AndAlso Parts.Length >= 4 Then
+         If Parts.Length >= 4 AndAlso InStr(Parts(0).ToUpper, "TEMP") > 0 Then
             ' Dictionary.Add throws on a repeated key, so each vertex number may appear only once
             ' in the file.
             DataDict.Add(CInt(Parts(2)), CDbl(Parts(3)))

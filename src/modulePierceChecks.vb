@@ -320,6 +320,7 @@ Module modulePierceChecks
             End With
 
             Normal2 = _bodies(Triangle2.Item1).Feature(Triangle2.Item2).Normal
+            TriPoint = _vertices(_edges(_bodies(Triangle2.Item1).Feature(Triangle2.Item2).Edge(0)).P(0)).Location
 
             'Find the offset distances for each plane. Use point form for it, to accomodate all normals.
             CalculatePlaneOffsets(ReferenceDistance, TestDistance, Normal1, RefPoint, TriPoint)
@@ -341,8 +342,9 @@ Module modulePierceChecks
                 End If
             End With
 
-            'Find the line of intersection between the two planes
+            'Find the line of intersection between the two planes, with the second plane's offset taken along its own normal
             LineOfIntersection = Vector3D.CrossProduct(Normal1, Normal2)
+            TestDistance = Vector3D.DotProduct(Normal2, CType(TriPoint, Vector3D))
 
             'Create reduction operations
             NormalVectorComponent1 = Normal1.X
@@ -441,11 +443,11 @@ Module modulePierceChecks
             NumberOfOutsides = 0
             NumberOfIntersections = 0
 
-            'Find the triangles that have lines that project onto the new plane within a magnitude of 1, i.e. anywhere on the triangle
+            'Find the triangles that have lines that project onto the new plane between 0 and 1 along the edge, i.e. anywhere on the triangle
             'Do not include any points that lay exactly on the vertex as there is no indisputable way to tell piercing without a conditional
             For ReducedProjectionCounter = 0 To 2
                 'Check if the line would intersect the triangle
-                NumberOfIntersect = BoundExcl(ProjectX(ReducedProjectionCounter), -1, 1)
+                NumberOfIntersect = BoundExcl(ProjectX(ReducedProjectionCounter), 1, 0)
                 NumberOfIntersections += NumberOfIntersect
 
                 'Save points
@@ -460,11 +462,11 @@ Module modulePierceChecks
                 'Reset
                 NumberOfIntersections = 0
 
-                'Find the triangles that have lines that project onto the new plane within a magnitude of 1
+                'Find the triangles that have lines that project onto the new plane between 0 and 1 along the edge
                 'Do not include any points that lay exactly on the vertex as there is no indisputable way to tell piercing without a conditional
                 For ReducedProjectionCounter = 3 To 5
                     'Check if the line would intersect the triangle
-                    NumberOfIntersect = BoundExcl(ProjectX(ReducedProjectionCounter), -1, 1)
+                    NumberOfIntersect = BoundExcl(ProjectX(ReducedProjectionCounter), 1, 0)
                     NumberOfIntersections += NumberOfIntersect
 
                     'Save points
@@ -717,11 +719,11 @@ Module modulePierceChecks
 
             'Find the translation of the origin vector to the collision point
             If IsNotZeroAtStart = True Then
-                t2 = tx1 * (SectionPoint1.Y - LinePoint.Y) / tmsc - ty1 * (SectionPoint1.X - LinePoint.X) / tmsc
+                t2 = ty1 * (SectionPoint1.X - LinePoint.X) / tmsc - tx1 * (SectionPoint1.Y - LinePoint.Y) / tmsc
             ElseIf IsNotZeroAtOne = True Then
-                t2 = tx1 * (SectionPoint1.Z - LinePoint.Z) / tmsc - ty1 * (SectionPoint1.X - LinePoint.X) / tmsc
+                t2 = ty1 * (SectionPoint1.X - LinePoint.X) / tmsc - tx1 * (SectionPoint1.Z - LinePoint.Z) / tmsc
             Else
-                t2 = tx1 * (SectionPoint1.Z - LinePoint.Z) / tmsc - ty1 * (SectionPoint1.Y - LinePoint.Y) / tmsc
+                t2 = ty1 * (SectionPoint1.Y - LinePoint.Y) / tmsc - tx1 * (SectionPoint1.Z - LinePoint.Z) / tmsc
             End If
 
             'Create the common point

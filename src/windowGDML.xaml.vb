@@ -414,8 +414,8 @@ Public Class windowGDML
                 ElseIf InStr(tagSplit, "FRACT") > 0 Then
                     lblItem.Content = "Fraction / Reference ="
                     _currentLabel = "FRACT"
-                    txtSelData.Text = _Material(Idx).fract(DataArray(3)).Fraction & "," & _Material(Idx).fract(DataArray(3)).Ref
                     _currentFract = CInt(DataArray(3))
+                    txtSelData.Text = _Material(Idx).fract(DataArray(3)).Fraction & "," & _Material(Idx).fract(DataArray(3)).Ref
                 ElseIf InStr(tagSplit, "USR") > 0 Then
                     lblItem.Content = "User Label,Value ="
                     ' Worked example: for "MATERIAL,2,USR0", InStr gives 12, plus 3 gives 15, and
@@ -738,6 +738,8 @@ Public Class windowGDML
                 _Material(_currentIndex).fract(_Material(_currentIndex).fract.Length - 1).Ref = DataArray(1)
             Catch ex As Exception
                 Try
+                    ' A material that already has fractions keeps them; only the slot added above is dropped.
+                    If _Material(_currentIndex).fract IsNot Nothing Then ReDim Preserve _Material(_currentIndex).fract(_Material(_currentIndex).fract.Length - 2) : Throw ex
                     ReDim _Material(_currentIndex).fract(0)
                     _Material(_currentIndex).fract(0).Fraction = DataArray(0)
                     _Material(_currentIndex).fract(0).Ref = DataArray(1)

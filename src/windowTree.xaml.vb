@@ -634,9 +634,8 @@ Public Class windowTree
                     If tempbool = True Then .EdgeFlip(i + 1) = False Else .EdgeFlip(i + 1) = True
                     'Flip the third edge flip
                     If .EdgeFlip(i + 2) Then .EdgeFlip(i + 2) = False Else .EdgeFlip(i + 2) = True
-
-                    .Normal = Vector3D.Multiply(-1, .Normal)
                 Next
+                .Normal = Vector3D.Multiply(-1, .Normal)
             End With
 
 
@@ -669,20 +668,20 @@ Public Class windowTree
                 v0 = Edges(.Edge(0)).P(0)
                 For i = 0 To .Edge.Length - 1 Step 3
                     'Get the xyz values to all 3 vertices
-                    pts(0) = Vertices(Edges(.Edge(0)).P(0)).Location
-                    pts(1) = Vertices(Edges(.Edge(0)).P(1)).Location
+                    pts(0) = Vertices(Edges(.Edge(i)).P(0)).Location
+                    pts(1) = Vertices(Edges(.Edge(i)).P(1)).Location
                     ' On the first pass P(0) is v0 itself, so it is not collected, and every
                     ' collected vertex is later replaced by v0.
-                    If i <> 0 Then SelectedVertices.Add(Edges(.Edge(0)).P(0))
-                    SelectedVertices.Add(Edges(.Edge(0)).P(1))
+                    If i <> 0 Then SelectedVertices.Add(Edges(.Edge(i)).P(0))
+                    SelectedVertices.Add(Edges(.Edge(i)).P(1))
 
                     'get the center of the triangle and create a vector
-                    If .EdgeFlip(1) = True Then
-                        pts(2) = Vertices(Edges(.Edge(1)).P(1)).Location
-                        SelectedVertices.Add(Edges(.Edge(1)).P(1))
+                    If .EdgeFlip(i + 1) = True Then
+                        pts(2) = Vertices(Edges(.Edge(i + 1)).P(1)).Location
+                        SelectedVertices.Add(Edges(.Edge(i + 1)).P(1))
                     Else
-                        pts(2) = Vertices(Edges(.Edge(1)).P(0)).Location
-                        SelectedVertices.Add(Edges(.Edge(1)).P(0))
+                        pts(2) = Vertices(Edges(.Edge(i + 1)).P(0)).Location
+                        SelectedVertices.Add(Edges(.Edge(i + 1)).P(0))
                     End If
                     ' The center is averaged pairwise, so later passes weigh more. The running
                     ' value is added to the centroid computed for this pass and then halved.

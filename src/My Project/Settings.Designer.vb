@@ -62,6 +62,28 @@ Namespace My
                 Me("Export_OBJ_IncludeColor") = value
             End Set
         End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("")>
+        Public Property ErrFtpUser() As String
+            Get
+                Return CType(Me("ErrFtpUser"), String)
+            End Get
+            Set(value As String)
+                Me("ErrFtpUser") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("")>
+        Public Property ErrFtpPassword() As String
+            Get
+                Return CType(Me("ErrFtpPassword"), String)
+            End Get
+            Set(value As String)
+                Me("ErrFtpPassword") = value
+            End Set
+        End Property
     End Class
 
     <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),
