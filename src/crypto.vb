@@ -498,7 +498,8 @@ ByVal Length As Integer)
       Next
       key = sTemp
     Else
-      key = ASCIIEncoding.ASCII.GetString(DES.Key)
+      ' The key is read back through ASCII, so each byte keeps its low seven bits.
+      key = ASCIIEncoding.ASCII.GetString(Array.ConvertAll(DES.Key, Function(b) CByte(b And 127)))
     End If
     Return key
   End Function
@@ -521,7 +522,8 @@ ByVal Length As Integer)
       Next
       key = sTemp
     Else
-      key = ASCIIEncoding.ASCII.GetString(AES.Key)
+      ' The key is read back through ASCII, so each byte keeps its low seven bits.
+      key = ASCIIEncoding.ASCII.GetString(Array.ConvertAll(AES.Key, Function(b) CByte(b And 127)))
     End If
     Return key
   End Function
@@ -544,7 +546,8 @@ ByVal Length As Integer)
       Next
       key = sTemp
     Else
-      key = ASCIIEncoding.ASCII.GetString(RC2.Key)
+      ' The key is read back through ASCII, so each byte keeps its low seven bits.
+      key = ASCIIEncoding.ASCII.GetString(Array.ConvertAll(RC2.Key, Function(b) CByte(b And 127)))
     End If
     Return key
   End Function
@@ -567,7 +570,8 @@ ByVal Length As Integer)
       Next
       key = sTemp
     Else
-      key = ASCIIEncoding.ASCII.GetString(TDES.Key)
+      ' The key is read back through ASCII, so each byte keeps its low seven bits.
+      key = ASCIIEncoding.ASCII.GetString(Array.ConvertAll(TDES.Key, Function(b) CByte(b And 127)))
     End If
     Return key
   End Function

@@ -500,8 +500,8 @@ Partial Public Class f
         '----------
 
         Dim MovedVertex(OBJ.Vertex.Length - 1) As Boolean
-        ' When there is exactly one body, its transform is never applied, whatever the file holds.
-        If Tform.Length <> 1 Then
+        ' Each body's transform is applied, also when there is exactly one body.
+        If Tform.Length > 0 Then
             For c = 0 To OBJ.Body.Length - 1
                 Dim matrix As Matrix3D = Tform(c).Value
                 If Not matrix.IsIdentity Then

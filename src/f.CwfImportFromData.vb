@@ -398,9 +398,9 @@ Partial Public Class f
 
         'Pre-Process Transform
         Dim LoadedVerts(OBJ.Vertex.Length - 1) As Boolean
-        ' TransformCache has one entry per body, so with a single body its transform is not
-        ' applied.
-        If TransformCache.Length <> 1 Then
+        ' TransformCache has one entry per body, and each body's transform is applied, also
+        ' when the file holds a single body.
+        If TransformCache.Length > 0 Then
             For BodyNum = 0 To OBJ.Body.Length - 1
                 Dim XFM As Matrix3D = TransformCache(BodyNum).Value
                 If XFM.IsIdentity Then Continue For

@@ -243,7 +243,7 @@ Partial Public Class f
     End Sub
 
     Private Sub SendErrorEmail() Handles errEmailCall.Click
-        Dim reportFile As String = """" & "C:\Users\User\Desktop\testFile.txt" & """"
+        Dim reportFile As String = """" & LoadedFile & """"
         Dim MsgRes As MsgBoxResult = MsgBox("An unhandled error occurred. Is it ok to submit this information via email for troubleshooting purposes? No personal information will be collected and your file will only be used to identify the issue. Your default email editor is used for this purpose.", MsgBoxStyle.YesNo, "Submit Error Email?")
 
         If MsgRes = MsgBoxResult.Yes Then

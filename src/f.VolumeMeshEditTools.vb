@@ -419,6 +419,9 @@ Partial Public Class f
             Next
         Catch ex As System.Exception
             StatusUpdate("Issue getting Volume-Mesh Data:" & J.ToString & ";" & K.ToString & "|" & N1.ToString & "," & VolMesh.Vertex.Length.ToString, True)
+            ' Part of the elements are renumbered already, so the vertex array must not be
+            ' replaced. The caller reports the error and ends the load.
+            Throw
         End Try
         StatusUpdate(".", False)
         ' Only slots 0 to VC - 2 are filled below, so the last slot stays Nothing and counts

@@ -237,13 +237,14 @@ Module modulePierceChecks
             Dim maxCorner As New Point3D(xList(xList.Length - 1), yList(yList.Length - 1), zList(zList.Length - 1))
             cFeatureGeom = Nothing
 
-            'Now find the U,V,W bins for the body's corners
-            U(0) = CInt((minCorner.X - _BoxMin.X) / dx)
-            U(1) = CInt((maxCorner.X - _BoxMin.X) / dx)
-            V(0) = CInt((minCorner.Y - _BoxMin.Y) / dy)
-            V(1) = CInt((maxCorner.Y - _BoxMin.Y) / dy)
-            W(0) = CInt((minCorner.Z - _BoxMin.Z) / dz)
-            W(1) = CInt((maxCorner.Z - _BoxMin.Z) / dz)
+            'Now find the U,V,W bins for the body's corners. A bin holds its lower face, and the
+            ' box maximum belongs to the last bin.
+            U(0) = Math.Min(CInt(Int((minCorner.X - _BoxMin.X) / dx)), _divs(0) - 1)
+            U(1) = Math.Min(CInt(Int((maxCorner.X - _BoxMin.X) / dx)), _divs(0) - 1)
+            V(0) = Math.Min(CInt(Int((minCorner.Y - _BoxMin.Y) / dy)), _divs(1) - 1)
+            V(1) = Math.Min(CInt(Int((maxCorner.Y - _BoxMin.Y) / dy)), _divs(1) - 1)
+            W(0) = Math.Min(CInt(Int((minCorner.Z - _BoxMin.Z) / dz)), _divs(2) - 1)
+            W(1) = Math.Min(CInt(Int((maxCorner.Z - _BoxMin.Z) / dz)), _divs(2) - 1)
 
             'Assign the bins to the return array
             '   Preinitialize
@@ -327,7 +328,8 @@ Module modulePierceChecks
 
             'Check if they planes are parallel
             If (ReferenceDistance = TestDistance) Then
-                PlanesAreParallel(Normal1, Normal2)
+                'Planes that are the same have no line of intersection to project onto
+                If PlanesAreParallel(Normal1, Normal2) = True Then Return False
             Else
                 'Separate planes that are (anti-)parallel cannot intersect
                 If PlanesAreParallel(Normal1, Normal2) = True Then Return False

@@ -602,8 +602,8 @@ Partial Public Class windowFixer2
                         For EI As Integer = 0 To edges.Count - 1
                             With edges(EI)
                                 If .isVisible Then
-                                    Dim ePoints(0) As Point3D
-                                    Dim eNormals(0) As Vector3D
+                                    Dim ePoints As Point3D() = .Points
+                                    Dim eNormals As Vector3D() = .Normals
                                     If .isSelected Then
                                         AddBoxPoints(selLineMesh, ePoints, eNormals, sCount, False)
                                     Else

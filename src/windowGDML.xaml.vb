@@ -372,6 +372,10 @@ Public Class windowGDML
             MatRefNode.Tag = "BODY," & Idx & ",BMatRef," & Matcats
             MatRefNode.Header = Chr(149) & "Material Ref = " & _Bodies.Solids(Idx).MaterialRef
             cNode.Items.Add(MatRefNode)
+            Dim SolRefNode As TreeViewItem = New TreeViewItem
+            SolRefNode.Tag = "BODY," & Idx & ",BSolRef," & Matcats
+            SolRefNode.Header = Chr(149) & "Solid Ref = " & _Bodies.Solids(Idx).SolidRef
+            cNode.Items.Add(SolRefNode)
 
         End If
     End Sub
@@ -381,6 +385,8 @@ Public Class windowGDML
         If Not _TreeNeedsUpdating = True Then
             Dim tvNode As TreeViewItem = GDMLTreeView.SelectedItem
             Dim Idx As Integer, Idx2 As Integer
+            ' A row that names no field must not keep the last row's label.
+            _currentLabel = ""
 
             Dim Splitter As Char = ","
             Dim tagSplit As String = tvNode.Tag.ToString().ToUpper
@@ -594,6 +600,9 @@ Public Class windowGDML
                             m.Tag = TV.Tag.ToString.ToUpper + ",USR0"
                         End If
                         Menu.Items.Add(m)
+                    Case Else
+                        ' Rows with no add actions get no menu, so an earlier one does not stay.
+                        GDMLTreeView.ContextMenu = Nothing
                 End Select
             Catch ex As Exception
                 MsgBox("Error:" & ex.Message)
@@ -768,6 +777,8 @@ Public Class windowGDML
                         _Element(_currentIndex).zVal = txtSelData.Text
                     Case Is = "ATOM"
                         _Element(_currentIndex).atomVal = txtSelData.Text
+                    Case Is = ""
+                        ' No field is selected, so the text is not stored.
                     Case Else
                         ' Worked example: label "USR1" gives Mid from 4 = "1", which is list index
                         ' 0 after the subtraction below.
@@ -791,8 +802,16 @@ Public Class windowGDML
                     Case Is = "Z"
                         _Material(_currentIndex).zVal = txtSelData.Text
                     Case Is = "FRACT"
-                        _Material(_currentIndex).fract(_currentFract).Fraction = CSng(DataArray(0))
-                        _Material(_currentIndex).fract(_currentFract).Ref = DataArray(1)
+                        ' Text that is not yet "fraction,reference" is shown in italic, as for
+                        ' the world size below.
+                        Try
+                            _Material(_currentIndex).fract(_currentFract).Fraction = CSng(DataArray(0))
+                            _Material(_currentIndex).fract(_currentFract).Ref = DataArray(1)
+                            txtSelData.FontStyle = FontStyles.Normal
+                        Catch ex As Exception
+                            txtSelData.FontStyle = FontStyles.Italic
+                        End Try
+                    Case Is = ""
                     Case Else
                         Idx = CInt(Mid(_currentLabel, 4))
                         Dim yt() As String = txtSelData.Text.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)

@@ -88,7 +88,10 @@ Public Class windowTree
             ' Top-level range texts are one-based and inclusive, so lower 3 and upper 5 list
             ' indices 2 to 4. A lower value of 0 or 1 both start at the first item, and upper
             ' -1 means up to the last one. A lower value at or past the count falls back to 0.
-            ' Non-numeric text makes CInt throw.
+            ' Non-numeric text is first reset to the defaults 0 and -1, as for child clipping.
+            Dim parsed As Integer
+            If Integer.TryParse(LowerRange.Text, parsed) = False Then LowerRange.Text = "0"
+            If Integer.TryParse(UpperRange.Text, parsed) = False Then UpperRange.Text = "-1"
             Select Case Mode
                 Case 0
                     'Get the upper and lower range of the tree items from the text boxes
@@ -219,7 +222,7 @@ Public Class windowTree
                                 Else
                                     d = upperclip
                                 End If
-                                For j = lowerclip To d - 1
+                                For j = lowerclip To d
                                     Dim child As New TreeViewItem
                                     child.Tag = New Integer() {i, j}
                                     child.Header = Bodies(i).Feature(j).Name.ToString()
@@ -572,9 +575,9 @@ Public Class windowTree
 
             Do
                 newstring = InputBox("New Edges (comma delimited):", "Define new edge array", str)
+                ' Cancel or an empty reply keeps the edge array as it is.
+                If newstring = "" Then Exit Sub
                 newArray = newstring.Split(New String() {","}, StringSplitOptions.RemoveEmptyEntries)
-                ' Cancel or an empty reply splits into zero entries, which passes this
-                ' multiple-of-three test.
                 If newArray.Length Mod 3 <> 0 Then
                     NewDataOK = False
                     MsgBox("Data entered is in an incorrect format. Make sure the edge array contains a multiple of three edge numbers, delimted by a comma")
@@ -646,8 +649,8 @@ Public Class windowTree
     End Sub
     ''' <summary>
     ''' Merges the corner vertices of the feature into its first vertex v0, moves v0 to the
-    ''' averaged center, and repoints every edge that used a merged vertex to v0. The feature
-    ''' needs at least one edge slot.
+    ''' averaged center, repoints every edge that used a merged vertex to v0, and deletes the
+    ''' feature. The feature needs at least one edge slot.
     ''' </summary>
     Private Sub CollapseFeature(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         Dim treeitem As TreeViewItem
@@ -706,6 +709,7 @@ Public Class windowTree
                     NewBodies(i) = Bodies(i)
                 Else
                     k = 0
+                    NewBodies(i) = New BodyGeom(Bodies(i))
                     ReDim NewBodies(i).Feature(Bodies(i).Feature.Length - 2)
                     For j = 0 To Bodies(i).Feature.Length - 1
                         If j <> ident(1) Then
@@ -738,7 +742,10 @@ Public Class windowTree
                     Next
                 End With
             Next
-            UpdateTreeItem(treeitem)
+            ' The feature indices in UsedBy refer to the old array, so it is replaced last. The
+            ' body's item is rebuilt, since the later features move down one position.
+            Bodies = NewBodies
+            UpdateTreeItem(treeitem.Parent)
 
         Catch ex As Exception
             MsgBox("Error:" & vbCrLf & ex.Message)
