@@ -768,6 +768,8 @@ Public Class windowGDML
         Dim Splitter As Char = ","
         Dim DataArray() As String = txtSelData.Text.Split(Splitter)
         Dim Idx As Integer
+        ' With no field selected, the text is not stored.
+        If _currentLabel = "" Then Exit Sub
         Select Case _currentType
             Case 0  'ELEMENT
                 Select Case _currentLabel
@@ -777,8 +779,6 @@ Public Class windowGDML
                         _Element(_currentIndex).zVal = txtSelData.Text
                     Case Is = "ATOM"
                         _Element(_currentIndex).atomVal = txtSelData.Text
-                    Case Is = ""
-                        ' No field is selected, so the text is not stored.
                     Case Else
                         ' Worked example: label "USR1" gives Mid from 4 = "1", which is list index
                         ' 0 after the subtraction below.
@@ -811,7 +811,6 @@ Public Class windowGDML
                         Catch ex As Exception
                             txtSelData.FontStyle = FontStyles.Italic
                         End Try
-                    Case Is = ""
                     Case Else
                         Idx = CInt(Mid(_currentLabel, 4))
                         Dim yt() As String = txtSelData.Text.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
